@@ -1,0 +1,654 @@
+Imports GTA
+Imports GTA.Math
+Imports GTA.Native
+Imports System.Drawing
+
+Partial Public Class TFlash
+    Inherits Script
+
+    ''' <summary>
+    ''' timeStopTakedown and handleLightningThrow advance one step per call and keep their progress
+    ''' in the fields below.
+    ''' </summary>
+    Dim animDictCombat1, animDictMelee1, animDictStealth1 As THelper.TAnimDict
+    Dim isLearningCombat1 As Boolean
+    Private Shared soundDir As String
+    Private Shared tickCounter As Short
+    Private Shared rnd As Random
+    Dim tgtOrb As Entity
+    Private Shared meleeAttack As THelper.TMeleeAttack
+    Dim tgtPed As Ped
+    Dim isTransformed As Boolean
+    Dim isTransitioning As Boolean
+    Dim untransTgtHealth As Integer
+    Dim untransPlayerHealth As Integer
+    Dim untransPlayerArmor As Double
+    Dim timeStopVictim As Ped
+    Dim timeStopHasDrainedHealth As Boolean
+    Dim timeStopHasForcedMovementState As Boolean
+    Dim timeStopVictimAnimPending As Boolean
+    Dim timeStopAnim As String
+    Dim timeStopProp As Prop
+    Dim isLightningCharging As Boolean
+    Dim timeStopKnifeStartPos As Vector3
+    Dim timeStopParticle1 As Integer
+    Dim timeStopParticle2 As Integer
+    Dim timeStopParticle3 As Integer
+    Dim timeStopStartTime As Date
+    Dim lightningHasHit As Boolean
+    Dim isRestrictedThrowInteraction As Boolean
+    Dim timeStopThrowSpeed As Double
+    Dim timeStopOrbs As List(Of Vector3)
+    Dim timeStopHasSpawned As Boolean
+    Dim timeStopEnts As List(Of Entity)
+    Dim timeStopChargeTime As Date
+    Dim playerTransIsApprochingGoal As Boolean
+    Private Shared transTime As Date
+    Private Shared tgtLightningModelName As Model
+    Private Shared transActive As TTransformation
+    Private Shared isTimeStopActive As Boolean
+    Private Shared playerTransAlpha As Double
+    Private Shared lightningColorR As Integer
+    Private Shared lightningColorG As Integer
+    Private Shared lightningColorB As Integer
+
+    Private Sub endTransformation()
+
+        THelper.anim_stopPedAnim(animDictMelee1.dict, "heavy_punch_a", 2)
+
+        ' tgtPed may already be gone; failures are ignored so that the reset below still runs.
+        Try
+            tgtPed.Detach()
+            tgtPed.Weapons.RemoveAll()
+            tgtPed.CanSwitchWeapons = True
+        Catch ex As Exception
+
+        End Try
+
+        tgtPed = Nothing
+        isTransitioning = False
+        isTransformed = False
+
+        Game.TimeScale = 1
+
+        resetPlayerState()
+        stopTimeStop()
+        enableFreemode(True)
+
+    End Sub
+
+    Private Sub timeStopPlayer()
+
+        Native.Function.Call(CType(17723414459326929363UL, Hash), Game.Player.Character, untransPlayerHealth)
+        If Game.Player.Character.Health < untransPlayerHealth Then Game.Player.Character.Health = untransPlayerHealth
+        untransPlayerArmor = Game.Player.Character.Armor
+
+        Native.Function.Call(CType(14888985593447081164UL, Hash), Game.Player.Character, untransTgtHealth)
+
+    End Sub
+
+    ''' <summary>
+    ''' Runs the knife takedown on timeStopVictim, keyed on the knife anim's progress.
+    ''' </summary>
+    Private Sub timeStopTakedown()
+
+        If THelper.Exists(timeStopVictim) Then
+
+            ' If the player is ragdolled or dead, timeStopMurder runs but skips the throw, which
+            ' needs a standing player.
+            If Game.Player.Character.IsRagdoll OrElse Game.Player.Character.IsDead Then
+                timeStopMurder()
+                Exit Sub
+            End If
+
+            playerCanExitLightning()
+
+            If Not THelper.anim_isPlayingPedAnim(animDictStealth1.dict, "knife_short_range_0", 1) Then
+
+                ' The 100 ms gap throttles replay requests while the anim is not yet reported as
+                ' playing.
+                If THelper.timeSinceLastAnimPlay > 100 Then
+                    THelper.anim_playPedAnim(animDictStealth1.dict, "knife_short_range_0",
+                                             10, THelper.animFlags.unk2_air, False)
+                End If
+
+            Else
+
+                ' While this flag is set, throws are blocked and the cleanup below runs if the
+                ' victim vanishes.
+                timeStopHasForcedMovementState = True
+
+                'force movement to hit him
+                Dim newPos As Vector3 = Game.Player.Character.GetOffsetInWorldCoords(Vector3.RelativeFront * 0.8 + Vector3.RelativeRight * 0.05)
+                ' Velocity is proportional to the gap, so a victim 2 units from the target point
+                ' moves at 10 units/s and slows as he closes.
+                timeStopVictim.Velocity = (newPos - timeStopVictim.Position) * 5
+
+                ' Rear takedowns turn the victim away from the player and front takedowns turn him
+                ' toward the player. The 0 or 180 attach rotation and the throw force below follow
+                ' the same split.
+                If timeStopAnim = "victim_knife_rear_takedown" Then
+                    timeStopVictim.Heading = THelper.directionToHeading(Vector3.Normalize(timeStopVictim.Position - Game.Player.Character.Position))
+                Else
+                    timeStopVictim.Heading = THelper.directionToHeading(Vector3.Normalize(Game.Player.Character.Position - timeStopVictim.Position))
+                End If
+
+                Native.Function.Call(CType(7744612924842995801UL, Hash), timeStopVictim, False)
+                Native.Function.Call(CType(7166301455914477326UL, Hash), timeStopVictim, False)
+                Native.Function.Call(CType(1058443069242033984UL, Hash), timeStopVictim, False)
+                Native.Function.Call(CType(13470842991174582308UL, Hash), timeStopVictim, False)
+                Native.Function.Call(CType(17884882337142951235UL, Hash), timeStopVictim, False)
+                Native.Function.Call(CType(12765514099411209770UL, Hash), timeStopVictim, False)
+                Native.Function.Call(CType(11496187148832857076UL, Hash), timeStopVictim, True)
+
+                'pull him in
+                Dim newDistToP As Double = Game.Player.Character.Position.DistanceTo(timeStopVictim.Position)
+                ' The player is only pulled beyond 2 units; a 3-unit gap gives 30 units/s.
+                If newDistToP > 2 Then
+                    Game.Player.Character.Velocity = (timeStopVictim.Position - Game.Player.Character.Position) * 10
+                End If
+
+                Dim animTime As Double = THelper.anim_getAnimTime(animDictStealth1.dict, "knife_short_range_0")
+
+                If Not THelper.anim_isPlayingPedAnim(timeStopVictim, animDictStealth1.dict, timeStopAnim, 1) Then
+
+                    ' The victim anim is requested only until it is seen playing; after that the
+                    ' pending flag stays off, so it is never restarted.
+                    If timeStopVictimAnimPending AndAlso THelper.timeSinceLastAnimPlay() > 100 Then
+                        THelper.anim_playPedAnimSecure(timeStopVictim, animDictStealth1.dict, timeStopAnim, 10,
+                                                       THelper.animFlags.unk2_air, False)
+                    End If
+
+                Else
+
+                    timeStopVictimAnimPending = False
+
+                End If
+
+                Game.TimeScale = 1
+
+                If animTime < 0.37 Then
+                    setSpeedMode(TSpeedMode.none)
+                End If
+
+                ' The window from 0.37 to 0.39 holds the stab by slowing the knife anim to 0.02.
+                ' The attach, sound and stopTimeStop are guarded by IsAttachedTo, so they run on
+                ' the first tick in the window only.
+                If animTime > 0.37 AndAlso animTime < 0.39 Then
+
+                    THelper.anim_setAnimSpeed(animDictStealth1.dict, "knife_short_range_0", 0.02)
+
+                    If Not timeStopVictim.IsAttachedTo(Game.Player.Character) Then
+
+                        If timeStopAnim = "victim_knife_rear_takedown" Then
+                            THelper.attachEntToEnt(timeStopVictim, Game.Player.Character, 24816, 0, New Vector3(-0.2, 0.8, 0.3), New Vector3(0, 0, 0), False, False, False, False, True)
+                        Else
+                            THelper.attachEntToEnt(timeStopVictim, Game.Player.Character, 24816, 0, New Vector3(-0.2, 0.8, 0.3), New Vector3(0, 0, 180), False, False, False, False, True)
+                        End If
+
+                        ' rnd.Next(1, 3) gives 1 or 2, so ht_1 or ht_2 plays.
+                        THelper.play3DSound(soundDir & "ht_" & rnd.Next(1, 3) & ".wav",
+                                            GameplayCamera.Position,
+                                            False, True, 1, 25, 10000, 100)
+
+                        stopTimeStop()
+
+                    End If
+
+                    transTime = Now
+                    playerTransAlpha = 0.5
+
+                    'blood
+                    If tickCounter Mod 20 = 0 Then
+                        THelper.ptfx_triggerOnPedBone(Game.Player.Character, 57005, "scr_finale2_blood_entry", "scr_finale2", Vector3.Zero, Vector3.Zero, 0.5)
+                        THelper.ptfx_triggerOnPedBone(Game.Player.Character, 57005, "scr_finale2_blood_entry", "scr_finale2", Vector3.Zero, New Vector3(0, 0, 180), 0.2)
+                    End If
+
+                Else
+
+                    THelper.anim_setAnimSpeed(animDictStealth1.dict, "knife_short_range_0", 1)
+                    THelper.anim_setAnimSpeed(timeStopVictim, animDictStealth1.dict, timeStopAnim, 0.5)
+
+                    ' The victim is still attached only on the first tick past the window, because
+                    ' this branch detaches him. So the twelve shots (6 loops, 2 each) fire once,
+                    ' from either side of the bone and through it.
+                    If timeStopVictim.IsAttachedTo(Game.Player.Character) Then
+                        ' Setting transTime 10 s back makes any time measured from it read as at
+                        ' least 10 seconds.
+                        transTime = Now.Subtract(New TimeSpan(0, 0, 10))
+
+                        ' The player is made proof before the shots and two of the proofs are
+                        ' dropped again afterwards.
+                        THelper.setEntityProofs(Game.Player.Character, True, True, True, True, True, False, False, False)
+                        Native.Function.Call(CType(13312289524232936207UL, Hash), Game.Player.Character)
+
+                        Dim dir As Vector3 = THelper.RotationToDirection(timeStopVictim.Rotation) * 0.2
+                        Dim weapon = THelper.getHashKey("WEAPON_ASSAULTSHOTGUN")
+
+                        For i = 0 To 5
+
+                            THelper.fireSingleBullet(timeStopVictim.GetBoneCoord(24816).Around(0.1) + dir + Vector3.WorldUp * 0.2,
+                                     timeStopVictim.GetBoneCoord(24816) - dir,
+                                     Nothing, 1, 100, weapon, True, True, True, True)
+
+                            THelper.fireSingleBullet(timeStopVictim.GetBoneCoord(24816).Around(0.1) - dir + Vector3.WorldUp * 0.2,
+                                     timeStopVictim.GetBoneCoord(24816) + dir,
+                                     Nothing, 1, 100, weapon, True, True, True, True)
+
+                        Next
+
+                        timeStopVictim.Detach()
+                        THelper.setEntityProofs(Game.Player.Character, False, False, True, True, True, False, False, False)
+                        Native.Function.Call(CType(13312289524232936207UL, Hash), Game.Player.Character)
+                    End If
+
+                End If
+
+                If animTime > 0.37 Then
+
+                    'play blood ptfx once
+                    If Not timeStopHasDrainedHealth Then
+                        timeStopHasDrainedHealth = True
+
+                        THelper.ptfx_triggerOnPedBone(Game.Player.Character, 57005, "scr_fam1_blood_headshot", "scr_family1", Vector3.Zero, Vector3.Zero, 0.75)
+
+                        Native.Function.Call(CType(16994173916529397932UL, Hash), timeStopVictim, False)
+                        THelper.playSoundFromEntity(-1, "Architect_Fall", timeStopVictim, "FBI_HEIST_SOUNDSET")
+                        THelper.playPainSound(timeStopVictim, THelper.TPainType.pain_stomach)
+                    End If
+
+                End If
+
+                ' Past 0.6 the takedown is finished and the victim is thrown.
+                If animTime > 0.6 Then timeStopMurder()
+
+            End If
+
+        Else
+
+            If timeStopHasForcedMovementState Then
+                timeStopHasForcedMovementState = False
+
+                resetPlayerState()
+                Game.TimeScale = 1
+
+                THelper.anim_stopPedAnim(animDictStealth1.dict, "knife_short_range_0", 2)
+            End If
+
+        End If
+
+    End Sub
+
+    Private Sub timeStopMurder()
+
+        removeBodyBags()
+        THelper.anim_stopPedAnim(animDictStealth1.dict, "knife_short_range_0", 2)
+
+        If THelper.Exists(timeStopVictim) Then
+            timeStopVictim.Detach()
+            THelper.anim_stopPedAnim(timeStopVictim, animDictStealth1.dict, timeStopAnim, 2)
+        End If
+
+        'throw ped away
+        If Not Game.Player.Character.IsRagdoll AndAlso Not Game.Player.Character.IsDead Then
+
+            If THelper.Exists(timeStopVictim) Then
+                THelper.setPedToRagdoll(timeStopVictim, 1000, 1000, 0, True, True, False)
+                THelper.damagePed(timeStopVictim, 200, 1)
+
+                ' Given the headings set during the takedown, both forces push the victim away
+                ' from the player.
+                If timeStopAnim = "victim_knife_rear_takedown" Then
+                    timeStopVictim.ApplyForceRelative(Vector3.RelativeFront * 3, Vector3.WorldNorth)
+                Else
+                    timeStopVictim.ApplyForceRelative(Vector3.RelativeBack * 3, Vector3.WorldNorth)
+                End If
+
+            End If
+
+            ' Freemode is re-enabled only when the player is standing.
+            enableFreemode(True)
+
+        End If
+
+        ' The victim and flags are cleared on every path, thrown or not.
+        timeStopVictim = Nothing
+        timeStopHasForcedMovementState = False
+
+        Game.TimeScale = 1
+        resetPlayerState()
+        stopTimeStop()
+
+    End Sub
+
+    Private Sub startTimeStop(ByVal p As Ped)
+
+        ' No time stop starts while a grabbed ped exists, and only one victim is held at a time.
+        If THelper.Exists(tgtPed) Then Exit Sub
+
+        If Not THelper.Exists(timeStopVictim) AndAlso p.IsAlive AndAlso getIsPedTransitionable(p) Then
+            timeStopVictim = p
+            timeStopHasForcedMovementState = False
+            timeStopHasDrainedHealth = False
+            timeStopVictimAnimPending = True
+
+            Game.Player.Character.Task.ClearAllImmediately()
+            Game.Player.Character.Heading = THelper.directionToHeading(Vector3.Normalize(timeStopVictim.Position - Game.Player.Character.Position))
+
+            ' A heading difference under 90 degrees means the victim faces roughly away from the
+            ' player, so he is taken from behind.
+            If Math.Abs(THelper.headingDiff(timeStopVictim.Heading, Game.Player.Character.Heading)) < 90 Then
+                timeStopAnim = "victim_knife_rear_takedown"
+            Else
+                timeStopAnim = "victim_knife_front_takedown"
+            End If
+
+            ' Learning mode is switched off before the takedown, and before a throw.
+            If isLearningCombat1 Then toggleLearningCombat()
+
+            THelper.play3DSound(soundDir & "charge_3.wav",
+                                GameplayCamera.Position,
+                                False, True, 1, 25, 10000, 100)
+
+            enableFreemode(True)
+        End If
+
+    End Sub
+
+    Private Sub displayTimeStop()
+
+        Try
+
+            Dim _pos = tgtOrb.Position
+            Dim distToCam As Double = _pos.DistanceTo(GameplayCamera.Position)
+            ' The scale grows 0.025 per unit of camera distance, clamped to 0.1 to 1, e.g. 20
+            ' units gives 0.5 and 40 or more gives 1.
+            Dim zoomScale As Double = Math.Max(0.1, Math.Min(1, distToCam * 0.025))
+            Dim zoomScaleVec As Vector3 = New Vector3(1, 1, 1) * zoomScale
+            Dim victimVulnSize As Vector3 = tgtOrb.Model.GetDimensions
+            Dim victimVulnPos As Vector3 = tgtOrb.Position
+
+            If tgtOrb.Model.IsPed Then
+                ' For peds the marker is drawn 0.5 above a bone position instead of above the
+                ' model's full height.
+                victimVulnSize.Z = 0.5
+                victimVulnPos =
+                    Native.Function.Call(Of Vector3)(CType(1711508347870014286UL, Hash),
+                                                     tgtOrb, 31086, 0, 0, 0)
+            End If
+
+            World.DrawMarker(MarkerType.UpsideDownCone,
+                             victimVulnPos + Vector3.WorldUp * victimVulnSize.Z,
+                             THelper.RotationToDirection(GameplayCamera.Rotation),
+                             Vector3.Zero,
+                             zoomScaleVec * 1,
+                             Color.FromArgb(150, 200, 0, 0))
+
+        Catch ex As Exception
+
+        End Try
+
+    End Sub
+
+    Private Function getIsTimeStopWantedButNotCharged() As Boolean
+        ' True when any other power is busy, which blocks a new throw.
+        Return isTimeStopActive OrElse isTransitioning OrElse timeStopHasForcedMovementState OrElse isLightningCharging OrElse Not getIsGrabPedNotOngoingOrActive()
+    End Function
+
+    Private Shared Function getIsGrabPedNotOngoingOrActive() As Boolean
+        Return transActive Is Nothing AndAlso meleeAttack Is Nothing
+    End Function
+
+    Private Function getLightningGrabSpeed() As Double
+        ' A grab speed of 2 doubles the flight timers, e.g. 1000 ms to 2000 ms and 150 ms to 300
+        ' ms.
+        Return If(playerTransIsApprochingGoal, 2, 1)
+    End Function
+
+    Private Sub throwLightningObject()
+
+        If getIsTimeStopWantedButNotCharged() Then
+            Exit Sub
+        End If
+
+        If THelper.Exists(timeStopProp) Then
+
+            Try
+                ' The prop is moved far below the world before it is released, so it does not
+                ' linger where it was.
+                timeStopProp.Position = (Vector3.WorldDown * 100).Around(100)
+                timeStopProp.MarkAsNoLongerNeeded()
+            Catch ex As Exception
+            End Try
+
+            timeStopProp = Nothing
+
+        End If
+
+        If isLearningCombat1 Then toggleLearningCombat()
+        timeStopProp = World.CreateProp(tgtLightningModelName, THelper.getCreationPos(15, 15), False, False)
+        Script.Wait(10)
+        timeStopHasSpawned = False
+
+        If THelper.Exists(timeStopProp) Then
+            timeStopProp.IsVisible = False
+            THelper.attachEntToEnt(timeStopProp, Game.Player.Character, 0, Game.Player.Character.GetBoneIndex(57005),
+                                   Vector3.Zero, New Vector3(0, 0, 0), False, False, False, False, True)
+            THelper.ptfx_stop(timeStopParticle1)
+            THelper.ptfx_stop(timeStopParticle2)
+            THelper.ptfx_stop(timeStopParticle3)
+            ' -1 marks that no effect is running; the trail effects start once, when they are
+            ' found at -1.
+            timeStopParticle1 = -1
+            timeStopParticle2 = -1
+            timeStopParticle3 = -1
+            lightningHasHit = False
+            isRestrictedThrowInteraction = False
+            timeStopThrowSpeed = 100
+            timeStopOrbs.Clear()
+            ' The aim defaults to the camera and is replaced by the direction to tgtOrb when one
+            ' exists. It is re-aimed every tick and at release, so it follows a moving target.
+            timeStopKnifeStartPos = GameplayCamera.Direction
+
+            'head to the enemy tgt
+            If THelper.Exists(tgtOrb) Then
+                timeStopKnifeStartPos = Vector3.Normalize(tgtOrb.Position - timeStopProp.Position)
+            End If
+
+            'reset throw
+            THelper.anim_stopPedAnim(animDictCombat1.dict, "throw_m_fb_stand", 2)
+            timeStopHasSpawned = True
+            Game.Player.Character.Task.ClearAllImmediately()
+            ' The player faces 10 degrees off the throw direction.
+            Game.Player.Character.Heading = THelper.directionToHeading(timeStopKnifeStartPos) - 10
+            timeStopEnts.Clear()
+            timeStopStartTime = Now
+            THelper.play3DSound(soundDir & "charge_2.wav",
+                                GameplayCamera.Position,
+                                False, True, 1, 25, 10000, 100)
+
+            'start
+            isLightningCharging = True
+            timeStopChargeTime = Now
+        Else
+            THelper.logMsg("Error creating lightning object ;(", True, True, True)
+        End If
+
+    End Sub
+
+    ''' <summary>
+    ''' Called only while timeStopProp exists; there is no guard here.
+    ''' </summary>
+    Private Sub releaseLightningObject()
+
+        THelper.ptfx_stop(timeStopParticle1)
+        THelper.ptfx_stop(timeStopParticle2)
+        THelper.ptfx_stop(timeStopParticle3)
+
+        timeStopProp.Position = (Vector3.WorldDown * 100).Around(100)
+        timeStopProp.MarkAsNoLongerNeeded()
+        timeStopProp = Nothing
+
+        Game.TimeScale = 1
+        resetPlayerState()
+        stopTimeStop()
+
+        isLightningCharging = False
+        THelper.anim_stopPedAnim(animDictCombat1.dict, "throw_m_fb_stand", 2)
+
+    End Sub
+
+    ''' <summary>
+    ''' Runs the orb from charge through wind-up and flight to impact.
+    ''' </summary>
+    Private Sub handleLightningThrow()
+
+        If isLightningCharging AndAlso THelper.Exists(timeStopProp) Then
+
+            'release on death or timeout
+            If Game.Player.Character.IsRagdoll OrElse Game.Player.Character.IsDead OrElse Now.Subtract(timeStopChargeTime).TotalMilliseconds > 3000 Then
+                releaseLightningObject()
+                Exit Sub
+            End If
+
+            If lightningHasHit Then
+
+                handleLightningHit()
+                Exit Sub
+
+            End If
+
+            playerCanExitLightning()
+            setSpeedMode(TSpeedMode.none)
+
+            Dim timeStopPropPos As Vector3 = timeStopProp.Position
+            Dim distToCam As Double = timeStopPropPos.DistanceTo(GameplayCamera.Position)
+            Dim thrown = timeStopProp.IsAttached()
+
+            If THelper.Exists(tgtOrb) Then
+                timeStopKnifeStartPos = Vector3.Normalize(tgtOrb.Position - timeStopProp.Position)
+            End If
+
+            ' This flag is set at release and means the orb is in flight.
+            If isRestrictedThrowInteraction Then
+
+                ' The short capsule ahead of the orb ignores the orb itself; hits on the player
+                ' are filtered out below.
+                Dim timeStopRayObj = World.RaycastCapsule(timeStopProp.Position + (timeStopKnifeStartPos * 0.2), timeStopProp.Position + (timeStopKnifeStartPos * 0.3), 0.1,
+                                                          IntersectOptions.Everything,
+                                                          timeStopProp)
+
+                ' Any of four things ends the flight: the capsule hits something other than the
+                ' player, the orb is over 150 units from the camera, the flight passes 1000 ms
+                ' times the grab speed, or after 150 ms times the grab speed the orb moves slower
+                ' than half the current throw speed. After ten ticks that speed is 150, so below
+                ' 75 counts as stopped.
+                If (timeStopRayObj.DitHitAnything AndAlso
+                        (Not timeStopRayObj.DitHitEntity OrElse
+                         timeStopRayObj.HitEntity.Handle <> Game.Player.Character.Handle)) _
+                    OrElse distToCam > 150 _
+                    OrElse Now.Subtract(timeStopStartTime).TotalMilliseconds > 1000 * getLightningGrabSpeed() _
+                    OrElse (timeStopProp.Velocity.Length() < timeStopThrowSpeed * 0.5 AndAlso
+                            Now.Subtract(timeStopStartTime).TotalMilliseconds > 150 * getLightningGrabSpeed()) Then
+
+                    lightningObjectImpact()
+                    Exit Sub
+                End If
+
+                'throw it!
+                Native.Function.Call(CType(1028689870813569457UL, Hash), timeStopProp, timeStopThrowSpeed)
+                ' Besides a 0.02 spread on the aim, the vertical part gets between -1.5 and 1.5
+                ' units/s of jitter.
+                timeStopProp.Velocity = timeStopKnifeStartPos.Around(0.02) * timeStopThrowSpeed + (Vector3.WorldUp * ((0.5 - rnd.NextDouble) * 3))
+                timeStopProp.Rotation = THelper.directionToRotation(timeStopKnifeStartPos, 0)
+                timeStopProp.IsVisible = False
+                ' The speed starts at 100 and grows by 5 every tick of flight.
+                timeStopThrowSpeed += 5
+
+                playerLightningCanCancelGrab()
+
+                'hide knife after thrown
+                If THelper.anim_getAnimTime(animDictCombat1.dict, "throw_m_fb_stand") > 0.2135 Then
+                    THelper.anim_stopPedAnim(animDictCombat1.dict, "throw_m_fb_stand", 2)
+                End If
+
+                Exit Sub
+            End If
+
+            Game.Player.Character.Heading = THelper.directionToHeading(timeStopKnifeStartPos) - 10
+            ' The wind-up runs at 0.55 time scale; every exit path restores it to 1.
+            Game.TimeScale = 0.55
+
+            If timeStopParticle1 = -1 Then
+
+                timeStopParticle1 = THelper.ptfx_startOnEntity(timeStopProp, "scr_tennis_ball_trail", "scr_minigametennis",
+                                                               New Vector3(0, 0, 0), New Vector3(0, 0, 0), 1.5)
+                timeStopParticle2 = THelper.ptfx_startOnEntity(timeStopProp, "scr_tennis_ball_trail", "scr_minigametennis",
+                                                               New Vector3(0, 0, 0), New Vector3(0, 0, 0), 0.7)
+                timeStopParticle3 = THelper.ptfx_startOnEntity(timeStopProp, "scr_sparking_generator", "scr_reconstructionaccident",
+                                                               Nothing, Nothing, 2)
+            End If
+
+            ' Color channels of 0 to 255 become 0 to 1; VB's / divides as Double, so 128 gives
+            ' about 0.5.
+            THelper.ptfx_setColor(timeStopParticle1, lightningColorR / 255, lightningColorG / 255, lightningColorB / 255)
+            THelper.ptfx_setColor(timeStopParticle2, 1, 1, 1)
+
+            If Not THelper.anim_isPlayingPedAnim(animDictCombat1.dict, "throw_m_fb_stand", 1) Then
+
+                If THelper.timeSinceLastAnimPlay() > 100 Then
+                    THelper.anim_playPedAnim(animDictCombat1.dict, "throw_m_fb_stand",
+                                             10, THelper.animFlags.normal, False)
+                End If
+
+            Else
+
+                'anim event
+                Dim animEventAnimTime As Double = THelper.anim_getAnimTime(animDictCombat1.dict, "throw_m_fb_stand")
+                ' Within 0.01 of 0.0739 the throw plays at 0.1 to hold the wind-up pose;
+                ' everywhere else it runs at 2.5.
+                If Math.Abs(animEventAnimTime - 0.0739) < 0.01 Then
+                    THelper.anim_setAnimSpeed(animDictCombat1.dict, "throw_m_fb_stand", 0.1)
+                Else
+                    THelper.anim_setAnimSpeed(animDictCombat1.dict, "throw_m_fb_stand", 2.5)
+                End If
+                ' The throw never plays its frames before 0.068.
+                If animEventAnimTime < 0.068 Then THelper.anim_setAnimTime(animDictCombat1.dict, "throw_m_fb_stand", 0.068)
+
+                ' Past 0.1585 the orb is released: detached, re-aimed, flight flag set and start
+                ' time reset, so the flight timers count from release and not from spawn.
+                If animEventAnimTime > 0.1585 Then
+
+                    timeStopProp.Detach()
+
+                    If THelper.Exists(tgtOrb) Then
+                        timeStopKnifeStartPos = Vector3.Normalize(tgtOrb.Position - timeStopProp.Position)
+                    End If
+
+                    Game.Player.Character.Velocity = Vector3.Zero
+
+                    ' rnd.Next(1, 5) picks thunder_1 to thunder_4.
+                    THelper.play3DSound(soundDir & "thunder_" & rnd.Next(1, 5) & ".wav",
+                                        GameplayCamera.Position,
+                                        False, True, 1, 25, 10000, 100)
+
+                    GameplayCamera.Shake(CameraShake.LargeExplosion, 0.05)
+
+                    isRestrictedThrowInteraction = True
+                    timeStopStartTime = Now
+                Else
+                    ' Before release the player is driven along the flat aim at 25 units/s; Z is
+                    ' zeroed so he is not lifted.
+                    Dim dir As Vector3 = timeStopKnifeStartPos
+                    dir.Z = 0
+                    Game.Player.Character.Velocity = dir * 25
+                End If
+            End If
+        Else
+            ' If the prop is gone, charging ends.
+            isLightningCharging = False
+        End If
+
+    End Sub
+
+End Class

@@ -1,0 +1,296 @@
+Imports System.Drawing
+Imports System.Windows.Forms
+Imports GTA
+Imports THelper
+Imports GTA.Math
+Imports GTA.Native
+Imports System
+Imports System.IO.Directory
+Imports NAudio.Codecs
+Imports NAudio.Wave
+
+Partial Public Class TFlash
+    Inherits Script
+
+    Dim dd As THelper.TAnimDict
+
+    Private B00AA As Prop
+    Private hj As Vector3
+    Private hn As Date
+    Private ho As Boolean
+    Private hs As Boolean
+    Private hr As List(Of Vector3), B10AA As List(Of Entity)
+    Private Shared hz As Date
+    Private Shared ic As Date
+    Private Shared BGAAA As Boolean
+    Private Shared gn As Boolean
+    Private Shared ia As Double
+
+    Private Sub lo()
+        Dim frontHitPos As Vector3
+        B00AA.Velocity = Vector3.Zero
+        B00AA.Rotation = directionToRotation(hj, 0)
+        ptfx_triggerOnEntity(B00AA, "scr_fbi3_elec_sparks", "scr_fbi3", frontHitPos, frontHitPos, 5)
+        ptfx_triggerOnEntity(B00AA, "bul_carmetal", "scr_fbi5a", frontHitPos, New Vector3(90, 0, 0), 5)
+        World.DrawLightWithRange(B00AA.Position, Color.FromArgb(50, io, ip, B30AA), 5, 1)
+        ho = True
+        ' This starts the impact timer that lp measures.
+        hn = Now()
+        kr()
+        B0AAA()
+        Game.TimeScale = 1
+        hs = False
+        Dim vics As New List(Of Entity)
+        For Each Ped As Ped In World.GetNearbyPeds(B00AA.Position, 7)
+            vics.Add(Ped)
+        Next
+        For Each Veh As Vehicle In World.GetNearbyVehicles(B00AA.Position, 7)
+            vics.Add(Veh)
+        Next
+        For Each Prop As Prop In World.GetNearbyProps(B00AA.Position, 7)
+            vics.Add(Prop)
+        Next
+        For Each v As Entity In vics
+            ' A failure on one entity is swallowed, so the remaining victims are still processed.
+            Try
+                If Exists(v) AndAlso v.Handle <> Game.Player.Character.Handle AndAlso v.Handle <> B00AA.Handle Then
+                    ' Each victim is pushed directly away from the impact point.
+                    Dim victimsFound As New TVictim(v) With {.flightDir = Vector3.Normalize(v.Position - B00AA.Position), .desiredSpeed = 5, .timeKeepForce = 50, .bSpawnBlood = False, .bPlayPedMeshSound = False}
+                    meleeAttacksVictims.Add(victimsFound)
+                    ' Only the first entity found becomes an arc target whatever its type. After
+                    ' that only vehicles and peds qualify, and the list is capped at ten below.
+                    Dim bSuccess As Boolean = B10AA.Count = 0
+                    If isVehicle(v) Then
+                        bSuccess = True
+                        Native.Function.Call(CType(&HF19D095E42D430CCUL, Hash), v, 0, 0)
+                        For i As Short = 0 To 3
+                            ' Each of windows 0 to 3 breaks with a 35% chance, and each of doors 0
+                            ' to 7 with a 25% chance.
+                            If ec.NextDouble() < 0.35 Then CType(v, Vehicle).SmashWindow(i)
+                        Next
+                        For i As Short = 0 To 7
+                            If ec.NextDouble() < 0.25 Then CType(v, Vehicle).BreakDoor(i)
+                        Next
+                        If CType(v, Vehicle).PetrolTankHealth < 0 Then Native.Function.Call(CType(&HF6A9D9708F6F23DFUL, Hash), v)
+                        ' The engine check reads health before the next line sets it to -100. So
+                        ' the tank is set to -100 only when the engine was already below zero, as
+                        ' on a second strike.
+                        If CType(v, Vehicle).EngineHealth < 0 Then Native.Function.Call(Hash.SET_VEHICLE_PETROL_TANK_HEALTH, v, -100.0)
+                        Native.Function.Call(Hash.SET_VEHICLE_ENGINE_HEALTH, v, -100.0)
+                    ElseIf isPed(v) Then
+                        bSuccess = True
+                        If v.Health < 10 Then Native.Function.Call(CType(&HF6A9D9708F6F23DFUL, Hash), v)
+                        damagePed(v, 150, 1)
+                        setPedToRagdoll(v, 1000, 1000, 0, True, True, False)
+                        playPainSound(v, TPainType.pain_force)
+                    End If
+                    If bSuccess AndAlso B10AA.Count < 10 Then B10AA.Add(v)
+                End If
+            Catch
+            End Try
+        Next
+    End Sub
+
+    Private Sub lp()
+        Dim timeElapsed As Date = Now()
+        Dim timeOut As TimeSpan = timeElapsed.Subtract(hn)
+        ' The impact effect ends once 500 × lm() ms have passed since lo set hn.
+        If timeOut.TotalMilliseconds > 500 * lm() Then
+            B2AAA()
+        Else
+            ' Cuts the throw animation short once its phase passes 0.2135.
+            If anim_isPlayingPedAnim(dd.dict, "throw_m_fb_stand", 1) Then If anim_getAnimTime(dd.dict, "throw_m_fb_stand") > 0.2135 Then anim_stopPedAnim(dd.dict, "throw_m_fb_stand", 2)
+            lq()
+            If Not BGAAA Then
+                For Each vic As Entity In B10AA
+                    ' Each arc step covers a tenth of the victim distance and eleven steps are
+                    ' drawn. A victim 5 m away gets 0.5 m steps and an arc about 5.5 m long,
+                    ' before jitter.
+                    Dim Distance As Double = vic.Position.DistanceTo(B00AA.Position) / 10, l1 As New Vector3, forceDir As Vector3 = Vector3.Normalize(vic.Position - B00AA.Position), l2 As New Vector3
+                    Dim initLines As Integer = 10
+                    l1 = B00AA.Position
+                    l2 = l1 + ((forceDir * Distance).Around(0.1) + Vector3.WorldUp * (0.5 - ec.NextDouble) * 0.3)
+                    For s1 As Short = 0 To 10
+                        For i As Short = 1 To initLines
+                            ' Strands are stacked 2 mm apart, and only those near the middle of
+                            ' the stack are white, giving a white core inside the coloured glow.
+                            ' With ten strands only the fifth is white.
+                            If Math.Abs(i / initLines - 0.5) < 0.1 Then draw3dLine(l1 + Vector3.WorldUp * 0.002 * i, l2 + Vector3.WorldUp * 0.002 * i, 255, 255, 255, 200) Else draw3dLine(l1 + Vector3.WorldUp * 0.002 * i, l2 + Vector3.WorldUp * 0.002 * i, io, ip, B30AA, 200)
+                        Next
+                        World.DrawLightWithRange(l1, Color.FromArgb(50, io, ip, B30AA), 1, 50)
+                        l1 = l2
+                        l2 = l2 + ((forceDir * Distance).Around(0.1) + Vector3.WorldUp * (0.5 - ec.NextDouble) * 0.3)
+                        ' The strand count runs 10, 9 … 1 and then holds at 2, so the arc thins
+                        ' toward the victim.
+                        initLines -= 1
+                        If initLines < 1 Then initLines = 2
+                    Next
+                Next
+            End If
+        End If
+    End Sub
+
+    Private Sub lq()
+        ' Line and light alpha fall off linearly with camera distance. At 75 m the white core
+        ' drops from 100 to 50.
+        Dim dist As Double = (B00AA.Position.DistanceTo(GameplayCamera.Position)), l1 As New Vector3, l2 As Vector3, initLines As Integer = 10
+        If Not BGAAA Then
+            ' Next(5, 11) returns 5 to 10, so each frame draws 6 to 11 streaks trailing back from
+            ' B00AA against hj.
+            For x As Integer = 0 To ec.Next(5, 11)
+                l2 = B00AA.Position.Around(0.1)
+                l1 = B00AA.Position
+                initLines = 10
+                For s1 As Short = 0 To 10
+                    l2 = l1
+                    l1 -= (hj * 0.5).Around(0.035) + Vector3.WorldUp * (0.5 - ec.NextDouble) * 0.1
+                    For i As Short = 1 To initLines
+                        If Math.Abs(i / initLines - 0.5) < 0.1 Then
+                            draw3dLine(l2 + Vector3.WorldUp * 0.002 * i, l1 + Vector3.WorldUp * 0.002 * i, 255, 255, 255, (100 * (1 - (dist / 150))))
+                        Else
+                            draw3dLine(l2 + Vector3.WorldUp * 0.002 * i, l1 + Vector3.WorldUp * 0.002 * i, io, ip, B30AA, (50 * (1 - (dist / 150))))
+                        End If
+                    Next
+                    World.DrawLightWithRange(l2, Color.FromArgb(50, io, ip, B30AA), 1, 50 * (1 - (dist / 150)))
+                    initLines -= 1
+                    If initLines < 1 Then initLines = 2
+                Next
+            Next
+        End If
+
+        ' Trail points are recorded only while B00AA is not attached. At most 20 are kept, each
+        ' more than 1 m from the previous one.
+        If Not B00AA.IsAttached AndAlso hr.Count < 20 AndAlso
+            If(hr.Count = 0, True, B00AA.Position.DistanceTo(hr(hr.Count - 1)) > 1) Then hr.Add(B00AA.Position.Around(0.015) + Vector3.WorldUp * (0.5 - ec.NextDouble) * 0.05)
+
+        ' This is a 5 cm sideways offset, perpendicular to the heading of hj. It makes the trail
+        ' draw as three parallel strands for d = -1, 0 and 1.
+        Dim plasma As Vector3 = (HeadingToDirection(directionToHeading(hj) + 90) + Vector3.WorldUp * (0.5 - ec.NextDouble) * 0.01) * 0.05, d1, d2 As Vector3
+        If Not BGAAA Then
+            For d As Integer = -1 To 1
+                ' With fewer than two trail points this range is empty, which keeps hr(f1 + 1)
+                ' inside the list.
+                Dim fDist As Double = hr.Count - 2
+                For f1 As Short = 0 To fDist
+                    d1 = hr(f1) + plasma * d
+                    d2 = hr(f1 + 1) + plasma * d
+                    initLines = 10
+                    For i As Short = 1 To initLines
+                        If Math.Abs(i / initLines - 0.5) < 0.1 Then
+                            draw3dLine(d1 + Vector3.WorldUp * 0.002 * i, d2 + Vector3.WorldUp * 0.002 * i, 255, 255, 255, (100 * (1 - (dist / 150))))
+                        Else
+                            draw3dLine(d1 + Vector3.WorldUp * 0.002 * i, d2 + Vector3.WorldUp * 0.002 * i, io, ip, B30AA, (50 * (1 - (dist / 150))))
+                        End If
+                    Next
+                    initLines -= 1
+                    If initLines < 1 Then initLines = 2
+                    ' Only the centre strand sprouts the 4 to 6 short forks, bent along hj.
+                    If d = 0 Then
+                        Dim heh As Vector3 = hj.Around(0.1)
+                        For i2 As Integer = 0 To ec.Next(3, 6)
+                            d2 += heh.Around(0.2) * 0.1
+                            initLines = 5
+                            For s As Short = 1 To initLines
+                                If Math.Abs(s / initLines - 0.5) < 0.1 Then
+                                    draw3dLine(d1 + Vector3.WorldUp * 0.002 * s, d2 + Vector3.WorldUp * 0.002 * s, 255, 255, 255, (100 * (1 - (dist / 150))))
+                                Else
+                                    draw3dLine(d1 + Vector3.WorldUp * 0.002 * s, d2 + Vector3.WorldUp * 0.002 * s, io, ip, B30AA, (50 * (1 - (dist / 150))))
+                                End If
+                            Next
+                            d1 = d2
+                            initLines -= 1
+                            If initLines < 1 Then initLines = 2
+                        Next
+                    End If
+                Next
+            Next
+        End If
+    End Sub
+
+    Private Sub lr()
+        If iu Then
+            toggleControl(controls.INPUT_COVER, False)
+            toggleControl(controls.INPUT_SELECT_WEAPON, False)
+            If Native.Function.Call(Of Boolean)(CType(&H9F65DBC537E59AD5UL, Hash), Game.Player.Character) OrElse Native.Function.Call(Of Boolean)(CType(&H60DFD0691A170B88UL, Hash), Game.Player.Character, 0) Then Game.Player.Character.Task.ClearAllImmediately()
+            If isButtonJustPressed(controls.INPUT_DIVE) Then kz(0)
+            If isButtonJustPressed(controls.INPUT_PICKUP) Then
+                CGAA1 += 1
+                ' Wraps back to super_melee after the fourth mode. The player is forced unarmed on
+                ' every switch.
+                If CGAA1 > 4 Then CGAA1 = [ᙅ].super_melee
+                Game.Player.Character.Weapons.Select(Game.Player.Character.Weapons(WeaponHash.Unarmed))
+                ls()
+            End If
+        End If
+    End Sub
+
+    Private Sub ls()
+        ' Mode values not listed here show no subtitle.
+        If CGAA1 = [ᙅ].super_melee Then
+            GTA.UI.ShowSubtitle("Attack mode: Supersonic Punch")
+        ElseIf CGAA1 = [ᙅ].tornado Then
+            GTA.UI.ShowSubtitle("Attack mode: Tornado")
+        ElseIf CGAA1 = [ᙅ].heart_attack Then
+            GTA.UI.ShowSubtitle("Attack mode: ""Heart attack""")
+        ElseIf CGAA1 = [ᙅ].thrown_light Then
+            GTA.UI.ShowSubtitle("Attack mode: Thrown Lightning")
+        End If
+    End Sub
+
+    Private Sub lt()
+        Dim rayTime As Short = 500
+        If gn Then rayTime = 1500
+        Dim timeElapsed As Date = Now()
+        Dim timeOut As TimeSpan = timeElapsed.Subtract(hz)
+        ' Rays last 500 ms after hz, or 1500 ms when gn is set.
+        If timeOut.TotalMilliseconds < rayTime Then
+            Dim hand As Vector3 = Game.Player.Character.GetBoneCoord(Bone.SKEL_R_Hand), fwd As Vector3 = Game.Player.Character.GetBoneCoord(Bone.RB_R_ForeArmRoll), forceDir As Vector3 = Vector3.Normalize(hand - fwd)
+            For i As Short = 0 To 6
+                ' Seven calls per frame thicken the effect. Rays start 20 cm past the hand and
+                ' reach back along the forearm, further as ia grows.
+                drawRays(hand + (forceDir * 0.2), fwd - (forceDir * 0.5 * ia), 10, 0.04, False, io, ip, B30AA, 200, 0.1)
+            Next
+        End If
+    End Sub
+
+    Private Sub lu()
+        Dim rayTime As Short = 1000
+        If gn Then rayTime = 5000
+        Dim timeElapsed As Date = Now()
+        Dim timeOut As TimeSpan = timeElapsed.Subtract(ic)
+        ' Rays last 1000 ms after ic, or 5000 ms when gn is set.
+        If timeOut.TotalMilliseconds < rayTime Then
+            For Each Ped As Ped In ib
+                ' A ped that fails mid-frame must not stop the rays on the others.
+                Try
+                    If Exists(Ped) Then
+                        Dim rayWidth As Double = 0.01, p1 As Vector3, p2 As Vector3
+                        ' Three passes over nine bone pairs are drawn per ped per frame.
+                        For i As Short = 0 To 2
+                            p1 = Ped.GetBoneCoord(Bone.SKEL_ROOT) : p2 = Ped.GetBoneCoord(Bone.SKEL_Head)
+                            drawRays(p1, p2, 6, 0.03, True, io, ip, B30AA, 200, rayWidth)
+                            p1 = Ped.GetBoneCoord(Bone.SKEL_R_Calf) : p2 = Ped.GetBoneCoord(Bone.SKEL_R_Foot)
+                            drawRays(p1, p2, 6, 0.03, True, io, ip, B30AA, 200, rayWidth)
+                            p1 = Ped.GetBoneCoord(Bone.SKEL_R_Calf) : p2 = Ped.GetBoneCoord(Bone.SKEL_ROOT)
+                            drawRays(p1, p2, 6, 0.03, True, io, ip, B30AA, 200, rayWidth)
+                            p1 = Ped.GetBoneCoord(Bone.SKEL_R_UpperArm) : p2 = Ped.GetBoneCoord(Bone.RB_R_ArmRoll)
+                            drawRays(p1, p2, 6, 0.03, True, io, ip, B30AA, 200, rayWidth)
+                            p1 = Ped.GetBoneCoord(Bone.RB_R_ArmRoll) : p2 = Ped.GetBoneCoord(Bone.SKEL_R_Hand)
+                            drawRays(p1, p2, 6, 0.03, True, io, ip, B30AA, 200, rayWidth)
+                            p1 = Ped.GetBoneCoord(Bone.SKEL_L_Calf) : p2 = Ped.GetBoneCoord(Bone.SKEL_L_Foot)
+                            drawRays(p1, p2, 6, 0.03, True, io, ip, B30AA, 200, rayWidth)
+                            p1 = Ped.GetBoneCoord(Bone.SKEL_L_Calf) : p2 = Ped.GetBoneCoord(Bone.SKEL_ROOT)
+                            drawRays(p1, p2, 6, 0.03, True, io, ip, B30AA, 200, rayWidth)
+                            p1 = Ped.GetBoneCoord(Bone.SKEL_L_UpperArm) : p2 = Ped.GetBoneCoord(Bone.RB_L_ArmRoll)
+                            drawRays(p1, p2, 6, 0.03, True, io, ip, B30AA, 200, rayWidth)
+                            p1 = Ped.GetBoneCoord(Bone.RB_L_ArmRoll) : p2 = Ped.GetBoneCoord(Bone.SKEL_L_Hand)
+                            drawRays(p1, p2, 6, 0.03, True, io, ip, B30AA, 200, rayWidth)
+                        Next
+                    End If
+                Catch
+                End Try
+            Next
+        End If
+    End Sub
+
+End Class

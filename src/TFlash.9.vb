@@ -1,0 +1,559 @@
+Imports GTA
+Imports GTA.Math
+Imports GTA.Native
+Imports System.Windows.Forms
+Imports System.Media
+
+Public Partial Class TFlash
+    Inherits Script
+
+    Private Partial Class ᙃ
+
+        ''' <summary>
+        ''' Runs once per frame. Any exception ends the effect, including the one thrown when the
+        ''' entity no longer exists: finish restores gravity and stops trails, then the instance
+        ''' removes itself from gc.
+        ''' </summary>
+        Public Sub tick()
+            Try
+                If Exists(ent) = True Then
+                    If mv = True Then
+                        Return
+                    End If
+
+                    If isVehicle(ent) Then
+                        Native.Function.Call(Hash.SET_VEHICLE_GRAVITY, ent, False)
+                    ElseIf isPed(ent) Then
+                        Native.Function.Call(Hash.SET_PED_GRAVITY, ent, False)
+                    Else
+                        Native.Function.Call(Hash.SET_ENTITY_HAS_GRAVITY, ent, False)
+                    End If
+
+                    Dim power_coef As Double = 1.0
+                    If C5AA1 = True Then
+                        power_coef = 2.0
+                    End If
+
+                    ' X and Y rotation shrink 5% per tick, so the entity levels out. Yaw grows by
+                    ' mr * power_coef * mu: with mr 10, power_coef 2 and mu 1, that adds 20
+                    ' degrees per tick.
+                    Dim original_rotation = ent.Rotation
+                    original_rotation.Y *= 0.95
+                    original_rotation.X *= 0.95
+                    original_rotation.Z += (mr * power_coef * mu)
+
+
+                    ' mr climbs 0.1 per tick and stops growing once it reaches 30, which takes 300
+                    ' ticks from 0.
+                    If mr < 30.0 Then
+                        mr += 0.1
+                    End If
+
+                    Native.Function.Call(CType(&H295D82A8559F9150UL, Hash), ent, True)
+                    Native.Function.Call(CType(&H0A986918B102B448UL, Hash), ent, True)
+
+                    If C5AA1 = False AndAlso (ent.IsAttached() OrElse ent.Velocity.Length() = 0) Then
+                        If (THelper.isEntAttachedToAnyPed(ent) OrElse THelper.isEntAttachedToAnyVehicle(ent) OrElse THelper.isEntAttachedToAnyObject(ent)) = False Then ent.Detach()
+                    Else
+                        If ent.IsAttached() = False Then ent.Rotation = original_rotation
+                    End If
+
+                    If C5AA1 = False Then
+                        ent.ApplyForceRelative(Vector3.RelativeLeft * 0.1 * mu, Vector3.RelativeBack * -200 * mr * mu)
+                    End If
+
+                    ' The bands on mr * mu are exclusive. Above 20, doors break at random. Only
+                    ' between 10 and 20 does the once-only door opening and trail block run, and
+                    ' above 30 fire starts once. With mu at 1, the product passes 10 after about
+                    ' 100 ticks.
+                    If mr * mu > 20 Then
+                        If B5AAA = True Then
+                            ' At most one door breaks per tick: each index has a 20% chance, and
+                            ' the loop exits at the first break.
+                            For v As Short = 0 To 6
+                                If ec.NextDouble < 0.2 Then
+                                    Native.Function.Call(Hash.SET_VEHICLE_DOOR_BROKEN, ent, v, 0)
+                                    Exit For
+                                End If
+                            Next
+
+                            If ec.NextDouble < 0.2 Then
+                                Native.Function.Call(CType(&H6D645D59FB5F5AD3UL, Hash), ent)
+                                ' ms is cleared here, so passengers are thrown out only once per
+                                ' instance.
+                                If ms = True Then
+                                    ms = False
+                                    THelper.evadePassengers(ent, Nothing, WeaponHash.Unarmed)
+                                End If
+                            End If
+                        End If
+                    ElseIf mr * mu > 10 Then
+                        If mq = 0 Then
+                            mq = 1
+                            If B5AAA = True Then
+                                For v As Short = 0 To 6
+                                    Native.Function.Call(Hash.SET_VEHICLE_DOOR_OPEN, ent, v, 1, 1)
+                                    Native.Function.Call(CType(&H2FA133A4A9D37ED8UL, Hash), ent, v, True)
+                                Next
+
+                                ' Trails are created only while mt is empty, and their handles
+                                ' stay in mt so finish can stop them. ec.Next(2, 5) never returns
+                                ' 5, so the loop runs 3 to 5 times. Next takes Integers, so the
+                                ' Double bounds are rounded first: dimensions.X of 4.5 gives
+                                ' Next(1, 3), which returns 1 or 2.
+                                If mt.Count = 0 Then
+                                    Dim emitter_model = ent.Model
+                                    Dim dimensions = emitter_model.GetDimensions()
+                                    For i As Integer = 0 To ec.Next(2, 5)
+                                        mt.Add(ptfx_startOnEntity(ent, "proj_grenade_trail", "scr_agencyheistb", New Vector3(ec.Next(dimensions.X * 0.2, dimensions.X * 0.75), ec.Next(dimensions.Y * 0.2, dimensions.Y * 0.75), ec.Next(dimensions.Z * -0.35, dimensions.Z * 0.35)), Vector3.Zero, 3.5))
+                                    Next
+                                End If
+                            End If
+                        End If
+                    End If
+
+                    If C5AA1 = True Then
+                        If CType(ent, Ped).IsRagdoll = True Then setPedToRagdoll(ent, 7000, 7000, 0, True, True, False)
+                        If mr * mu > 10 Then
+                            ' Blood effects and the 50 damage apply only on ticks where B9AAA is a
+                            ' multiple of 200.
+                            If B9AAA Mod 200 = 0 Then
+                                ptfx_triggerOnPedBone(ent, Bone.SKEL_R_Hand, "scr_rotor_blade_blood", "scr_trevor2", Nothing, Nothing, 1)
+                                ptfx_triggerOnPedBone(ent, Bone.SKEL_L_Foot, "scr_rotor_blade_blood", "scr_trevor2", Nothing, Nothing, 1)
+                                ptfx_triggerOnPedBone(ent, Bone.SKEL_ROOT, "scr_trev4_747_blood_impact", "scr_solomon3", Nothing, Nothing, 1)
+
+                                applyPedBloogDamage(ent, "BigRunOverByVehicle")
+                                applyPedBloogDamage(ent, "Car_Crash_Heavy")
+                                damagePed(ent, 50, 1)
+                            End If
+                        End If
+                    End If
+
+                    If mr * mu > 30 Then
+                        ' Setting mq to 3 makes the fire and vehicle wrecking run only once.
+                        If mq <> 3 Then
+                            mq = 3
+                            Native.Function.Call(Hash.START_ENTITY_FIRE, ent)
+
+                            If B5AAA = True Then
+                                CType(ent, Vehicle).EngineCanDegrade = True
+                                CType(ent, Vehicle).EngineHealth = -1
+                                CType(ent, Vehicle).PetrolTankHealth = -1
+                            End If
+                        End If
+                    End If
+
+                    Dim dist_coef As Double = 2.5
+                    If C5AA1 = True Then dist_coef = 1
+
+                    ' The target height is fr.Z plus dist_coef * gb. Below it the entity is pushed
+                    ' up. Above it, velocity is replaced with a slow drift down, so the entity
+                    ' hovers around that height.
+                    If ent.Position.Z < (fr + Vector3.WorldUp * dist_coef * gb).Z Then
+                        ent.ApplyForce(Vector3.WorldUp * 0.3 * mu)
+                    Else
+                        ent.Velocity = Vector3.WorldDown * 0.1 * mu
+                    End If
+
+                    ' The pull toward fr grows with horizontal distance. Z is zeroed so this force
+                    ' does not fight the height control above. Example: 8 units away with mu 0.5
+                    ' gives a force of 4.
+                    Dim direction_change = fr - ent.Position
+                    direction_change.Z = 0
+                    ent.ApplyForce(direction_change * mu)
+
+                    ' mu scales every force, so the effect fades in. Rising 0.015 per tick, it
+                    ' goes from 0 to the cap of 1 in about 67 ticks.
+                    If mu < 1 Then
+                        mu += 0.015
+                        If mu > 1 Then mu = 1
+                    End If
+                Else
+                    Throw New Exception("gone")
+                End If
+            Catch ex As Exception
+                finish()
+                gc.Remove(Me)
+            End Try
+        End Sub
+
+        ''' <summary>
+        ''' Gravity is restored for the kind of entity that was flagged. The entity is then pushed
+        ''' away from fr with force 60, keeping 20% of the vertical part. Errors are swallowed
+        ''' because the entity may already be gone.
+        ''' </summary>
+        Public Sub finish()
+            Try
+                If B5AAA = True Then
+                    Native.Function.Call(Hash.SET_VEHICLE_GRAVITY, ent, True)
+                ElseIf C5AA1 = True Then
+                    Native.Function.Call(Hash.SET_PED_GRAVITY, ent, True)
+                Else
+                    Native.Function.Call(Hash.SET_ENTITY_HAS_GRAVITY, ent, True)
+                End If
+
+                For Each ptfx In mt
+                    THelper.ptfx_stop(ptfx)
+                Next
+
+                Dim rv = Vector3.Normalize(ent.Position - fr)
+                rv.Z *= 0.2
+                ent.ApplyForce(rv * 60)
+            Catch ex As Exception
+
+            End Try
+        End Sub
+    End Class
+
+    Private Class a
+        Public startTime As Double = 0.0
+        Public chargeTime As Double = 0.0
+        Public hitTime As Double = 0.0
+        Public endTime As Double = 0.0
+        Public animDict As String = ""
+        Public anim As String = ""
+        Public boneId As Bone = Bone.SKEL_R_Hand
+        Public target As Entity = Nothing
+        Public bAttacking As Boolean = False
+        Private attackDir As Vector3
+        Private bDashing As Boolean = True
+        Private bWaitingForAnim As Boolean = True
+        Private bPlayEffects As Boolean = True
+        Public attackSpeed As Double = 200
+        Private slowMoStart As DateTime
+        Private bSlowMo As Boolean = False
+        Private noTargetTime As DateTime
+        Private startPos As Vector3
+        Public forceCoef As Double = 0.1
+        Private attackStartTime As DateTime
+        Public animSpeedForHit As Double = 0.1
+        Public animTimeAmountForHit As Double = 0.03
+
+        Public Function attack(ent As Entity) As Boolean
+            ' Returns False without changes if an attack is already running.
+            If bAttacking = True Then Return False
+
+            target = ent
+
+            ' When im is above 1, no target is kept, and the dash follows the camera direction.
+            If im > 1 Then target = Nothing
+
+            bAttacking = True
+            If Exists(target) = True Then
+                attackDir = Vector3.Normalize(target.Position - Game.Player.Character.Position)
+            Else
+                Game.Player.Character.Heading = directionToHeading(GameplayCamera.Direction)
+                attackDir = THelper.RotationToDirection(Game.Player.Character.Rotation)
+                noTargetTime = Now
+            End If
+            Game.Player.Character.Task.ClearAllImmediately()
+            attackDir.Z = -0.1
+
+            Game.Player.Character.Rotation = THelper.directionToRotation(attackDir, 0)
+            startPos = Game.Player.Character.Position
+
+            If im > 1 Then
+                attackSpeed *= 1.15
+                Game.Player.Character.Velocity += Vector3.WorldDown * 5
+            Else
+                Game.Player.Character.Velocity = Vector3.Zero
+            End If
+            Game.TimeScale = 1.0
+            bDashing = True
+            bWaitingForAnim = True
+            bPlayEffects = True
+            attackStartTime = Now
+
+            Return True
+        End Function
+
+        Private Sub stopAttack()
+            Native.Function.Call(Hash._STOP_SCREEN_EFFECT, "RaceTurbo")
+            Game.Player.Character.Velocity = Vector3.Zero
+            THelper.anim_stopPedAnim(animDict, anim, 2)
+            target = Nothing
+            ek = True
+            el = Now
+            B0AAA()
+            If gn = False Then
+                Game.TimeScale = 1.0
+            End If
+            bAttacking = False
+        End Sub
+
+        Public Sub tick()
+            If bSlowMo = True Then
+                bSlowMo = Now.Subtract(slowMoStart).TotalMilliseconds < 200
+                If bSlowMo = False Then
+                    If gn = False Then
+                        Game.TimeScale = 1.0
+                    End If
+                Else
+                    Game.TimeScale = 0.2
+                End If
+            End If
+
+            If bAttacking = False Then Return
+
+            ' The attack is aborted after 2000 ms, or 4000 when gn is True, or as soon as the
+            ' player ragdolls or dies.
+            Dim time_for_attack_miss As Short = 2000
+            If gn = True Then time_for_attack_miss = 4000
+
+            Dim bTimeLimit As Boolean = False
+            If Game.Player.Character.IsRagdoll = False AndAlso Game.Player.Character.IsDead = False AndAlso Now.Subtract(attackStartTime).TotalMilliseconds <= time_for_attack_miss = True Then
+            Else
+                bTimeLimit = True
+            End If
+
+            If bTimeLimit = True Then
+                stopAttack()
+                Return
+            End If
+
+            ' Until the animation has been seen playing, it is restarted whenever more than 100 ms
+            ' have passed. Once it has played, its end finishes the attack.
+            If anim_isPlayingPedAnim(animDict, anim, 1) = False Then
+                If bWaitingForAnim = False Then
+                    stopAttack()
+                    Return
+                End If
+
+                If THelper.timeSinceLastAnimPlay() > 100 Then          'restart animation if anim was interrupted by player
+                    THelper.anim_playPedAnim(animDict, anim, 100, THelper.animFlags.unk2_air, False)
+                End If
+                Return
+            End If
+            bWaitingForAnim = False
+
+            If gn = True Then
+                Game.TimeScale = 0.1
+            End If
+
+            Dim anim_time = THelper.anim_getAnimTime(animDict, anim)
+
+            ' The animation is skipped ahead to startTime if it starts earlier.
+            If anim_time < startTime Then
+                THelper.anim_setAnimTime(animDict, anim, startTime)
+            End If
+
+            ' The phase is picked by anim_time. Within 0.01 of chargeTime the player aims. Within
+            ' animTimeAmountForHit of hitTime the hit happens: with hitTime 0.5 and the default
+            ' 0.03, that window is 0.47 to 0.53. At any other time the animation is sped through.
+            If Math.Abs(anim_time - chargeTime) < 0.01 Then
+                Game.TimeScale = 0.1
+
+                If im > 1 Then
+                    THelper.anim_setAnimSpeed(animDict, anim, 15)
+                Else
+                    THelper.anim_setAnimSpeed(animDict, anim, 15)
+                End If
+
+                If THelper.Exists(target) Then
+                    attackDir = Vector3.Normalize(target.Position - Game.Player.Character.Position)
+                    attackDir.Z = -0.1
+                End If
+
+                Game.Player.Character.Rotation = THelper.directionToRotation(attackDir, 0)
+            ElseIf Math.Abs(anim_time - hitTime) < animTimeAmountForHit Then
+                If gn = False Then restoreTimeScale()
+
+                ' bPlayEffects lets the sound and screen effect fire only once per attack. The
+                ' effect is stopped before it starts so it replays from the beginning.
+                If bPlayEffects = True Then
+                    bPlayEffects = False
+
+                    THelper.play3DSound(dt & "boom.wav", GameplayCamera.Position, False, True, 2, 25, 10000, 100)
+
+
+                    Native.Function.Call(Hash._STOP_SCREEN_EFFECT, "RaceTurbo")
+                    Native.Function.Call(Hash._START_SCREEN_EFFECT, "RaceTurbo", 0, True)
+                End If
+
+                ' The max speed is raised so the dash velocity set below is not capped.
+                Native.Function.Call(Hash.SET_ENTITY_MAX_SPEED, Game.Player.Character, 1000.0)
+                If im > 1 Then
+                    THelper.anim_setAnimSpeed(animDict, anim, animSpeedForHit)
+                Else
+                    THelper.anim_setAnimSpeed(animDict, anim, animSpeedForHit + 0.15)
+                End If
+
+                Dim hand_pos = Game.Player.Character.GetBoneCoord(boneId)
+
+                If bDashing = True Then
+                    hz = Now
+                    ia = 1.0
+
+                    If Exists(target) Then
+                        Dim curr_pos = Game.Player.Character.Position
+
+                        ' The dash re-aims only while the player is nearer to startPos than the
+                        ' target is, so it never turns back after passing the target.
+                        If curr_pos.DistanceTo(startPos) < target.Position.DistanceTo(startPos) Then
+                            attackDir = Vector3.Normalize(target.Position - Game.Player.Character.Position)
+                            attackDir.Z = -0.1
+                        End If
+                    Else
+                        ' Without a target, the dash lasts at most 1000 ms. In every case it also
+                        ' stops beyond 15 units from startPos, or 35 when im is above 1.
+                        If Now.Subtract(noTargetTime).TotalMilliseconds > 1000 Then
+                            bDashing = False
+                        End If
+                    End If
+
+                    If im > 1 Then
+                        If (Game.Player.Character.Position.DistanceTo(startPos) > 35) Then bDashing = False
+                    Else
+                        If (Game.Player.Character.Position.DistanceTo(startPos) > 15) Then bDashing = False
+                    End If
+
+
+                    kt(TSpeedMode.high)
+                    Game.Player.Character.Rotation = THelper.directionToRotation(attackDir, 0)
+
+                    If (Exists(target) = False OrElse (Game.Player.Character.Position.DistanceTo(target.Position) > 1)) OrElse (Game.Player.Character.Position.DistanceTo(startPos) < 2) Then
+                        ' Each tick, velocity moves halfway toward attackDir * attackSpeed plus a
+                        ' slight downward pull. Starting from rest at speed 200, that is about
+                        ' 100, then 150, then 175.
+                        Game.Player.Character.Velocity += (attackDir * attackSpeed + Vector3.WorldDown * 2 - Game.Player.Character.Velocity) * 0.5
+                    End If
+
+                    If (Exists(target) = True AndAlso (Game.Player.Character.Position.DistanceTo(target.Position) < 1 OrElse Game.Player.Character.IsTouching(target))) OrElse (Exists(target) = True AndAlso target.IsTouching(Game.Player.Character)) Then
+                        bDashing = False
+                        Game.Player.Character.Velocity = Vector3.Zero
+                        hitEntity(target)
+                    End If
+
+                    Game.TimeScale = 0.5
+                Else
+                    Game.Player.Character.Velocity = Vector3.Zero
+                    B0AAA()
+                End If
+
+                Dim dist_coef As Double = 1.0
+                If im > 1 Then dist_coef = 2.0
+
+                ' Peds and vehicles within 1 unit of the hand are gathered into one list, or
+                ' within 2 units when im is above 1. A failure on one entity does not skip the
+                ' rest.
+                Dim peds = New List(Of Entity)
+                For Each p In World.GetNearbyPeds(hand_pos, dist_coef * 1)
+                    peds.Add(p)
+                Next
+                For Each veh In World.GetNearbyVehicles(hand_pos, dist_coef * 1)
+                    peds.Add(veh)
+                Next
+                For Each nearby_ent In peds
+                    Try
+                        If Exists(nearby_ent) AndAlso isPlayer(nearby_ent, False) = False AndAlso (nearby_ent.Position.DistanceTo(hand_pos) < dist_coef * 1 OrElse nearby_ent.IsTouching(Game.Player.Character) OrElse Game.Player.Character.IsTouching(nearby_ent)) AndAlso nearby_ent.IsAttachedTo(Game.Player.Character) = False Then
+                            hitEntity(nearby_ent)
+                        End If
+                    Catch
+                    End Try
+                Next
+
+                ' The capsule cast ignores the player and catches entities ahead that the
+                ' hand-radius search misses.
+                Dim raycast = World.RaycastCapsule(Game.Player.Character.Position, Game.Player.Character.Position + attackDir, 0.5 * dist_coef, IntersectOptions.Everything, Game.Player.Character)
+                If raycast.DitHitEntity AndAlso (raycast.HitEntity.IsAttachedTo(Game.Player.Character) = False) Then hitEntity(raycast.HitEntity)
+            Else
+                ' Outside the charge and hit windows, the animation is sped up at time scale 0.1.
+                ' The exception is when gn is True and the hit has already passed.
+                If (gn = True AndAlso anim_time >= hitTime) = False Then
+                    Game.TimeScale = 0.1
+
+                    If im > 1 Then
+                        THelper.anim_setAnimSpeed(animDict, anim, 20)
+                    Else
+                        THelper.anim_setAnimSpeed(animDict, anim, 15)
+                    End If
+                End If
+
+                If anim_time > hitTime Then
+                    THelper.anim_setAnimSpeed(animDict, anim, 1.0)
+                    restoreTimeScale()
+                End If
+            End If
+
+            lx(True)
+
+            ' The attack ends once the animation passes endTime.
+            If anim_time > endTime Then
+                stopAttack()
+            End If
+        End Sub
+
+        Private Sub restoreTimeScale()
+            If bSlowMo = False Then Game.TimeScale = 1.0
+        End Sub
+
+        Private Sub hitEntity(victim_ent As Entity)
+            ' gh keys by handle, so an entity is hit only once while its handle stays in gh.
+            If gh.Contains(victim_ent.Handle) = False Then
+                gh.Add(victim_ent.Handle)
+                hz = Now
+                ia = 1.0
+
+                If isPed(victim_ent) AndAlso pedListContains(ib, victim_ent.Handle) = False Then
+                    ib.Add(victim_ent)
+                    ic = Now
+                End If
+
+                If isPed(victim_ent) OrElse isVehicle(victim_ent) Then
+                    ' Hitting a ped or vehicle ends the dash unless the player is still within 1
+                    ' unit of startPos.
+                    bDashing = Game.Player.Character.Position.DistanceTo(startPos) < 1
+                End If
+
+                ' speedCoef is 1, 3 or 5. At the default forceCoef of 0.1, the 150 floor always
+                ' wins: with speedCoef 5, 200 * 2.5 * 0.1 = 50. desiredSpeed also stays at its
+                ' floor of 10, since 10 * 5 * 0.1 = 5.
+                Dim speedCoef As Double = 1.0
+                If im = TSpeedMode.med Then
+                    speedCoef = 3.0
+                ElseIf im = TSpeedMode.high Then
+                    speedCoef = 5.0
+                End If
+
+                If isPed(victim_ent) Then
+                    damagePed(victim_ent, Math.Max(150, 200 * Math.Max(1.0, speedCoef * 0.5) * forceCoef), 1)
+
+                    Dim victim As New TVictim(victim_ent)
+                    victim.flightDir = THelper.RotationToDirection(Game.Player.Character.Rotation) + Vector3.WorldUp * 0.3
+                    victim.desiredSpeed = Math.Max(10.0, 10.0 * speedCoef * forceCoef)
+                    victim.timeKeepForce = 100
+                    meleeAttacksVictims.Add(victim)
+                Else
+                    If isVehicle(victim_ent) Then
+                        Dim veh = CType(victim_ent, Vehicle)
+
+                        For i As Short = 0 To 7
+                            If ec.NextDouble() < 0.35 Then veh.BreakDoor(i)
+                        Next
+
+                        Dim dirV = THelper.RotationToDirection(Game.Player.Character.Rotation)
+                        ' Damage is applied every 0.1 along the first 1.5 units ahead of the
+                        ' player. At speedCoef 5, that is 1250 damage with a radius of 50.
+                        For r_offset As Double = 0.0 To 1.5 Step 0.1
+                            Dim force_pos = veh.GetOffsetFromWorldCoords(Game.Player.Character.Position + dirV * r_offset)
+                            Native.Function.Call(Hash.SET_VEHICLE_DAMAGE, veh, force_pos.X, force_pos.Y, force_pos.Z, 1000 * Math.Max(1.0, speedCoef * 0.25), 20 * Math.Max(1.0, speedCoef * 0.5), 1)
+                        Next
+                    End If
+
+                    Dim victim1 As New TVictim(victim_ent)
+                    victim1.flightDir = THelper.RotationToDirection(Game.Player.Character.Rotation) + Vector3.WorldUp * 0.3
+
+                    victim1.desiredSpeed = Math.Max(5.0, 9.5 * speedCoef * forceCoef)
+                    victim1.timeKeepForce = 100
+                    meleeAttacksVictims.Add(victim1)
+                End If
+            End If
+        End Sub
+    End Class
+
+    Private Partial Class d
+        Public p As Ped
+        Private ng As Weapon
+        Private nh As Integer
+    End Class
+End Class
