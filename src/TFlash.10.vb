@@ -18,7 +18,7 @@ Partial Public Class TFlash
                 If p.Handle = Game.Player.Character.Handle Then Exit Sub
                 ' A ped that is already tracked is only re-tasked and returns early, so it is
                 ' never added to gu twice.
-                For Each o As d In gu
+                For Each o As d In trackedPeds
                     ' Entries whose ped has gone are skipped instead of stopping the search.
                     Try
                         If THelper.Exists(o.p) AndAlso o.p.Handle = p.Handle Then
@@ -35,7 +35,7 @@ Partial Public Class TFlash
             Else
                 Exit Sub
             End If
-            gu.Add(Me)
+            trackedPeds.Add(Me)
         End Sub
 
         Public Sub taskIt()
@@ -58,7 +58,7 @@ Partial Public Class TFlash
                 p.Task.FightAgainst(Game.Player.Character)
             Catch
             End Try
-            gu.Remove(Me)
+            trackedPeds.Remove(Me)
         End Sub
     End Class
 
@@ -220,6 +220,7 @@ Partial Public Class TFlash
     End Class
 
     Public Enum TSpeedMode
+        none = 0
         low = 1
         med = 2
         high = 3

@@ -16,42 +16,42 @@ Partial Public Class TFlash
     Private Shared ec As Random
     Private CBAA1 As Boolean
     Private eh As DateTime
-    Private em As Double
+    Private em As Double = 0.1
     Private fg As Boolean
     Private Shared fr As Vector3
     Private fs As DateTime
     Private fu As Camera
-    Private BFAAA As Double
+    Private BFAAA As Double = 1
     Private fv As Prop
-    Private fw, fy As Double
-    Private ga As Boolean
+    Private fw As Double, fy As Double = 1
+    Private ga As Boolean = True
     Private gd As Entity
-    Private CGAA1 As TSpeedAbility
-    Private gf, gg As List(Of TThrowSuper)
-    Private gj As List(Of THelper.TMeleeAttack)
+    Private CGAA1 As ᙅ = ᙅ.super_melee
+    Private gf As New List(Of a), gg As New List(Of a)
+    Private gj As New List(Of THelper.TMeleeAttack)
     Private Shared gk As THelper.TMeleeAttack
     Private gv As Ped
     Private gw, gx, gy As Boolean
-    Private BA0AA As Keys
+    Private BA0AA As Keys = Keys.R
     Private hc As Ped
     Private hx As DateTime
     Private iu As Boolean
     Private C40A1 As TSuitClass.TSuit
     Private jy As Boolean
-    Private Shared ei As List(Of Ped)
-    Private Shared ej As TThrowSuper
+    Private Shared ei As New List(Of Ped)
+    Private Shared ej As a
     Private Shared fn As Prop
     Private Shared fq As Boolean
-    Private Shared gb As Double
-    Private Shared gc As List(Of TSlowing)
-    Private Shared ge As TRayMode
-    Private Shared gh As List(Of Integer)
-    Private Shared gi As List(Of TThrowSuper)
-    Private Shared ib As List(Of Ped)
+    Private Shared gb As Double = 1
+    Private Shared gc As New List(Of ᙃ)
+    Private Shared ge As ᙄ = ᙄ.full
+    Private Shared gh As New List(Of Integer)
+    Private Shared gi As New List(Of a)
+    Private Shared ib As New List(Of Ped)
     Private Shared ih As Boolean
-    Private Shared im As TSpeedMode
-    Private Shared io, ip, B30AA As Integer
-    Private Shared C30A1 As List(Of TSpecialFeature)
+    Private Shared im As TSpeedMode = TSpeedMode.low
+    Private Shared io As Integer = 255, ip As Integer = 100, B30AA As Integer = 50
+    Private Shared C30A1 As New List(Of f)
     Private Shared it As Vehicle
 
     ''' <summary>
@@ -64,7 +64,7 @@ Partial Public Class TFlash
             THelper.drawTextWithRect("Use mouse to change camera rotation", 0.825, 0.95, 0.93)
             Try
                 If Game.Player.Character.IsRagdoll OrElse Game.Player.Character.IsDead Then
-                    ku()
+                    endTrick()
                     Return
                 End If
 
@@ -75,7 +75,7 @@ Partial Public Class TFlash
                 Next
 
                 ky()
-                kt(TSpeedMode.none)
+                updateWooshSound(TSpeedMode.none)
                 kw(fr)
 
                 If fu IsNot Nothing Then
@@ -135,10 +135,10 @@ Partial Public Class TFlash
                     For Each ent As Entity In l
                         Try
                             ' The player, fv and it are left out, so they keep their normal speed.
-                            If THelper.Exists(ent) AndAlso ent.Handle <> Game.Player.Character.Handle AndAlso ent.Handle <> fv.Handle AndAlso Not (THelper.Exists(it) AndAlso ent.Handle = it.Handle) Then
+                            If THelper.Exists(ent) AndAlso ent.Handle <> Game.Player.Character.Handle AndAlso ent.Handle <> trickTargetProp.Handle AndAlso Not (THelper.Exists(it) AndAlso ent.Handle = it.Handle) Then
                                 ' The instance is not kept here; only the constructor's work is
                                 ' used.
-                                Dim tg As New TSlowing(ent, True)
+                                Dim tg As New ᙃ(ent, True)
                             End If
                         Catch
 
@@ -153,7 +153,7 @@ Partial Public Class TFlash
                     Throw New Exception("done")
                 End If
             Catch ex As Exception
-                ku()
+                endTrick()
             End Try
         End If
     End Sub
@@ -186,12 +186,12 @@ Partial Public Class TFlash
         ' The 85 degree offset is used for both the heading and the velocity, so the player moves
         ' the way it faces.
         Dim rot As Double = THelper.directionToHeading(dir) - 85
-        If THelper.Exists(fv) Then
-            fv.IsVisible = False
+        If THelper.Exists(trickTargetProp) Then
+            trickTargetProp.IsVisible = False
             Game.Player.Character.IsVisible = True
             C40A1.keepPartsVisible()
 
-            If THelper.Exists(fn) Then fn.IsVisible = False
+            If THelper.Exists(wooshProp) Then wooshProp.IsVisible = False
 
             Dim plRot As New Vector3(0, 0, CSng(fw))
             ' Spin speed is 10 * fy degrees per tick. fy ramps by 0.02 per tick up to 4, so full
@@ -199,7 +199,7 @@ Partial Public Class TFlash
             fw = fw + 10 * fy
             If fy < 4 Then fy += 0.02
             If fw > 360 Then fw = fw Mod 360
-            fv.Rotation = plRot
+            trickTargetProp.Rotation = plRot
 
             ' s scales the light from 0 to 1 along with the spin ramp. At fy = 2, s = 0.5, giving
             ' a range of 2 to 3 and an intensity of 15 to 17.5.
@@ -237,9 +237,9 @@ Partial Public Class TFlash
 
     Private Function kx() As String
         ' Any value other than full or no_core reads as "Disabled".
-        If ge = TRayMode.full Then
+        If ge = ᙄ.full Then
             Return "Full"
-        ElseIf ge = TRayMode.no_core Then
+        ElseIf ge = ᙄ.no_core Then
             Return "No core rays"
         Else
             Return "Disabled"
@@ -251,20 +251,20 @@ Partial Public Class TFlash
         ' Runs only while C30A1 is empty. tsf is overwritten on each line and nothing here adds to
         ' C30A1, so only the constructors' own effects count.
         If C30A1.Count = 0 Then
-            Dim tsf As New TSpecialFeature(&H796E, Vector3.RelativeRight * 0.1F)
-            tsf = New TSpecialFeature(&HCC4D, Nothing)
-            tsf = New TSpecialFeature(&H3779, Nothing)
-            tsf = New TSpecialFeature(&HDEAD, Nothing)
-            tsf = New TSpecialFeature(&H49D9, Nothing)
-            tsf = New TSpecialFeature(&H9D4D, Nothing)
-            tsf = New TSpecialFeature(&HB1C5, Nothing)
-            tsf = New TSpecialFeature(&H6E5C, Nothing)
-            tsf = New TSpecialFeature(&HEEEB, Nothing)
-            tsf = New TSpecialFeature(&H9000, Nothing)
-            tsf = New TSpecialFeature(&HF9BB, Nothing)
+            Dim tsf As New f(&H796E, Vector3.RelativeRight * 0.1F)
+            tsf = New f(&HCC4D, Nothing)
+            tsf = New f(&H3779, Nothing)
+            tsf = New f(&HDEAD, Nothing)
+            tsf = New f(&H49D9, Nothing)
+            tsf = New f(&H9D4D, Nothing)
+            tsf = New f(&HB1C5, Nothing)
+            tsf = New f(&H6E5C, Nothing)
+            tsf = New f(&HEEEB, Nothing)
+            tsf = New f(&H9000, Nothing)
+            tsf = New f(&HF9BB, Nothing)
         End If
 
-        For Each tsf As TSpecialFeature In C30A1
+        For Each tsf As f In C30A1
             tsf.tick()
         Next
     End Sub
@@ -273,37 +273,37 @@ Partial Public Class TFlash
     ''' Starts a speed ability. It does nothing while fg or ih is set, in high speed mode, while it
     ''' exists, while isEntInAir reports the player airborne, or while lk() is true.
     ''' </summary>
-    Private Sub kz(Optional ByVal ability As TSpeedAbility = Nothing)
+    Private Sub kz(Optional ByVal ability As ᙅ = Nothing)
         If fg OrElse ih Then Return
         If im = TSpeedMode.high OrElse THelper.Exists(it) OrElse THelper.isEntInAir(Game.Player.Character, 1) Then Return
-        If Not lk() Then
+        If Not getIsTimeStopWantedButNotCharged() Then
             ib.Clear()
-            CAAA1()
-            kk()
+            loadAnimations()
+            loadptfx()
             gh.Clear()
             If Not dl Then Native.Function.Call(CType(13330284274827555877UL, Hash), Game.Player.Character)
             dy = Now()
-            Dim sp As TSpeedAbility = ability
+            Dim sp As ᙅ = ability
             ' Comparing an enum with Nothing tests for its zero value, so passing the zero member
             ' also falls back to CGAA1.
             If sp = Nothing Then sp = CGAA1
             hx = Now()
             ' heart_attack is the only ability that skips mk().
-            If sp <> TSpeedAbility.heart_attack Then mk()
-            If sp = TSpeedAbility.super_melee Then
+            If sp <> ᙅ.heart_attack Then mk()
+            If sp = ᙅ.super_melee Then
                 la()
-            ElseIf sp = TSpeedAbility.tornado Then
-                C0AA1(gd)
-            ElseIf sp = TSpeedAbility.heart_attack Then
+            ElseIf sp = ᙅ.tornado Then
+                startTrick(gd)
+            ElseIf sp = ᙅ.heart_attack Then
                 ' heart_attack needs no hc already present, and gd must be a ped within 10 m that
                 ' passes the native check.
-                If Not THelper.Exists(hc) Then
+                If Not THelper.Exists(timeStopVictim) Then
                     If THelper.Exists(gd) AndAlso THelper.isPed(gd) AndAlso Native.Function.Call(Of Boolean)(CType(13366690418504398749UL, Hash), gd) AndAlso gd.Position.DistanceTo(Game.Player.Character.Position) < 10 Then
-                        li(gd)
+                        startTimeStop(gd)
                     End If
                 End If
-            ElseIf sp = TSpeedAbility.thrown_light Then
-                ln()
+            ElseIf sp = ᙅ.thrown_light Then
+                throwLightningObject()
             End If
         End If
     End Sub
@@ -311,7 +311,7 @@ Partial Public Class TFlash
     Private Sub la()
         ' The two throws are built once and are also registered in gi.
         If gf.Count = 0 Then
-            Dim tis As New TThrowSuper
+            Dim tis As New a
             tis.animDict = dg.dict
             tis.anim = "heavy_punch_a"
             tis.chargeTime = 0.244
@@ -319,7 +319,7 @@ Partial Public Class TFlash
             tis.endTime = 0.6
             gf.Add(tis)
             gi.Add(tis)
-            tis = New TThrowSuper
+            tis = New a
             tis.animDict = dg.dict
             tis.anim = "plyr_psycho_front_takedown_b"
             tis.chargeTime = 0.1895
@@ -342,16 +342,16 @@ Partial Public Class TFlash
             Loop
         End If
 
-        Dim tis2 As TThrowSuper = gg(0)
+        Dim tis2 As a = gg(0)
         gg.RemoveAt(0)
         ' Force follows speed: velocity / 700, clamped to 0.2..1. At 350 it is 0.5; at 70 it rises
         ' to the 0.2 floor.
-        tis2.forceCoef = Math.Max(0.2, Math.Min(1, Game.Player.Character.Velocity.Length / 700))
+        tis2.forceCoef = System.Math.Max(0.2, System.Math.Min(1, Game.Player.Character.Velocity.Length / 700))
         If tis2.attack(gd) Then
             ' Picks charge_1 to charge_3. The sound plays and ej is set only when attack accepts
             ' the target.
             THelper.play3DSound(dt & "charge_" & ec.Next(1, 4) & ".wav", GameplayCamera.Position, False, True, 1, 25, 10000, 100)
-            ej = tis2
+            groundPunchHold = tis2
         End If
     End Sub
 
@@ -442,7 +442,7 @@ Partial Public Class TFlash
         Dim target As Entity = THelper.getTargetedEntity(Nothing, 2, True, True, True, Nothing)
         ' With iu set, the trigger is reload. Otherwise it is attack without aim. No new attack
         ' starts while one is running, while fg, ih, dl or lk() holds, or while em is 0.5.
-        If gk Is Nothing AndAlso Not fg AndAlso Not ih AndAlso Not dl AndAlso Not lk() AndAlso ((Not iu AndAlso THelper.isButtonJustPressed(THelper.controls.INPUT_ATTACK) AndAlso Not THelper.isButtonPressed(THelper.controls.INPUT_AIM)) OrElse (iu AndAlso THelper.isButtonJustPressed(THelper.controls.INPUT_RELOAD))) AndAlso em <> 0.5 Then
+        If gk Is Nothing AndAlso Not fg AndAlso Not ih AndAlso Not dl AndAlso Not getIsTimeStopWantedButNotCharged() AndAlso ((Not iu AndAlso THelper.isButtonJustPressed(THelper.controls.INPUT_ATTACK) AndAlso Not THelper.isButtonPressed(THelper.controls.INPUT_AIM)) OrElse (iu AndAlso THelper.isButtonJustPressed(THelper.controls.INPUT_RELOAD))) AndAlso em <> 0.5 Then
             gk = gj(0)
             gj.RemoveAt(0)
 
@@ -474,11 +474,11 @@ Partial Public Class TFlash
         If Not gk Is Nothing Then
             If gk.bEnded Then
                 gk = Nothing
-                kr()
-                B0AAA()
+                cleanVariablesAfterDeath_full()
+                stopWooshSound()
             Else
                 ky()
-                kt(TSpeedMode.none)
+                updateWooshSound(TSpeedMode.none)
             End If
         End If
     End Sub
@@ -492,7 +492,7 @@ Partial Public Class TFlash
             For Each p As Ped In ei
                 Try
                     If THelper.Exists(p) Then
-                        Dim o As New TOnTheGroundClass(p)
+                        Dim o As New d(p)
                     End If
                 Catch
 
@@ -521,7 +521,7 @@ Partial Public Class TFlash
     ''' Starts a disarm on ped. It is refused while hc or gv exists, or without line of sight.
     ''' </summary>
     Private Sub B1AAA(ByVal ped As Ped)
-        If THelper.Exists(hc) OrElse THelper.Exists(gv) OrElse Not ld(ped) Then Return
+        If THelper.Exists(timeStopVictim) OrElse THelper.Exists(gv) OrElse Not ld(ped) Then Return
 
         gv = ped
         gx = False
@@ -529,7 +529,7 @@ Partial Public Class TFlash
         Game.Player.Character.Task.ClearAllImmediately()
         Game.Player.Character.Heading = CSng(THelper.directionToHeading(Vector3.Normalize(gv.Position - Game.Player.Character.Position)))
         gw = True
-        If dl Then B4AAA()
+        If dl Then toggleMode()
         If THelper.isCop(gv) Then mk()
         ' force makes lc run now instead of waiting for the counter.
         lc(True)
@@ -543,7 +543,7 @@ Partial Public Class TFlash
         Try
             If THelper.Exists(gv) Then
                 ky()
-                If Not gy Then kt(TSpeedMode.none)
+                If Not gy Then updateWooshSound(TSpeedMode.none)
                 If Not THelper.anim_isPlayingPedAnim(de.dict, "heavy_punch_a", 1) Then
                     If THelper.timeSinceLastAnimPlay() > 100 Then
                         THelper.anim_playPedAnim(de.dict, "heavy_punch_a", 10, THelper.animFlags.unk2_air, False)
@@ -588,7 +588,7 @@ Partial Public Class TFlash
 
                     ' Past 0.6 the punch is over, and le ends the disarm.
                     If time > 0.6 Then
-                        le()
+                        endTransformation()
                     End If
                 End If
             Else
@@ -596,7 +596,7 @@ Partial Public Class TFlash
                 ' Clean-up runs only if the punch had started.
                 If gx Then
                     gx = False
-                    kr()
+                    cleanVariablesAfterDeath_full()
 
                     Game.TimeScale = 1
                     THelper.anim_stopPedAnim(de.dict, "heavy_punch_a", 2)
@@ -626,7 +626,7 @@ Partial Public Class TFlash
         Catch ex As Exception
             ' Any error ends the disarm through le.
             THelper.logMsg("Error on disarm method: " & ex.Message, True, True, True)
-            le()
+            endTransformation()
         End Try
     End Sub
 

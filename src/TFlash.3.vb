@@ -45,7 +45,7 @@ Partial Public Class TFlash
     Dim playerTransIsApprochingGoal As Boolean
     Private Shared transTime As Date
     Private Shared tgtLightningModelName As Model
-    Private Shared transActive As TTransformation
+    Private Shared transActive As a
     Private Shared isTimeStopActive As Boolean
     Private Shared playerTransAlpha As Double
     Private Shared lightningColorR As Integer
@@ -54,26 +54,26 @@ Partial Public Class TFlash
 
     Private Sub endTransformation()
 
-        THelper.anim_stopPedAnim(animDictMelee1.dict, "heavy_punch_a", 2)
+        THelper.anim_stopPedAnim(de.dict, "heavy_punch_a", 2)
 
         ' tgtPed may already be gone; failures are ignored so that the reset below still runs.
         Try
-            tgtPed.Detach()
-            tgtPed.Weapons.RemoveAll()
-            tgtPed.CanSwitchWeapons = True
+            gv.Detach()
+            gv.Weapons.RemoveAll()
+            gv.CanSwitchWeapons = True
         Catch ex As Exception
 
         End Try
 
-        tgtPed = Nothing
-        isTransitioning = False
-        isTransformed = False
+        gv = Nothing
+        gx = False
+        gw = False
 
         Game.TimeScale = 1
 
-        resetPlayerState()
-        stopTimeStop()
-        enableFreemode(True)
+        cleanVariablesAfterDeath_full()
+        stopWooshSound()
+        lc(True)
 
     End Sub
 
@@ -81,7 +81,7 @@ Partial Public Class TFlash
 
         Native.Function.Call(CType(17723414459326929363UL, Hash), Game.Player.Character, untransPlayerHealth)
         If Game.Player.Character.Health < untransPlayerHealth Then Game.Player.Character.Health = untransPlayerHealth
-        untransPlayerArmor = Game.Player.Character.Armor
+        hb = Game.Player.Character.Armor
 
         Native.Function.Call(CType(14888985593447081164UL, Hash), Game.Player.Character, untransTgtHealth)
 
@@ -101,7 +101,7 @@ Partial Public Class TFlash
                 Exit Sub
             End If
 
-            playerCanExitLightning()
+            ky()
 
             If Not THelper.anim_isPlayingPedAnim(animDictStealth1.dict, "knife_short_range_0", 1) Then
 
@@ -168,7 +168,7 @@ Partial Public Class TFlash
                 Game.TimeScale = 1
 
                 If animTime < 0.37 Then
-                    setSpeedMode(TSpeedMode.none)
+                    updateWooshSound(TSpeedMode.none)
                 End If
 
                 ' The window from 0.37 to 0.39 holds the stab by slowing the knife anim to 0.02.
@@ -187,19 +187,19 @@ Partial Public Class TFlash
                         End If
 
                         ' rnd.Next(1, 3) gives 1 or 2, so ht_1 or ht_2 plays.
-                        THelper.play3DSound(soundDir & "ht_" & rnd.Next(1, 3) & ".wav",
+                        THelper.play3DSound(dt & "ht_" & ec.Next(1, 3) & ".wav",
                                             GameplayCamera.Position,
                                             False, True, 1, 25, 10000, 100)
 
-                        stopTimeStop()
+                        stopWooshSound()
 
                     End If
 
-                    transTime = Now
-                    playerTransAlpha = 0.5
+                    hz = Now
+                    ia = 0.5
 
                     'blood
-                    If tickCounter Mod 20 = 0 Then
+                    If B9AAA Mod 20 = 0 Then
                         THelper.ptfx_triggerOnPedBone(Game.Player.Character, 57005, "scr_finale2_blood_entry", "scr_finale2", Vector3.Zero, Vector3.Zero, 0.5)
                         THelper.ptfx_triggerOnPedBone(Game.Player.Character, 57005, "scr_finale2_blood_entry", "scr_finale2", Vector3.Zero, New Vector3(0, 0, 180), 0.2)
                     End If
@@ -215,7 +215,7 @@ Partial Public Class TFlash
                     If timeStopVictim.IsAttachedTo(Game.Player.Character) Then
                         ' Setting transTime 10 s back makes any time measured from it read as at
                         ' least 10 seconds.
-                        transTime = Now.Subtract(New TimeSpan(0, 0, 10))
+                        hz = Now.Subtract(New TimeSpan(0, 0, 10))
 
                         ' The player is made proof before the shots and two of the proofs are
                         ' dropped again afterwards.
@@ -269,7 +269,7 @@ Partial Public Class TFlash
             If timeStopHasForcedMovementState Then
                 timeStopHasForcedMovementState = False
 
-                resetPlayerState()
+                cleanVariablesAfterDeath_full()
                 Game.TimeScale = 1
 
                 THelper.anim_stopPedAnim(animDictStealth1.dict, "knife_short_range_0", 2)
@@ -281,7 +281,6 @@ Partial Public Class TFlash
 
     Private Sub timeStopMurder()
 
-        removeBodyBags()
         THelper.anim_stopPedAnim(animDictStealth1.dict, "knife_short_range_0", 2)
 
         If THelper.Exists(timeStopVictim) Then
@@ -307,7 +306,7 @@ Partial Public Class TFlash
             End If
 
             ' Freemode is re-enabled only when the player is standing.
-            enableFreemode(True)
+            lc(True)
 
         End If
 
@@ -316,17 +315,17 @@ Partial Public Class TFlash
         timeStopHasForcedMovementState = False
 
         Game.TimeScale = 1
-        resetPlayerState()
-        stopTimeStop()
+        cleanVariablesAfterDeath_full()
+        stopWooshSound()
 
     End Sub
 
     Private Sub startTimeStop(ByVal p As Ped)
 
         ' No time stop starts while a grabbed ped exists, and only one victim is held at a time.
-        If THelper.Exists(tgtPed) Then Exit Sub
+        If THelper.Exists(gv) Then Exit Sub
 
-        If Not THelper.Exists(timeStopVictim) AndAlso p.IsAlive AndAlso getIsPedTransitionable(p) Then
+        If Not THelper.Exists(timeStopVictim) AndAlso p.IsAlive AndAlso ld(p) Then
             timeStopVictim = p
             timeStopHasForcedMovementState = False
             timeStopHasDrainedHealth = False
@@ -337,20 +336,20 @@ Partial Public Class TFlash
 
             ' A heading difference under 90 degrees means the victim faces roughly away from the
             ' player, so he is taken from behind.
-            If Math.Abs(THelper.headingDiff(timeStopVictim.Heading, Game.Player.Character.Heading)) < 90 Then
+            If System.Math.Abs(THelper.headingDiff(timeStopVictim.Heading, Game.Player.Character.Heading)) < 90 Then
                 timeStopAnim = "victim_knife_rear_takedown"
             Else
                 timeStopAnim = "victim_knife_front_takedown"
             End If
 
             ' Learning mode is switched off before the takedown, and before a throw.
-            If isLearningCombat1 Then toggleLearningCombat()
+            If dl Then toggleMode()
 
-            THelper.play3DSound(soundDir & "charge_3.wav",
+            THelper.play3DSound(dt & "charge_3.wav",
                                 GameplayCamera.Position,
                                 False, True, 1, 25, 10000, 100)
 
-            enableFreemode(True)
+            lc(True)
         End If
 
     End Sub
@@ -359,22 +358,22 @@ Partial Public Class TFlash
 
         Try
 
-            Dim _pos = tgtOrb.Position
+            Dim _pos = gd.Position
             Dim distToCam As Double = _pos.DistanceTo(GameplayCamera.Position)
             ' The scale grows 0.025 per unit of camera distance, clamped to 0.1 to 1, e.g. 20
             ' units gives 0.5 and 40 or more gives 1.
-            Dim zoomScale As Double = Math.Max(0.1, Math.Min(1, distToCam * 0.025))
+            Dim zoomScale As Double = System.Math.Max(0.1, System.Math.Min(1, distToCam * 0.025))
             Dim zoomScaleVec As Vector3 = New Vector3(1, 1, 1) * zoomScale
-            Dim victimVulnSize As Vector3 = tgtOrb.Model.GetDimensions
-            Dim victimVulnPos As Vector3 = tgtOrb.Position
+            Dim victimVulnSize As Vector3 = gd.Model.GetDimensions
+            Dim victimVulnPos As Vector3 = gd.Position
 
-            If tgtOrb.Model.IsPed Then
+            If gd.Model.IsPed Then
                 ' For peds the marker is drawn 0.5 above a bone position instead of above the
                 ' model's full height.
                 victimVulnSize.Z = 0.5
                 victimVulnPos =
                     Native.Function.Call(Of Vector3)(CType(1711508347870014286UL, Hash),
-                                                     tgtOrb, 31086, 0, 0, 0)
+                                                     gd, 31086, 0, 0, 0)
             End If
 
             World.DrawMarker(MarkerType.UpsideDownCone,
@@ -392,11 +391,11 @@ Partial Public Class TFlash
 
     Private Function getIsTimeStopWantedButNotCharged() As Boolean
         ' True when any other power is busy, which blocks a new throw.
-        Return isTimeStopActive OrElse isTransitioning OrElse timeStopHasForcedMovementState OrElse isLightningCharging OrElse Not getIsGrabPedNotOngoingOrActive()
+        Return fq OrElse gx OrElse timeStopHasForcedMovementState OrElse isLightningCharging OrElse Not getIsGrabPedNotOngoingOrActive()
     End Function
 
     Private Shared Function getIsGrabPedNotOngoingOrActive() As Boolean
-        Return transActive Is Nothing AndAlso meleeAttack Is Nothing
+        Return groundPunchHold Is Nothing AndAlso gk Is Nothing
     End Function
 
     Private Function getLightningGrabSpeed() As Double
@@ -425,7 +424,7 @@ Partial Public Class TFlash
 
         End If
 
-        If isLearningCombat1 Then toggleLearningCombat()
+        If dl Then toggleMode()
         timeStopProp = World.CreateProp(tgtLightningModelName, THelper.getCreationPos(15, 15), False, False)
         Script.Wait(10)
         timeStopHasSpawned = False
@@ -445,14 +444,14 @@ Partial Public Class TFlash
             lightningHasHit = False
             isRestrictedThrowInteraction = False
             timeStopThrowSpeed = 100
-            timeStopOrbs.Clear()
+            hr.Clear()
             ' The aim defaults to the camera and is replaced by the direction to tgtOrb when one
             ' exists. It is re-aimed every tick and at release, so it follows a moving target.
             timeStopKnifeStartPos = GameplayCamera.Direction
 
             'head to the enemy tgt
-            If THelper.Exists(tgtOrb) Then
-                timeStopKnifeStartPos = Vector3.Normalize(tgtOrb.Position - timeStopProp.Position)
+            If THelper.Exists(gd) Then
+                timeStopKnifeStartPos = Vector3.Normalize(gd.Position - timeStopProp.Position)
             End If
 
             'reset throw
@@ -461,9 +460,9 @@ Partial Public Class TFlash
             Game.Player.Character.Task.ClearAllImmediately()
             ' The player faces 10 degrees off the throw direction.
             Game.Player.Character.Heading = THelper.directionToHeading(timeStopKnifeStartPos) - 10
-            timeStopEnts.Clear()
+            B10AA.Clear()
             timeStopStartTime = Now
-            THelper.play3DSound(soundDir & "charge_2.wav",
+            THelper.play3DSound(dt & "charge_2.wav",
                                 GameplayCamera.Position,
                                 False, True, 1, 25, 10000, 100)
 
@@ -490,8 +489,8 @@ Partial Public Class TFlash
         timeStopProp = Nothing
 
         Game.TimeScale = 1
-        resetPlayerState()
-        stopTimeStop()
+        cleanVariablesAfterDeath_full()
+        stopWooshSound()
 
         isLightningCharging = False
         THelper.anim_stopPedAnim(animDictCombat1.dict, "throw_m_fb_stand", 2)
@@ -513,20 +512,20 @@ Partial Public Class TFlash
 
             If lightningHasHit Then
 
-                handleLightningHit()
+                lp()
                 Exit Sub
 
             End If
 
-            playerCanExitLightning()
-            setSpeedMode(TSpeedMode.none)
+            ky()
+            updateWooshSound(TSpeedMode.none)
 
             Dim timeStopPropPos As Vector3 = timeStopProp.Position
             Dim distToCam As Double = timeStopPropPos.DistanceTo(GameplayCamera.Position)
             Dim thrown = timeStopProp.IsAttached()
 
-            If THelper.Exists(tgtOrb) Then
-                timeStopKnifeStartPos = Vector3.Normalize(tgtOrb.Position - timeStopProp.Position)
+            If THelper.Exists(gd) Then
+                timeStopKnifeStartPos = Vector3.Normalize(gd.Position - timeStopProp.Position)
             End If
 
             ' This flag is set at release and means the orb is in flight.
@@ -551,7 +550,7 @@ Partial Public Class TFlash
                     OrElse (timeStopProp.Velocity.Length() < timeStopThrowSpeed * 0.5 AndAlso
                             Now.Subtract(timeStopStartTime).TotalMilliseconds > 150 * getLightningGrabSpeed()) Then
 
-                    lightningObjectImpact()
+                    lo()
                     Exit Sub
                 End If
 
@@ -559,13 +558,13 @@ Partial Public Class TFlash
                 Native.Function.Call(CType(1028689870813569457UL, Hash), timeStopProp, timeStopThrowSpeed)
                 ' Besides a 0.02 spread on the aim, the vertical part gets between -1.5 and 1.5
                 ' units/s of jitter.
-                timeStopProp.Velocity = timeStopKnifeStartPos.Around(0.02) * timeStopThrowSpeed + (Vector3.WorldUp * ((0.5 - rnd.NextDouble) * 3))
+                timeStopProp.Velocity = timeStopKnifeStartPos.Around(0.02) * timeStopThrowSpeed + (Vector3.WorldUp * ((0.5 - ec.NextDouble) * 3))
                 timeStopProp.Rotation = THelper.directionToRotation(timeStopKnifeStartPos, 0)
                 timeStopProp.IsVisible = False
                 ' The speed starts at 100 and grows by 5 every tick of flight.
                 timeStopThrowSpeed += 5
 
-                playerLightningCanCancelGrab()
+                lq()
 
                 'hide knife after thrown
                 If THelper.anim_getAnimTime(animDictCombat1.dict, "throw_m_fb_stand") > 0.2135 Then
@@ -591,7 +590,7 @@ Partial Public Class TFlash
 
             ' Color channels of 0 to 255 become 0 to 1; VB's / divides as Double, so 128 gives
             ' about 0.5.
-            THelper.ptfx_setColor(timeStopParticle1, lightningColorR / 255, lightningColorG / 255, lightningColorB / 255)
+            THelper.ptfx_setColor(timeStopParticle1, io / 255, ip / 255, B30AA / 255)
             THelper.ptfx_setColor(timeStopParticle2, 1, 1, 1)
 
             If Not THelper.anim_isPlayingPedAnim(animDictCombat1.dict, "throw_m_fb_stand", 1) Then
@@ -607,7 +606,7 @@ Partial Public Class TFlash
                 Dim animEventAnimTime As Double = THelper.anim_getAnimTime(animDictCombat1.dict, "throw_m_fb_stand")
                 ' Within 0.01 of 0.0739 the throw plays at 0.1 to hold the wind-up pose;
                 ' everywhere else it runs at 2.5.
-                If Math.Abs(animEventAnimTime - 0.0739) < 0.01 Then
+                If System.Math.Abs(animEventAnimTime - 0.0739) < 0.01 Then
                     THelper.anim_setAnimSpeed(animDictCombat1.dict, "throw_m_fb_stand", 0.1)
                 Else
                     THelper.anim_setAnimSpeed(animDictCombat1.dict, "throw_m_fb_stand", 2.5)
@@ -621,14 +620,14 @@ Partial Public Class TFlash
 
                     timeStopProp.Detach()
 
-                    If THelper.Exists(tgtOrb) Then
-                        timeStopKnifeStartPos = Vector3.Normalize(tgtOrb.Position - timeStopProp.Position)
+                    If THelper.Exists(gd) Then
+                        timeStopKnifeStartPos = Vector3.Normalize(gd.Position - timeStopProp.Position)
                     End If
 
                     Game.Player.Character.Velocity = Vector3.Zero
 
                     ' rnd.Next(1, 5) picks thunder_1 to thunder_4.
-                    THelper.play3DSound(soundDir & "thunder_" & rnd.Next(1, 5) & ".wav",
+                    THelper.play3DSound(dt & "thunder_" & ec.Next(1, 5) & ".wav",
                                         GameplayCamera.Position,
                                         False, True, 1, 25, 10000, 100)
 

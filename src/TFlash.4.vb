@@ -19,43 +19,43 @@ Partial Public Class TFlash
     Private hn As Date
     Private ho As Boolean
     Private hs As Boolean
-    Private hr As List(Of Vector3), B10AA As List(Of Entity)
+    Private hr As New List(Of Vector3), B10AA As New List(Of Entity)
     Private Shared hz As Date
     Private Shared ic As Date
     Private Shared BGAAA As Boolean
     Private Shared gn As Boolean
-    Private Shared ia As Double
+    Private Shared ia As Double = 1
 
     Private Sub lo()
         Dim frontHitPos As Vector3
-        B00AA.Velocity = Vector3.Zero
-        B00AA.Rotation = directionToRotation(hj, 0)
-        ptfx_triggerOnEntity(B00AA, "scr_fbi3_elec_sparks", "scr_fbi3", frontHitPos, frontHitPos, 5)
-        ptfx_triggerOnEntity(B00AA, "bul_carmetal", "scr_fbi5a", frontHitPos, New Vector3(90, 0, 0), 5)
-        World.DrawLightWithRange(B00AA.Position, Color.FromArgb(50, io, ip, B30AA), 5, 1)
-        ho = True
+        timeStopProp.Velocity = Vector3.Zero
+        timeStopProp.Rotation = directionToRotation(timeStopKnifeStartPos, 0)
+        ptfx_triggerOnEntity(timeStopProp, "scr_fbi3_elec_sparks", "scr_fbi3", frontHitPos, frontHitPos, 5)
+        ptfx_triggerOnEntity(timeStopProp, "bul_carmetal", "scr_fbi5a", frontHitPos, New Vector3(90, 0, 0), 5)
+        World.DrawLightWithRange(timeStopProp.Position, Color.FromArgb(50, io, ip, B30AA), 5, 1)
+        lightningHasHit = True
         ' This starts the impact timer that lp measures.
-        hn = Now()
-        kr()
-        B0AAA()
+        timeStopStartTime = Now()
+        cleanVariablesAfterDeath_full()
+        stopWooshSound()
         Game.TimeScale = 1
-        hs = False
+        isRestrictedThrowInteraction = False
         Dim vics As New List(Of Entity)
-        For Each Ped As Ped In World.GetNearbyPeds(B00AA.Position, 7)
+        For Each Ped As Ped In World.GetNearbyPeds(timeStopProp.Position, 7)
             vics.Add(Ped)
         Next
-        For Each Veh As Vehicle In World.GetNearbyVehicles(B00AA.Position, 7)
+        For Each Veh As Vehicle In World.GetNearbyVehicles(timeStopProp.Position, 7)
             vics.Add(Veh)
         Next
-        For Each Prop As Prop In World.GetNearbyProps(B00AA.Position, 7)
+        For Each Prop As Prop In World.GetNearbyProps(timeStopProp.Position, 7)
             vics.Add(Prop)
         Next
         For Each v As Entity In vics
             ' A failure on one entity is swallowed, so the remaining victims are still processed.
             Try
-                If Exists(v) AndAlso v.Handle <> Game.Player.Character.Handle AndAlso v.Handle <> B00AA.Handle Then
+                If Exists(v) AndAlso v.Handle <> Game.Player.Character.Handle AndAlso v.Handle <> timeStopProp.Handle Then
                     ' Each victim is pushed directly away from the impact point.
-                    Dim victimsFound As New TVictim(v) With {.flightDir = Vector3.Normalize(v.Position - B00AA.Position), .desiredSpeed = 5, .timeKeepForce = 50, .bSpawnBlood = False, .bPlayPedMeshSound = False}
+                    Dim victimsFound As New TVictim(v) With {.flightDir = Vector3.Normalize(v.Position - timeStopProp.Position), .desiredSpeed = 5, .timeKeepForce = 50, .bSpawnBlood = False, .bPlayPedMeshSound = False}
                     meleeAttacksVictims.Add(victimsFound)
                     ' Only the first entity found becomes an arc target whatever its type. After
                     ' that only vehicles and peds qualify, and the list is capped at ten below.
@@ -93,29 +93,29 @@ Partial Public Class TFlash
 
     Private Sub lp()
         Dim timeElapsed As Date = Now()
-        Dim timeOut As TimeSpan = timeElapsed.Subtract(hn)
+        Dim timeOut As TimeSpan = timeElapsed.Subtract(timeStopStartTime)
         ' The impact effect ends once 500 × lm() ms have passed since lo set hn.
-        If timeOut.TotalMilliseconds > 500 * lm() Then
-            B2AAA()
+        If timeOut.TotalMilliseconds > 500 * getLightningGrabSpeed() Then
+            releaseLightningObject()
         Else
             ' Cuts the throw animation short once its phase passes 0.2135.
-            If anim_isPlayingPedAnim(dd.dict, "throw_m_fb_stand", 1) Then If anim_getAnimTime(dd.dict, "throw_m_fb_stand") > 0.2135 Then anim_stopPedAnim(dd.dict, "throw_m_fb_stand", 2)
+            If anim_isPlayingPedAnim(animDictCombat1.dict, "throw_m_fb_stand", 1) Then If anim_getAnimTime(animDictCombat1.dict, "throw_m_fb_stand") > 0.2135 Then anim_stopPedAnim(animDictCombat1.dict, "throw_m_fb_stand", 2)
             lq()
             If Not BGAAA Then
                 For Each vic As Entity In B10AA
                     ' Each arc step covers a tenth of the victim distance and eleven steps are
                     ' drawn. A victim 5 m away gets 0.5 m steps and an arc about 5.5 m long,
                     ' before jitter.
-                    Dim Distance As Double = vic.Position.DistanceTo(B00AA.Position) / 10, l1 As New Vector3, forceDir As Vector3 = Vector3.Normalize(vic.Position - B00AA.Position), l2 As New Vector3
+                    Dim Distance As Double = vic.Position.DistanceTo(timeStopProp.Position) / 10, l1 As New Vector3, forceDir As Vector3 = Vector3.Normalize(vic.Position - timeStopProp.Position), l2 As New Vector3
                     Dim initLines As Integer = 10
-                    l1 = B00AA.Position
+                    l1 = timeStopProp.Position
                     l2 = l1 + ((forceDir * Distance).Around(0.1) + Vector3.WorldUp * (0.5 - ec.NextDouble) * 0.3)
                     For s1 As Short = 0 To 10
                         For i As Short = 1 To initLines
                             ' Strands are stacked 2 mm apart, and only those near the middle of
                             ' the stack are white, giving a white core inside the coloured glow.
                             ' With ten strands only the fifth is white.
-                            If Math.Abs(i / initLines - 0.5) < 0.1 Then draw3dLine(l1 + Vector3.WorldUp * 0.002 * i, l2 + Vector3.WorldUp * 0.002 * i, 255, 255, 255, 200) Else draw3dLine(l1 + Vector3.WorldUp * 0.002 * i, l2 + Vector3.WorldUp * 0.002 * i, io, ip, B30AA, 200)
+                            If System.Math.Abs(i / initLines - 0.5) < 0.1 Then draw3dLine(l1 + Vector3.WorldUp * 0.002 * i, l2 + Vector3.WorldUp * 0.002 * i, 255, 255, 255, 200) Else draw3dLine(l1 + Vector3.WorldUp * 0.002 * i, l2 + Vector3.WorldUp * 0.002 * i, io, ip, B30AA, 200)
                         Next
                         World.DrawLightWithRange(l1, Color.FromArgb(50, io, ip, B30AA), 1, 50)
                         l1 = l2
@@ -133,19 +133,19 @@ Partial Public Class TFlash
     Private Sub lq()
         ' Line and light alpha fall off linearly with camera distance. At 75 m the white core
         ' drops from 100 to 50.
-        Dim dist As Double = (B00AA.Position.DistanceTo(GameplayCamera.Position)), l1 As New Vector3, l2 As Vector3, initLines As Integer = 10
+        Dim dist As Double = (timeStopProp.Position.DistanceTo(GameplayCamera.Position)), l1 As New Vector3, l2 As Vector3, initLines As Integer = 10
         If Not BGAAA Then
             ' Next(5, 11) returns 5 to 10, so each frame draws 6 to 11 streaks trailing back from
             ' B00AA against hj.
             For x As Integer = 0 To ec.Next(5, 11)
-                l2 = B00AA.Position.Around(0.1)
-                l1 = B00AA.Position
+                l2 = timeStopProp.Position.Around(0.1)
+                l1 = timeStopProp.Position
                 initLines = 10
                 For s1 As Short = 0 To 10
                     l2 = l1
-                    l1 -= (hj * 0.5).Around(0.035) + Vector3.WorldUp * (0.5 - ec.NextDouble) * 0.1
+                    l1 -= (timeStopKnifeStartPos * 0.5).Around(0.035) + Vector3.WorldUp * (0.5 - ec.NextDouble) * 0.1
                     For i As Short = 1 To initLines
-                        If Math.Abs(i / initLines - 0.5) < 0.1 Then
+                        If System.Math.Abs(i / initLines - 0.5) < 0.1 Then
                             draw3dLine(l2 + Vector3.WorldUp * 0.002 * i, l1 + Vector3.WorldUp * 0.002 * i, 255, 255, 255, (100 * (1 - (dist / 150))))
                         Else
                             draw3dLine(l2 + Vector3.WorldUp * 0.002 * i, l1 + Vector3.WorldUp * 0.002 * i, io, ip, B30AA, (50 * (1 - (dist / 150))))
@@ -160,12 +160,12 @@ Partial Public Class TFlash
 
         ' Trail points are recorded only while B00AA is not attached. At most 20 are kept, each
         ' more than 1 m from the previous one.
-        If Not B00AA.IsAttached AndAlso hr.Count < 20 AndAlso
-            If(hr.Count = 0, True, B00AA.Position.DistanceTo(hr(hr.Count - 1)) > 1) Then hr.Add(B00AA.Position.Around(0.015) + Vector3.WorldUp * (0.5 - ec.NextDouble) * 0.05)
+        If Not timeStopProp.IsAttached AndAlso hr.Count < 20 AndAlso
+            If(hr.Count = 0, True, timeStopProp.Position.DistanceTo(hr(hr.Count - 1)) > 1) Then hr.Add(timeStopProp.Position.Around(0.015) + Vector3.WorldUp * (0.5 - ec.NextDouble) * 0.05)
 
         ' This is a 5 cm sideways offset, perpendicular to the heading of hj. It makes the trail
         ' draw as three parallel strands for d = -1, 0 and 1.
-        Dim plasma As Vector3 = (HeadingToDirection(directionToHeading(hj) + 90) + Vector3.WorldUp * (0.5 - ec.NextDouble) * 0.01) * 0.05, d1, d2 As Vector3
+        Dim plasma As Vector3 = (HeadingToDirection(directionToHeading(timeStopKnifeStartPos) + 90) + Vector3.WorldUp * (0.5 - ec.NextDouble) * 0.01) * 0.05, d1, d2 As Vector3
         If Not BGAAA Then
             For d As Integer = -1 To 1
                 ' With fewer than two trail points this range is empty, which keeps hr(f1 + 1)
@@ -176,7 +176,7 @@ Partial Public Class TFlash
                     d2 = hr(f1 + 1) + plasma * d
                     initLines = 10
                     For i As Short = 1 To initLines
-                        If Math.Abs(i / initLines - 0.5) < 0.1 Then
+                        If System.Math.Abs(i / initLines - 0.5) < 0.1 Then
                             draw3dLine(d1 + Vector3.WorldUp * 0.002 * i, d2 + Vector3.WorldUp * 0.002 * i, 255, 255, 255, (100 * (1 - (dist / 150))))
                         Else
                             draw3dLine(d1 + Vector3.WorldUp * 0.002 * i, d2 + Vector3.WorldUp * 0.002 * i, io, ip, B30AA, (50 * (1 - (dist / 150))))
@@ -186,12 +186,12 @@ Partial Public Class TFlash
                     If initLines < 1 Then initLines = 2
                     ' Only the centre strand sprouts the 4 to 6 short forks, bent along hj.
                     If d = 0 Then
-                        Dim heh As Vector3 = hj.Around(0.1)
+                        Dim heh As Vector3 = timeStopKnifeStartPos.Around(0.1)
                         For i2 As Integer = 0 To ec.Next(3, 6)
                             d2 += heh.Around(0.2) * 0.1
                             initLines = 5
                             For s As Short = 1 To initLines
-                                If Math.Abs(s / initLines - 0.5) < 0.1 Then
+                                If System.Math.Abs(s / initLines - 0.5) < 0.1 Then
                                     draw3dLine(d1 + Vector3.WorldUp * 0.002 * s, d2 + Vector3.WorldUp * 0.002 * s, 255, 255, 255, (100 * (1 - (dist / 150))))
                                 Else
                                     draw3dLine(d1 + Vector3.WorldUp * 0.002 * s, d2 + Vector3.WorldUp * 0.002 * s, io, ip, B30AA, (50 * (1 - (dist / 150))))

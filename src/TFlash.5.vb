@@ -5,6 +5,17 @@ Imports GTA.Native
 Partial Public Class TFlash
     Inherits Script
 
+    Private eo, ep As Double
+    Private fb As Boolean
+    Private ff As Double
+    Private gm As Date
+    Private ha, hh, ht As Boolean
+    Private hy As Date
+    Private jz As Boolean = True
+    Private ka As Boolean = True
+    Private B50AA As Date
+    Private C50A1 As Boolean
+
     ''' <summary>
     ''' Each pass either applies the active mode (jb set and C40A1 present) or, once that has been
     ''' off for over a second, restores normal play once.
@@ -21,13 +32,13 @@ Partial Public Class TFlash
             ' active pass after a restore.
             If ha = True Then
                 ha = False
-                fn_restoreMovement()
+                timeStopPlayer()
             End If
-            dk = True
+            bSpecialMoveFinished = True
             ' dx is refreshed on every active pass, so the restore below waits 1000 ms after the
             ' last active pass, not after activation.
-            dx = Now
-            If Not he Then
+            TimeSpecialMoveEnded = Now
+            If Not timeStopHasForcedMovementState Then
                 setEntityProofs(Game.Player.Character, False, False, True, True, False, False, False, False)
             End If
             ' Re-applied every pass, so the 5000 ms window never runs out while the mode is
@@ -69,12 +80,12 @@ Partial Public Class TFlash
             C40A1.keepPartsVisible()
 
         Else
-            If Now.Subtract(dx).TotalMilliseconds > 1000 Then
+            If Now.Subtract(TimeSpecialMoveEnded).TotalMilliseconds > 1000 Then
                 ha = True
                 ' dk limits the restore to once per active period, even though this branch is
                 ' reached on every inactive pass after the first second.
-                If dk Then
-                    dk = False
+                If bSpecialMoveFinished Then
+                    bSpecialMoveFinished = False
                     Native.Function.Call(CType(&H5C8B2F450EE4328EUL, Hash), True)
                     setEntityProofs(Game.Player.Character, False, False, False, False, False, False, False, False)
 
@@ -112,15 +123,15 @@ Partial Public Class TFlash
                 If jy AndAlso Not fg Then
                     ' While dl is on, hw is kept current, so jy only clears once dl has been off
                     ' for over 1000 ms and neither lk() nor C00A1 holds.
-                    If Now.Subtract(hw).TotalMilliseconds > 1000 AndAlso Not lk() AndAlso Not C00A1 Then
+                    If Now.Subtract(hw).TotalMilliseconds > 1000 AndAlso Not getIsTimeStopWantedButNotCharged() AndAlso Not isLightningCharging Then
                         jy = False
-                        kr()
+                        cleanVariablesAfterDeath_full()
                     End If
                 End If
             End If
 
 
-            fn_cam_charging_radar_animal()
+            mi()
 
             ' While it exists, the rest of the update is skipped.
             If Exists(it) Then
@@ -138,28 +149,28 @@ Partial Public Class TFlash
                 If Now.Subtract(jl).TotalMilliseconds > 200 AndAlso Game.Player.Character.Velocity.Z > 0 Then
                     jm = False
                     fg = False
-                    B4AAA()
+                    toggleMode()
                     Game.Player.Character.Task.ClearAllImmediately()
                 End If
             End If
             ' hx marks the last pass where lk() held. It gives the 100 ms guard on the duck
             ' toggle, the hu snap and the fast animation start.
-            If lk() Then hx = Now
+            If getIsTimeStopWantedButNotCharged() Then hx = Now
 
-            fn_grapple_update()
+            C1AA1()
 
-            Tp_changeScale()
-            fn_doSmokeNearGroundTrail()
-            tmfe_switchLegs()
-            fn_fastRun_update()
-            If isEntInAir(Game.Player.Character) Then hi = Now
+            timeStopTakedown()
+            updateStopAnim()
+            doAllMeleeAttacksTick()
+            lw()
+            If isEntInAir(Game.Player.Character) Then lastAirTime = Now
 
-            If Not gw AndAlso Not he Then
+            If Not gw AndAlso Not timeStopHasForcedMovementState Then
                 If Not fg AndAlso Now.Subtract(hx).TotalMilliseconds > 100 AndAlso isButtonJustPressed(controls.INPUT_DUCK) Then
                     gq = Not gq
                     If gq Then
-                        kr()
-                        B0AAA()
+                        cleanVariablesAfterDeath_full()
+                        stopWooshSound()
                         UI.ShowSubtitle("Walk mode: ON")
                     Else
                         UI.ShowSubtitle("Walk mode: OFF")
@@ -169,7 +180,7 @@ Partial Public Class TFlash
 
                 ' With iu set, the buttons shift: aim acts as sprint (gp) and attack acts as aim
                 ' (gn).
-                gp = ((Not iu AndAlso isButtonPressed(controls.INPUT_SPRINT)) OrElse (iu AndAlso isButtonPressed(controls.INPUT_AIM)))
+                instantMode = ((Not iu AndAlso isButtonPressed(controls.INPUT_SPRINT)) OrElse (iu AndAlso isButtonPressed(controls.INPUT_AIM)))
                 go = isButtonPressed(controls.INPUT_MOVE_UP_ONLY)
 
                 Dim DirBackwards As Boolean = isButtonPressed(controls.INPUT_MOVE_DOWN_ONLY)
@@ -179,33 +190,33 @@ Partial Public Class TFlash
 
                 gn = ((Not iu AndAlso isButtonPressed(controls.INPUT_AIM)) OrElse (iu AndAlso isButtonPressed(controls.INPUT_ATTACK)))
                 ' Sprinting always cancels walk mode.
-                If gp Then gq = False
+                If instantMode Then gq = False
 
-                fn_handle_assissin_movement()
+                kv()
                 If fq Then Exit Sub
 
-                jts_control()
+                lr()
 
-                If Not ll() Then
+                If Not getIsGrabPedNotOngoingOrActive() Then
                     ky()
                     Exit Sub
                 End If
 
-                If ek Then
-                    ek = (Now.Subtract(el).TotalMilliseconds < 1000)
-                    If Not ek Then
-                        kr()
-                        B0AAA()
+                If bTimeSlowed Then
+                    bTimeSlowed = (Now.Subtract(secsSinceClimbWall).TotalMilliseconds < 1000)
+                    If Not bTimeSlowed Then
+                        cleanVariablesAfterDeath_full()
+                        stopWooshSound()
                     End If
                 End If
 
                 ' Any movement key or fg counts as movement, unless walk mode is on. fg overrides
                 ' walk mode.
                 If (go OrElse DirBackwards OrElse CHAA1 OrElse BHAAA OrElse fg) AndAlso (Not gq OrElse fg) Then
-                    If Not dl AndAlso Not lk() Then B4AAA()
+                    If Not dl AndAlso Not getIsTimeStopWantedButNotCharged() Then toggleMode()
                 Else
                     hy = Now
-                    If dl Then B4AAA()
+                    If dl Then toggleMode()
                 End If
 
                 ' dy is stamped while speed exceeds 200, so lc(False) keeps running until 1500 ms
@@ -218,15 +229,15 @@ Partial Public Class TFlash
                         If Not CBAA1 Then
                             ' Counting down keeps the remaining indices valid if remove() takes
                             ' the item out of gu.
-                            For i As Integer = gu.Count - 1 To 0 Step -1
-                                gu.Item(i).remove()
+                            For i As Integer = trackedPeds.Count - 1 To 0 Step -1
+                                trackedPeds.Item(i).remove()
                             Next
                         End If
                     End If
                 End If
 
                 'Find entity in crosshair
-                If Not lk() Then
+                If Not getIsTimeStopWantedButNotCharged() Then
                     If Exists(it) Then
                         gd = Nothing
                         GoTo skipCapsuleStuff
@@ -293,20 +304,20 @@ skipCapsuleStuff:
                 'control thrown desired entity
                 If Exists(gd) Then
                     If CGAA1 = ᙅ.tornado Then
-                        fn_tornado_throwEnt()
+                        displayTimeStop()
 
                     ElseIf CGAA1 = ᙅ.super_melee Then
-                        fn_tornado_throwEnt()
+                        displayTimeStop()
 
                     ElseIf CGAA1 = ᙅ.thrown_light Then
-                        fn_tornado_throwEnt()
+                        displayTimeStop()
 
                     ElseIf CGAA1 = ᙅ.heart_attack Then
-                        If Not Exists(hc) Then
+                        If Not Exists(timeStopVictim) Then
                             If gd.IsAlive Then
                                 If isPed(gd) AndAlso Native.Function.Call(Of Boolean)(Hash.IS_PED_HUMAN, gd) Then
                                     If gd.Position.DistanceTo(Game.Player.Character.Position) < 10 Then
-                                        If fn_heart_hit(gd) Then fn_tornado_throwEnt()
+                                        If ld(gd) Then displayTimeStop()
                                     End If
                                 End If
                             End If
@@ -317,12 +328,12 @@ skipCapsuleStuff:
                 ' gr is reset on every pass the key is up, so Now minus gr is how long it has been
                 ' held. The menu opens after 320 ms. A release before 300 ms quick-selects
                 ' super_melee.
-                If _iskeyPressed(jd) Then
-                    gs = True
+                If _iskeyPressed(useKey) Then
+                    bPlayerScoped = True
 
 
                     'open attack mode menu
-                    If Now.Subtract(gr).TotalMilliseconds > 320 Then
+                    If Now.Subtract(TimeStealthCheck).TotalMilliseconds > 320 Then
 
 
                         If Not mAttackMode.bMenuOn Then mAttackMode.showMenu()
@@ -334,15 +345,15 @@ skipCapsuleStuff:
                         ' the index moves one step, clamped to the list, and the remainder is
                         ' dropped. A change of 60 gives 12, so one step down.
                         Dim theValue As Integer = CInt(getMouseChange_Y(False) * 0.2)
-                        gt += theValue
+                        mDoubleTapCount += theValue
 
-                        If gt < -10 Then
-                            gt = 0
+                        If mDoubleTapCount < -10 Then
+                            mDoubleTapCount = 0
                             mAttackMode.index -= 1
                             If mAttackMode.index < 0 Then mAttackMode.index = 0
 
-                        ElseIf gt > 10 Then
-                            gt = 0
+                        ElseIf mDoubleTapCount > 10 Then
+                            mDoubleTapCount = 0
                             mAttackMode.index += 1
                             If mAttackMode.index > mAttackMode.itens.Count - 1 Then mAttackMode.index = mAttackMode.itens.Count - 1
                         End If
@@ -364,13 +375,13 @@ skipCapsuleStuff:
 
 
                         'quick select super melee
-                    ElseIf gs AndAlso Now.Subtract(gr).TotalMilliseconds < 300 Then
-                        fn_quickSelectAttackMode(ᙅ.super_melee)
+                    ElseIf bPlayerScoped AndAlso Now.Subtract(TimeStealthCheck).TotalMilliseconds < 300 Then
+                        kz(ᙅ.super_melee)
 
                     End If
 
-                    gs = False
-                    gr = Now
+                    bPlayerScoped = False
+                    TimeStealthCheck = Now
 
                 End If
 
@@ -387,26 +398,26 @@ skipCapsuleStuff:
                     End If
                 End If
 
-                fn_grappleLine_update()
+                handleLightningThrow()
 
 
 
 
                 'force slow time
                 'Bullet cam
-                If gn AndAlso (Not lk() OrElse (C00A1 AndAlso Exists(B00AA) AndAlso Not B00AA.IsAttached())) Then
+                If gn AndAlso (Not getIsTimeStopWantedButNotCharged() OrElse (isLightningCharging AndAlso Exists(timeStopProp) AndAlso Not timeStopProp.IsAttached())) Then
                     If Not mg() Then
                         ' Within 1000 ms of lk(), slow motion starts fully at 0.1. Otherwise hu
                         ' falls 0.05 per pass from 1.
                         If Now.Subtract(hx).TotalMilliseconds < 1000 Then
-                            hu = 0.1
+                            mSpeedFactor = 0.1
                         End If
 
-                        Game.TimeScale = CSng(hu)
-                        If hu > 0.1 Then hu -= 0.05
+                        Game.TimeScale = CSng(mSpeedFactor)
+                        If mSpeedFactor > 0.1 Then mSpeedFactor -= 0.05
 
 
-                        If Not dl AndAlso Not lk() AndAlso Not Exists(hc) AndAlso Game.Player.Character.Weapons.Current.Hash = WeaponHash.Unarmed AndAlso Not C00A1 Then
+                        If Not dl AndAlso Not getIsTimeStopWantedButNotCharged() AndAlso Not Exists(timeStopVictim) AndAlso Game.Player.Character.Weapons.Current.Hash = WeaponHash.Unarmed AndAlso Not isLightningCharging Then
 
                             If Not anim_isPlayingPedAnim(dc.dict, "idle", 1) Then
                                 anim_playPedAnim(dc.dict, "idle", 8.0, animFlags.cancelable, False)
@@ -416,7 +427,7 @@ skipCapsuleStuff:
                     End If
                 ElseIf ht Then
                     ht = False
-                    hu = 1
+                    mSpeedFactor = 1
                     Game.TimeScale = 1
                 End If
 
@@ -435,23 +446,23 @@ skipCapsuleStuff:
 
                 End If
 
-                If fg Then ks()
+                If fg Then jumpFreeFallTick()
 
-                fn_controlImpacts()
+                mn()
 
 
                 If dl Then
 
                     If Not isEntInAir(Game.Player.Character, 5) Then
-                        kb = Game.Player.Character.Velocity
+                        peakVelocity = Game.Player.Character.Velocity
                     End If
 
 
-                    fn_cam_charging_radar_grounded()
+                    UpdateMainCamera()
 
 
                     If (Not iu AndAlso isButtonJustPressed(controls.INPUT_ATTACK)) OrElse (iu AndAlso isButtonJustPressed(controls.INPUT_DIVE)) Then
-                        fn_quickSelectAttackMode(ᙅ.super_melee)
+                        kz(ᙅ.super_melee)
                     End If
 
 
@@ -460,10 +471,10 @@ skipCapsuleStuff:
 
 
                     If DirBackwards OrElse go OrElse CHAA1 OrElse BHAAA OrElse fg Then
-                        kt(TSpeedMode.none)
+                        updateWooshSound(TSpeedMode.none)
                     Else
-                        B0AAA()
-                        kr()
+                        stopWooshSound()
+                        cleanVariablesAfterDeath_full()
                         Native.Function.Call(Hash._STOP_SCREEN_EFFECT, "MP_Celeb_Win")
                         Native.Function.Call(Hash._STOP_SCREEN_EFFECT, "MP_Celeb_Win_Out")
                         Native.Function.Call(Hash._STOP_SCREEN_EFFECT, "RaceTurbo")
@@ -474,26 +485,26 @@ skipCapsuleStuff:
                     ' Sampling happens on every 200th count only.
                     If B9AAA Mod 200 = 0 Then
                         If realExplosionInArea(Game.Player.Character.Position, 1.5) Then
-                            If Now.Subtract(eu).TotalMilliseconds > 2000 Then damagePed(Game.Player.Character, 3, 1)
+                            If Now.Subtract(timeLastEffect).TotalMilliseconds > 2000 Then damagePed(Game.Player.Character, 3, 1)
                         Else
-                            eu = Now
+                            timeLastEffect = Now
                         End If
                         Dim player_vec2 As Vector3 = Game.Player.Character.Position
 
                         'fire near the player
                         If Native.Function.Call(Of Integer)(Hash.GET_NUMBER_OF_FIRES_IN_RANGE, player_vec2.X, player_vec2.Y, player_vec2.Z, 1.5) > 0 Then
-                            If Now.Subtract(et).TotalMilliseconds > 3000 Then damagePed(Game.Player.Character, 3, 1)
+                            If Now.Subtract(timeLastSound).TotalMilliseconds > 3000 Then damagePed(Game.Player.Character, 3, 1)
                         Else
-                            et = Now
+                            timeLastSound = Now
                         End If
                     End If
 
                     ' je is the aim point: the first hit within 50 m along the camera, or the
                     ' point 50 m out.
-                    je = GameplayCamera.Position + (GameplayCamera.Direction * 50.0F)
-                    Dim result_belowVehs As RaycastResult = World.Raycast(GameplayCamera.Position, je, IntersectOptions.Everything, Game.Player.Character)
+                    lastTargetPos = GameplayCamera.Position + (GameplayCamera.Direction * 50.0F)
+                    Dim result_belowVehs As RaycastResult = World.Raycast(GameplayCamera.Position, lastTargetPos, IntersectOptions.Everything, Game.Player.Character)
                     If result_belowVehs.DitHitAnything Then
-                        je = result_belowVehs.HitCoords
+                        lastTargetPos = result_belowVehs.HitCoords
                     End If
                     Dim timeSinceDeath As Double = Native.Function.Call(Of Integer)(Hash.GET_TIME_SINCE_LAST_DEATH)
                     Dim timeSinceArrest As Double = Native.Function.Call(Of Integer)(Hash.GET_TIME_SINCE_LAST_ARREST)
@@ -517,7 +528,7 @@ skipCapsuleStuff:
 
 
                     If _isRagdoll OrElse Not Game.Player.Character.IsAlive OrElse Not Game.Player.CanControlCharacter OrElse timeSinceDeath < 2000 OrElse timeSinceArrest < 2000 OrElse _itExists Then
-                        B4AAA()
+                        toggleMode()
                         Exit Sub
                     End If
 
@@ -568,7 +579,7 @@ skipCapsuleStuff:
                             fh = (initialDir * CSng(hrzIntensity)) + (Vector3.WorldUp * 1200.0F * CSng(intensity))
 
                             ef = Now
-                            fi = False
+                            canSwitchDirections = False
                             fj = Now
 
                             play3DSound(dt & "boom2.wav", GameplayCamera.Position, False, True, 1, 25, 10000, 100)
@@ -587,14 +598,14 @@ skipCapsuleStuff:
                     pedPos.Z = CSng(getWaterHeight(getGroundPos(pedPos) + Vector3.WorldUp))
                     If Game.Player.Character.IsInWater OrElse (Game.Player.Character.Position.Z - pedPos.Z) < 1.35 Then
 
-                        If fa = -1 Then fa = ptfx_startOnEntity(Game.Player.Character, "cs_water_boat_Jetmax_bow", "scr_armenian1", New Vector3(-0.5F, -1.8F, -0.5F), Vector3.Zero, 2)
-                        If BDAAA <> -1 Then
-                            ptfx_stop(BDAAA)
-                            BDAAA = -1
+                        If storedMeleeRay = -1 Then storedMeleeRay = ptfx_startOnEntity(Game.Player.Character, "cs_water_boat_Jetmax_bow", "scr_armenian1", New Vector3(-0.5F, -1.8F, -0.5F), Vector3.Zero, 2)
+                        If mVomitRay <> -1 Then
+                            ptfx_stop(mVomitRay)
+                            mVomitRay = -1
                         End If
-                        If CDAA1 <> -1 Then
-                            ptfx_stop(CDAA1)
-                            CDAA1 = -1
+                        If mDrawLineRay <> -1 Then
+                            ptfx_stop(mDrawLineRay)
+                            mDrawLineRay = -1
                         End If
 
 
@@ -616,18 +627,18 @@ skipCapsuleStuff:
 
                     Else
                         fb = False
-                        If fa <> -1 Then
-                            ptfx_stop(fa)
-                            fa = -1
+                        If storedMeleeRay <> -1 Then
+                            ptfx_stop(storedMeleeRay)
+                            storedMeleeRay = -1
                         End If
 
                         If Not fg AndAlso Not ih AndAlso (Now.Subtract(gm).TotalMilliseconds > 2000) Then
                             gm = Now
 
                         ElseIf fg Then
-                            If gl <> -1 Then
-                                ptfx_stop(gl)
-                                gl = -1
+                            If fireTrapRay <> -1 Then
+                                ptfx_stop(fireTrapRay)
+                                fireTrapRay = -1
                             End If
                         End If
 
@@ -637,7 +648,7 @@ skipCapsuleStuff:
                     ' Falling more than 10 m above dry ground outside fg, fq and ih, or being
                     ' attached, leaves the run.
                     If (Not fg AndAlso Not fq AndAlso isEntInAir(Game.Player.Character) AndAlso Not isEntOverWater(Game.Player.Character, -1) AndAlso Game.Player.Character.Position.Z - getGroundPos(Game.Player.Character.Position).Z > 10 AndAlso Not ih) OrElse Game.Player.Character.IsAttached() Then
-                        B4AAA()
+                        toggleMode()
                         Exit Sub
                     End If
 
@@ -690,10 +701,10 @@ skipCapsuleStuff:
                     Dim _addVelocity As Double = 0.08 * _slowFactor
                     Dim _preferedAnim As String = "idle"
                     Dim _speed As Double = 0
-                    C7AA1 = dc
+                    anim_swim = dc
 
                     If go Then
-                        If gp AndAlso bCanChangeCamPitch AndAlso Not CHAA1 AndAlso Not BHAAA Then
+                        If instantMode AndAlso bCanChangeCamPitch AndAlso Not CHAA1 AndAlso Not BHAAA Then
                             _preferedAnim = "sprint"
                             _speed = 1700
                         Else
@@ -705,15 +716,15 @@ skipCapsuleStuff:
                         _preferedAnim = "sprint"
                         _speed = 700
 
-                        If gp AndAlso Not _aimingHeavyWeapon Then
+                        If instantMode AndAlso Not _aimingHeavyWeapon Then
                             _speed = 700
                         End If
                     ElseIf CHAA1 OrElse BHAAA Then
                         _speed = 700
                     End If
 
-                    Dim _isMoving As Boolean = Not ll()
-                    If Not ((Not bCanChangeCamPitch AndAlso (Not usingController() OrElse Not gp)) OrElse _isMoving OrElse _itExists) Then
+                    Dim _isMoving As Boolean = Not getIsGrabPedNotOngoingOrActive()
+                    If Not ((Not bCanChangeCamPitch AndAlso (Not usingController() OrElse Not instantMode)) OrElse _isMoving OrElse _itExists) Then
 
                         ep += (eo - ep) * 0.5
 
@@ -736,25 +747,25 @@ skipCapsuleStuff:
                         If fg OrElse fq Then Exit Sub
 
 
-                        If ev <= 0 Then getSoundID(ev)
-                        If ex Then
-                            ex = False
-                            If ev > 0 Then
-                                playSoundFromEntity(ev, "Helicopter_Wind_Idle", Game.Player.Character, "BASEJUMPS_SOUNDS")
+                        If soundLoop_waterTow <= 0 Then getSoundID(soundLoop_waterTow)
+                        If soundLoop_waterTow_done Then
+                            soundLoop_waterTow_done = False
+                            If soundLoop_waterTow > 0 Then
+                                playSoundFromEntity(soundLoop_waterTow, "Helicopter_Wind_Idle", Game.Player.Character, "BASEJUMPS_SOUNDS")
                             End If
                         End If
 
                         ' This always replaces the speeds picked above, which only decide the
                         ' animation. Without sprint the speed is 1500. Sprint gives 5000, and
                         ' sprint with aim gives 15000.
-                        If Not gp Then
+                        If Not instantMode Then
                             _speed = 1500
                             im = TSpeedMode.low
-                            If Not ey Then stopSound(ew)
-                            ey = True
+                            If Not soundLoop_waterFall_done Then stopSound(soundLoop_waterFall)
+                            soundLoop_waterFall_done = True
                         Else
-                            If ew <= 0 Then getSoundID(ew)
-                            If ey Then ey = False
+                            If soundLoop_waterFall <= 0 Then getSoundID(soundLoop_waterFall)
+                            If soundLoop_waterFall_done Then soundLoop_waterFall_done = False
 
                             If gn Then
                                 bUsingTurbo = True
@@ -770,13 +781,13 @@ skipCapsuleStuff:
 
 
                     Else
-                        If Not ex Then
-                            stopSound(ev)
-                            ex = True
+                        If Not soundLoop_waterTow_done Then
+                            stopSound(soundLoop_waterTow)
+                            soundLoop_waterTow_done = True
                         End If
-                        If Not ey Then
-                            stopSound(ew)
-                            ey = True
+                        If Not soundLoop_waterFall_done Then
+                            stopSound(soundLoop_waterFall)
+                            soundLoop_waterFall_done = True
                         End If
                     End If
 
@@ -785,7 +796,7 @@ skipCapsuleStuff:
                     ' on reaching 15000 and is rearmed below it.
                     If Not ff = _speed Then
                         'play screen effect
-                        il = True
+                        jumpDeselectPressed = True
                         If _speed = 1500 Then
                             Native.Function.Call(Hash._STOP_SCREEN_EFFECT, "MP_Celeb_Win")
                             Native.Function.Call(Hash._STOP_SCREEN_EFFECT, "RaceTurbo")
@@ -802,7 +813,7 @@ skipCapsuleStuff:
                             Native.Function.Call(Hash._START_SCREEN_EFFECT, "RaceTurbo", 0, True)
 
                         Else
-                            If C8AA1 IsNot Nothing Then C8AA1.FieldOfView = 50
+                            If mCam IsNot Nothing Then mCam.FieldOfView = 50
                         End If
                         If jz AndAlso _speed <> 1500 AndAlso _speed > 0 Then
                             jz = False
@@ -823,13 +834,13 @@ skipCapsuleStuff:
                     End If
 
 
-                    If BEAAA Then
-                        BEAAA = Now.Subtract(CEAA1).TotalMilliseconds < 500
-                        If Not BEAAA Then
-                            stopSound(fk)
+                    If soundLoop_jetpack_done Then
+                        soundLoop_jetpack_done = Now.Subtract(timeJumpDirChanged).TotalMilliseconds < 500
+                        If Not soundLoop_jetpack_done Then
+                            stopSound(soundLoop_jetpack)
                         End If
                     End If
-                    If C8AA1 IsNot Nothing Then
+                    If mCam IsNot Nothing Then
 
                         Dim _targetFov As Integer = 70
                         If _speed = 5000 Then
@@ -839,21 +850,21 @@ skipCapsuleStuff:
                         End If
                         ' FOV moves 10% per pass toward 70, 75 or 100. From 70 toward 100 it goes
                         ' 73, then 75.7.
-                        C8AA1.FieldOfView += (_targetFov - C8AA1.FieldOfView) * 0.1
+                        mCam.FieldOfView += (_targetFov - mCam.FieldOfView) * 0.1
                     End If
                     If _speed = 15000 Then
                         ' Counts passes at 15000 and adds them to eg's target, so turbo keeps
                         ' accelerating.
-                        BBAAA += 1
+                        timeNoNPCwasNear += 1
                     Else
-                        BBAAA = 0
+                        timeNoNPCwasNear = 0
                     End If
 
                     ' At 15000 with a factor of 2, this gives 15000 × 0.16 = 2400.
                     _speed = _speed * _addAnimSpeed
 
                     ' eg moves 5% per pass toward its target: from 0 toward 2400 it reaches 120.
-                    eg += (_speed + BBAAA - eg) * 0.05
+                    eg += (_speed + timeNoNPCwasNear - eg) * 0.05
 
                     Native.Function.Call(CType(&HE46A3FCBDE2A1B1UL, Hash), Game.Player.Character, System.Math.Max(80, eg * 2))
 
@@ -943,36 +954,36 @@ skipCapsuleStuff:
                     If Not bCanChangeCamPitch OrElse _isMoving OrElse _itExists Then _preferedAnim = ""
 
                     If _preferedAnim = "" OrElse _preferedAnim = "idle" Then
-                        If ds <> "" Then
-                            anim_stopPedAnim(C7AA1.dict, ds, 50)
-                            ds = ""
+                        If scubaExtraAnim <> "" Then
+                            anim_stopPedAnim(anim_swim.dict, scubaExtraAnim, 50)
+                            scubaExtraAnim = ""
                         End If
                     Else
 
-                        If Not anim_isPlayingPedAnim(C7AA1.dict, _preferedAnim, 1) Then
+                        If Not anim_isPlayingPedAnim(anim_swim.dict, _preferedAnim, 1) Then
                             If timeSinceLastAnimPlay() > 100 Then
                                 Game.Player.Character.Task.ClearAllImmediately()
                                 Dim animSpeed As Double = 30
                                 ' hy is stamped whenever no movement key is held. So the fast
                                 ' start applies when sprinting, within 1 s of lk(), or after
                                 ' movement has been held for over a second.
-                                If gp OrElse Now.Subtract(hx).TotalMilliseconds < 1000 OrElse Now.Subtract(hy).TotalMilliseconds > 1000 Then
+                                If instantMode OrElse Now.Subtract(hx).TotalMilliseconds < 1000 OrElse Now.Subtract(hy).TotalMilliseconds > 1000 Then
                                     animSpeed = 200
                                     hv = 1.0 'make full speed
                                     B8AAA = 1 'make V-max
                                 End If
-                                anim_playPedAnim(C7AA1.dict, _preferedAnim, System.Math.Max(8, (animSpeed * B20AA)), animFlags.loop Or animFlags.upperBodyOnly, False)
+                                anim_playPedAnim(anim_swim.dict, _preferedAnim, System.Math.Max(8, (animSpeed * B20AA)), animFlags.loop Or animFlags.upperBodyOnly, False)
                             End If
                         Else
                             ' At turbo with a factor of 1: 120 × 0.16 × 1 × 1 × 1 = 19.2.
-                            anim_setAnimSpeed(C7AA1.dict, _preferedAnim, 120 * _addVelocity * B8AAA * hv * B20AA)
+                            anim_setAnimSpeed(anim_swim.dict, _preferedAnim, 120 * _addVelocity * B8AAA * hv * B20AA)
                         End If
 
                     End If
 
 
                     'current animation has changed
-                    If ds <> _preferedAnim Then
+                    If scubaExtraAnim <> _preferedAnim Then
                         ' Changing animation halves eg, and idle zeroes it, so speed rebuilds
                         ' through the 5% easing.
                         eg = eg * 0.5
@@ -982,17 +993,17 @@ skipCapsuleStuff:
                     If _preferedAnim = "idle" Then
                         eg = 0
                     End If
-                    ds = _preferedAnim
+                    scubaExtraAnim = _preferedAnim
 
                 Else
                     eg = 0
 
-                    If Now.Subtract(ji).TotalMilliseconds < 1000 Then
+                    If Now.Subtract(toggleOffTime).TotalMilliseconds < 1000 Then
                         B3AAA()
                     End If
                     'end effect if applicable
-                    If il Then
-                        il = False
+                    If jumpDeselectPressed Then
+                        jumpDeselectPressed = False
                         Native.Function.Call(Hash._STOP_SCREEN_EFFECT, "MP_Celeb_Win")
                         Native.Function.Call(Hash._STOP_SCREEN_EFFECT, "MP_Celeb_Win_Out")
                         Native.Function.Call(Hash._STOP_SCREEN_EFFECT, "RaceTurbo")

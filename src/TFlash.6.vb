@@ -7,7 +7,7 @@ Partial Public Class TFlash
     Inherits Script
 
     Private df As THelper.TAnimDict
-    Private B8AAA As Double
+    Private B8AAA As Double = 0.5
     Private dm As Keys
     Private dn As Keys
     Private dp As CustomIniFile
@@ -31,27 +31,27 @@ Partial Public Class TFlash
     Private ig As Vector3
     Private ii As Boolean
     Private Shared ij As Date
-    Private iv As Keys
-    Private iw As Keys
-    Private ix As Keys
-    Private iy As Keys
+    Private iv As Keys = Keys.D1
+    Private iw As Keys = Keys.D2
+    Private ix As Keys = Keys.D3
+    Private iy As Keys = Keys.D4
     Private B40AA As TSuitClass
     Private jb As Boolean
     Private jl As Date
     Private jm As Boolean
     Private jn As Boolean
     Private kh As Double
-    Private ki As Boolean
+    Private ki As Boolean = True
     Private Shared go As Boolean
     Private Shared BHAAA As Boolean
     Private Shared CHAA1 As Boolean
-    Private Shared B20AA As Double
-    Private Shared ik As Vector3
-    Private Shared jc As Double
+    Private Shared B20AA As Double = 1
+    Private Shared ik As Vector3 = Vector3.WorldDown * 1000.0F
+    Private Shared jc As Double = 0.1
 
     Private Sub lw()
         ' Wall probing is skipped during a dive or inside a vehicle.
-        If ll() AndAlso Not fg AndAlso Not THelper.Exists(it) Then
+        If getIsGrabPedNotOngoingOrActive() AndAlso Not fg AndAlso Not THelper.Exists(it) Then
             Dim found As Boolean = False
             If dl AndAlso go Then
                 Dim ped As Entity = Game.Player.Character
@@ -143,7 +143,7 @@ Partial Public Class TFlash
                     ' unless the character is airborne.
                     If System.Math.Abs(startPos.Z - ray.HitCoords.Z) > 0.2 AndAlso (Now.Subtract(ij).TotalMilliseconds > 200 OrElse inAir) Then
                         If ray.HitCoords.Z > ik.Z Then
-                            If ll() Then
+                            If getIsGrabPedNotOngoingOrActive() Then
                                 ij = Now
                                 ' When moving slowly with go set, the target is one unit above the
                                 ' step so the character clears it.
@@ -173,7 +173,7 @@ Partial Public Class TFlash
             Next
 
             ' An upward correction needs ll(), but pulling down to lower ground does not.
-            If ik <> startPos AndAlso (ll() OrElse ik.Z < startPos.Z) Then
+            If ik <> startPos AndAlso (getIsGrabPedNotOngoingOrActive() OrElse ik.Z < startPos.Z) Then
                 ' Positive when the character stands less than 0.95 above the target, which lifts
                 ' it. For example, Z 10 over a target of 9.5 gives 0.45, and over 8.5 gives -0.55,
                 ' which pulls it down.
@@ -221,7 +221,7 @@ Partial Public Class TFlash
 
     Private Sub C3AA1(sender As Object, e As EventArgs) Handles Me.Tick
         If md() Then
-            km()
+            menuDisplayTick()
             mMenu.menuTick()
             mAttackMode.menuTick()
             ' Runs the helper roughly every 1000 / dr ticks.
@@ -251,8 +251,8 @@ Partial Public Class TFlash
                     If jb AndAlso C40A1 IsNot Nothing Then
                         gq = Not gq
                         If gq Then
-                            kr()
-                            B0AAA()
+                            cleanVariablesAfterDeath_full()
+                            stopWooshSound()
                             UI.ShowSubtitle("Walk mode: ON")
                         Else
                             UI.ShowSubtitle("Walk mode: OFF")
@@ -263,24 +263,24 @@ Partial Public Class TFlash
 
             If jb AndAlso C40A1 IsNot Nothing Then
                 If e.KeyCode = iv Then
-                    CGAA1 = TAttackModeEnum.super_melee
+                    CGAA1 = ᙅ.super_melee
                     ' Hotkeys save the attack mode as its integer value and keep the menu index in
                     ' step with it.
                     dp.WriteINI("attackMode", "general", CStr(CInt(CGAA1)))
                     mAttackMode.index = 0
                     ls()
                 ElseIf e.KeyCode = iw Then
-                    CGAA1 = TAttackModeEnum.tornado
+                    CGAA1 = ᙅ.tornado
                     dp.WriteINI("attackMode", "general", CStr(CInt(CGAA1)))
                     mAttackMode.index = 1
                     ls()
                 ElseIf e.KeyCode = ix Then
-                    CGAA1 = TAttackModeEnum.heart_attack
+                    CGAA1 = ᙅ.heart_attack
                     dp.WriteINI("attackMode", "general", CStr(CInt(CGAA1)))
                     mAttackMode.index = 2
                     ls()
                 ElseIf e.KeyCode = iy Then
-                    CGAA1 = TAttackModeEnum.thrown_light
+                    CGAA1 = ᙅ.thrown_light
                     dp.WriteINI("attackMode", "general", CStr(CInt(CGAA1)))
                     mAttackMode.index = 3
                     ls()
@@ -305,7 +305,7 @@ Partial Public Class TFlash
             If Not mMenu.userInputInProgress() Then
                 If mMenu.keyDown(e.KeyCode) = TMenu.menuResult.selectItem Then
                     If mMenu.selectedItem().name.StartsWith("nopowers") Then
-                        If dl Then B4AAA()
+                        If dl Then toggleMode()
                         mb(True, True, True)
                     ElseIf mMenu.selectedItem().name.StartsWith("suit_") Then
                         If jb Then
@@ -323,19 +323,19 @@ Partial Public Class TFlash
                         ' The colour is also written into the worn suit's file, so it follows the
                         ' suit.
                         ma()
-                        kr()
+                        cleanVariablesAfterDeath_full()
                     ElseIf mMenu.selectedItem().name = "set_color_g" Then
                         ip = System.Math.Max(0, System.Math.Min(255, mMenu.getUserInp_Integer(ip, "Define the Green component of the Ray color", CStr(ip), 10)))
                         mMenu.selectedItem().value = CStr(ip)
                         dp.WriteINI("fxColor_g", "ray_colors", CStr(ip))
                         ma()
-                        kr()
+                        cleanVariablesAfterDeath_full()
                     ElseIf mMenu.selectedItem().name = "set_color_b" Then
                         B30AA = System.Math.Max(0, System.Math.Min(255, mMenu.getUserInp_Integer(B30AA, "Define the Blue component of the Ray color", CStr(B30AA), 10)))
                         mMenu.selectedItem().value = CStr(B30AA)
                         dp.WriteINI("fxColor_b", "ray_colors", CStr(B30AA))
                         ma()
-                        kr()
+                        cleanVariablesAfterDeath_full()
                     ElseIf mMenu.selectedItem().name = "set_color_flash_cw" Then
                         io = 255
                         ip = 100
@@ -345,7 +345,7 @@ Partial Public Class TFlash
                         dp.WriteINI("fxColor_b", "ray_colors", CStr(B30AA))
                         ma()
                         UI.ShowSubtitle("New color set...")
-                        kr()
+                        cleanVariablesAfterDeath_full()
                     ElseIf mMenu.selectedItem().name = "set_color_zoom_cw" Then
                         io = 50
                         ip = 100
@@ -355,14 +355,14 @@ Partial Public Class TFlash
                         dp.WriteINI("fxColor_b", "ray_colors", CStr(B30AA))
                         ma()
                         UI.ShowSubtitle("New color set...")
-                        kr()
+                        cleanVariablesAfterDeath_full()
                     ElseIf mMenu.selectedItem().name = "rayMode" Then
-                        ge = CType(ge + 1, TRayMode)
+                        ge = CType(ge + 1, ᙄ)
                         ' Cycles through values 0 to 2, then back to disabled.
-                        If ge > 2 Then ge = TRayMode.disabled
+                        If ge > 2 Then ge = ᙄ.disabled
                         mMenu.selectedItem().value = kx()
                         dp.WriteINI("rayMode", "general", CStr(CInt(ge)))
-                        kr()
+                        cleanVariablesAfterDeath_full()
                     ElseIf mMenu.selectedItem().name = "autoSlowMo" Then
                         ' Toggles between 1 and 0.2. The menu shows True for 1.
                         If B20AA = 1 Then
@@ -384,9 +384,9 @@ Partial Public Class TFlash
                         ' While the mod is enabled, any worn suit is removed before the flag
                         ' flips.
                         If jb AndAlso C40A1 IsNot Nothing Then mb(True, True, True)
-                        If dl Then B4AAA()
+                        If dl Then toggleMode()
                         jb = Not jb
-                        If dl Then B4AAA()
+                        If dl Then toggleMode()
                         mMenu.selectedItem().value = CStr(jb)
                         dp.WriteINIBool("bEnabled", "general", jb)
                     ElseIf mMenu.selectedItem().name = "timeScaleDesired" Then
@@ -425,14 +425,14 @@ Partial Public Class TFlash
     Private Function mb(fullRemove As Boolean, Optional removeParts As Boolean = True, Optional restoreWanted As Boolean = True) As Boolean
         If C40A1 IsNot Nothing Then
             kh = 0
-            kr()
-            B0AAA()
-            If lk() Then
-                If fq Then ku()
-                If he Then lh()
-                If C00A1 Then B2AAA()
+            cleanVariablesAfterDeath_full()
+            stopWooshSound()
+            If getIsTimeStopWantedButNotCharged() Then
+                If fq Then endTrick()
+                If timeStopHasForcedMovementState Then timeStopMurder()
+                If isLightningCharging Then releaseLightningObject()
             End If
-            kn()
+            DestroySpecialCamera()
             Game.TimeScale = 1
             ' The wanted level is read before the resets below so it can be put back afterwards.
             Dim wanted As Integer = Game.Player.WantedLevel
@@ -455,7 +455,7 @@ Partial Public Class TFlash
 
     Private Sub mc(suit As TSuitClass.TSuit)
         Dim wanted As Integer = Game.Player.WantedLevel
-        If dl Then B4AAA()
+        If dl Then toggleMode()
         If C40A1 IsNot suit Then
             Dim freshEquip As Boolean = True
             If C40A1 IsNot Nothing Then
@@ -510,7 +510,7 @@ Partial Public Class TFlash
                     Game.Player.Character.Velocity = fh
                 End If
                 ef = Now
-                fi = True
+                canSwitchDirections = True
                 fj = Now
                 B8AAA = 1
                 hv = 1
@@ -530,7 +530,7 @@ Partial Public Class TFlash
         If THelper.anim_isPlayingPedAnim(dc.dict, "wstop_r_0", 1) AndAlso THelper.anim_getAnimTime(dc.dict, "wstop_r_0") > 0.25 Then THelper.anim_stopPedAnim(dc.dict, "wstop_r_0", 2)
         ' Walk stops are cut after a quarter and run stops after half. Only a playing run stop, or
         ' jn, keeps this True.
-        Return jn OrElse THelper.anim_isPlayingPedAnim(dc.dict, "rstop_l", 1) OrElse THelper.anim_isPlayingPedAnim(dc.dict, "rstop_r", 1)
+        Return stopAnimActive OrElse THelper.anim_isPlayingPedAnim(dc.dict, "rstop_l", 1) OrElse THelper.anim_isPlayingPedAnim(dc.dict, "rstop_r", 1)
     End Function
 
 End Class

@@ -16,14 +16,14 @@ Partial Public Class TFlash : Inherits Script
     Private scubaSpeed As Double
     Private scubaExtraAnim As String
 
-    Private soundLoop_waterTow As Integer
-    Private soundLoop_waterFall As Integer
-    Private soundLoop_waterTow_done As Boolean
-    Private soundLoop_waterFall_done As Boolean
+    Private soundLoop_waterTow As Integer = -1
+    Private soundLoop_waterFall As Integer = -1
+    Private soundLoop_waterTow_done As Boolean = True
+    Private soundLoop_waterFall_done As Boolean = True
 
     Private swimSpinAcc As Double
 
-    Private soundLoop_jetpack As Integer
+    Private soundLoop_jetpack As Integer = -1
     Private soundLoop_jetpack_done As Boolean
 
     Private lastAirTime As DateTime
@@ -52,7 +52,7 @@ Partial Public Class TFlash : Inherits Script
     Private peakVelocity As Vector3
 
     Private jackAnimDict As String
-    Private jackAnimDictDefault As String
+    Private jackAnimDictDefault As String = "veh@truck@mixer@ds@enter_exit"
 
     'stuck ped unstucking
     Private Shared stuckPeds As List(Of Ped)
@@ -64,7 +64,7 @@ Partial Public Class TFlash : Inherits Script
     Private Shared currentHijackVehicle As Vehicle
 
     Private Sub updateStopAnim()
-        Dim disable As Boolean = shouldDisableControls()
+        Dim disable As Boolean = mg()
 
         ' Controls are only re-enabled when they change from disabled to enabled, not on every
         ' frame.
@@ -102,7 +102,7 @@ Partial Public Class TFlash : Inherits Script
                     THelper.ptfx_triggerOnPedBone(Game.Player.Character, stopAnimBone, "scr_carsteal4_tyre_spiked", "scr_carsteal3",
                                                   New Vector3(0, 0, 0), New Vector3(0, 0, 0), 0.5)
 
-                    Native.Function.Call(CType(&H77168D722C58B2FCUL, Hash), rnd.NextDouble() * 0.5)
+                    Native.Function.Call(CType(&H77168D722C58B2FCUL, Hash), ec.NextDouble() * 0.5)
 
                     ' On the first skid frame, the animation is snapped to the skid point and
                     ' nearly frozen at 0.001. Later frames run at stopAnimSkidSpeed.
@@ -140,18 +140,18 @@ Partial Public Class TFlash : Inherits Script
     Private Sub toggleMode()
         Dim noOffset As Vector3
 
-        anim_scuba = Not anim_scuba
+        dl = Not dl
 
         ' Toggling again within 1000 ms halves the mode speed and drops the boost. instantMode is
         ' checked after this, so it overrides that penalty with full values.
         If Now.Subtract(lastToggleTime).TotalMilliseconds < 1000 Then
-            scubaSpeed = 0.5
-            toggleBoost = 0
+            B8AAA = 0.5
+            hv = 0
         End If
 
         If instantMode Then
-            scubaSpeed = 1
-            toggleBoost = 1
+            B8AAA = 1
+            hv = 1
         End If
 
         lastToggleTime = Now
@@ -160,7 +160,7 @@ Partial Public Class TFlash : Inherits Script
         ' when toggling.
         Dim startVelocity As Vector3 = Game.Player.Character.Velocity
 
-        resetModeState()
+        B3AAA()
 
         pendingReset = True
         pendingEffectReset = True
@@ -175,10 +175,10 @@ Partial Public Class TFlash : Inherits Script
             soundLoop_waterFall_done = True
         End If
 
-        stuckPeds.Clear()
+        ib.Clear()
         THelper.meleeAttacksVictims.Clear()
 
-        resetSpeedEffects()
+        stopWooshSound()
 
         Game.Player.Character.ResetAlpha()
         swimSpinAcc = 0
@@ -193,34 +193,34 @@ Partial Public Class TFlash : Inherits Script
             THelper.stopSound(soundLoop_jetpack)
         End If
 
-        clearModeEffects()
+        cleanVariablesAfterDeath_full()
 
         ' Turning on is refused, and the flag put back, when no unlocked suit is active, the
         ' player is ragdolled, dead or not in control, or a hijack vehicle exists.
-        If anim_scuba Then
-            If Not suitActive OrElse suitLocked OrElse currentSuit Is Nothing Then
-                anim_scuba = False
+        If dl Then
+            If Not jb OrElse suitLocked OrElse C40A1 Is Nothing Then
+                dl = False
                 Return
             End If
 
-            If Game.Player.Character.IsRagdoll OrElse Not Game.Player.Character.IsAlive OrElse Not Game.Player.CanControlCharacter OrElse THelper.Exists(currentHijackVehicle) Then
-                anim_scuba = False
+            If Game.Player.Character.IsRagdoll OrElse Not Game.Player.Character.IsAlive OrElse Not Game.Player.CanControlCharacter OrElse THelper.Exists(it) Then
+                dl = False
                 Return
             End If
 
             ' Also refused in mid-air more than 3 units above ground, unless gliding is enabled or
             ' the player is in water.
-            If THelper.isEntInAir(Game.Player.Character) AndAlso Game.Player.Character.Position.Z - THelper.getGroundPos(Game.Player.Character.Position).Z > 3 AndAlso Not glideEnabled AndAlso Not Game.Player.Character.IsInWater Then
-                anim_scuba = False
+            If THelper.isEntInAir(Game.Player.Character) AndAlso Game.Player.Character.Position.Z - THelper.getGroundPos(Game.Player.Character.Position).Z > 3 AndAlso Not ih AndAlso Not Game.Player.Character.IsInWater Then
+                dl = False
                 Return
             End If
         End If
 
-        applyModeVisuals()
+        DestroySpecialCamera()
 
         stopAnimActive = False
 
-        If Not anim_scuba Then
+        If Not dl Then
             toggledOff = True
             toggleOffTime = Now
 
@@ -234,7 +234,7 @@ Partial Public Class TFlash : Inherits Script
 
             lastStopTime = Now
 
-            resetSpeedEffects()
+            stopWooshSound()
 
             If THelper.isEntOverWater(Game.Player.Character, 2) OrElse Game.Player.Character.IsInWater Then
                 Game.Player.Character.Velocity = Vector3.Zero
@@ -242,7 +242,7 @@ Partial Public Class TFlash : Inherits Script
 
             ' Hard-stop thresholds grow with speedScale. At speedScale 1, more than 500 speed or a
             ' peak fall under -300 counts as hard; at 0.5 the limits are 250 and -150.
-            If startVelocity.Length() > 500 * speedScale OrElse peakVelocity.Z < -300 * speedScale Then
+            If startVelocity.Length() > 500 * B20AA OrElse peakVelocity.Z < -300 * B20AA Then
                 ' Over water or in water there is no skid animation, only a splash effect.
                 stopAnimActive = Not (THelper.isEntOverWater(Game.Player.Character, -1) OrElse Game.Player.Character.IsInWater)
                 stopAnimStart = Now
@@ -253,7 +253,7 @@ Partial Public Class TFlash : Inherits Script
                     ' Ground contact within the last second picks the landing roll instead of a
                     ' running skid stop.
                     If Now.Subtract(lastAirTime).TotalMilliseconds > 1000 Then
-                        If rnd.NextDouble() < 0.5 Then
+                        If ec.NextDouble() < 0.5 Then
                             stopAnimName = "rstop_l"
                             stopAnimBone = Bone.SKEL_L_Foot
                         Else
@@ -261,7 +261,7 @@ Partial Public Class TFlash : Inherits Script
                             stopAnimBone = Bone.SKEL_R_Foot
                         End If
 
-                        stopAnimDict = anim_run.dict
+                        stopAnimDict = dc.dict
                         ' Skid times are compared with anim_getAnimTime in updateStopAnim.
                         ' Durations are milliseconds held in Short fields, so they cannot exceed
                         ' 32767.
@@ -273,7 +273,7 @@ Partial Public Class TFlash : Inherits Script
                         stopAnimSkidDuration = 500
                     Else
                         stopAnimName = "land_roll"
-                        stopAnimDict = anim_normal.dict
+                        stopAnimDict = animSkydive.dict
                         stopAnimSkidTime = 0.2715
                         stopAnimSpeedLate = 1.2
                         stopAnimSpeedEarly = 2
@@ -294,21 +294,21 @@ Partial Public Class TFlash : Inherits Script
             Else
                 ' Medium stops give controls back through updateStopAnim, and slow stops give them
                 ' back at once.
-                If startVelocity.Length() > 100 * speedScale Then
+                If startVelocity.Length() > 100 * B20AA Then
                     Game.Player.Character.Velocity = Vector3.Zero
 
-                    If rnd.NextDouble() < 0.5 Then
-                        THelper.anim_playPedAnim(anim_run.dict, "rstop_l", 20, THelper.animFlags.unk3, False)
+                    If ec.NextDouble() < 0.5 Then
+                        THelper.anim_playPedAnim(dc.dict, "rstop_l", 20, THelper.animFlags.unk3, False)
                     Else
-                        THelper.anim_playPedAnim(anim_run.dict, "rstop_r", 20, THelper.animFlags.unk3, False)
+                        THelper.anim_playPedAnim(dc.dict, "rstop_r", 20, THelper.animFlags.unk3, False)
                     End If
                 Else
                     Game.Player.Character.Velocity = Vector3.Zero
 
-                    If rnd.NextDouble() < 0.5 Then
-                        THelper.anim_playPedAnim(anim_run.dict, "wstop_l_0", 8, THelper.animFlags.unk3, False)
+                    If ec.NextDouble() < 0.5 Then
+                        THelper.anim_playPedAnim(dc.dict, "wstop_l_0", 8, THelper.animFlags.unk3, False)
                     Else
-                        THelper.anim_playPedAnim(anim_run.dict, "wstop_r_0", 8, THelper.animFlags.unk3, False)
+                        THelper.anim_playPedAnim(dc.dict, "wstop_r_0", 8, THelper.animFlags.unk3, False)
                     End If
 
                     enableControls()
@@ -326,7 +326,7 @@ Partial Public Class TFlash : Inherits Script
                 THelper.playSoundFromEntity(-1, "FBI_HEIST_SETUP_1_Car_Park_Skid_CR", Game.Player.Character, "")
             End If
 
-            Native.Function.Call(CType(&H77168D722C58B2FCUL, Hash), rnd.NextDouble() * 0.25)
+            Native.Function.Call(CType(&H77168D722C58B2FCUL, Hash), ec.NextDouble() * 0.25)
         End If
     End Sub
 
@@ -343,7 +343,7 @@ Partial Public Class TFlash : Inherits Script
         Try
             If THelper.Exists(veh) Then
                 ' Turns the mode off first, which runs its full stop and reset path.
-                If anim_scuba Then
+                If dl Then
                     toggleMode()
                 End If
 

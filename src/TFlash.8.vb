@@ -13,10 +13,10 @@ Partial Public Class TFlash
 
 #Region "Hijack"
 
-    Private C70A1 As Keys
+    Private C70A1 As Keys = Keys.F
     Private kf As Vehicle
-    Private kg As Integer
-    Private kj As List(Of Entity)
+    Private kg As Integer = -1
+    Private kj As New List(Of Entity)
 #End Region
 
 #Region "Class Init"
@@ -35,7 +35,7 @@ Partial Public Class TFlash
             End If
         End If
 
-        If lk() Then
+        If getIsTimeStopWantedButNotCharged() Then
             Return
         End If
 
@@ -82,7 +82,7 @@ Partial Public Class TFlash
 
                     Dim fg3 As Boolean = False
                     If dl Then
-                        B4AAA()
+                        toggleMode()
                     End If
                     If fg Then
                         fg = False
@@ -140,7 +140,7 @@ Partial Public Class TFlash
                         End If
                         ky()
 
-                        kt(CType(-1, TSpeedMode))
+                        updateWooshSound(CType(-1, TSpeedMode))
                     Loop
 
                     setCollision(Game.Player.Character, True, True)
@@ -152,10 +152,10 @@ Partial Public Class TFlash
                         anim_stopPedAnim(dc.dict, "sprint", 2)
                     End If
 
-                    B0AAA()
+                    stopWooshSound()
 
                     If m_bSpecialVeh Then
-                        kr()
+                        cleanVariablesAfterDeath_full()
                         Dim driver As Ped = veh.GetPedOnSeat(VehicleSeat.Driver)
                         If Exists(driver) Then
                             driver.Task.ClearAll()
@@ -173,7 +173,7 @@ Partial Public Class TFlash
                         End If
                         Native.Function.Call(Hash.TASK_WARP_PED_INTO_VEHICLE, Game.Player.Character, veh, -1)
                     Else
-                        C4AA1(veh, forceIn)
+                        jackVehicle(veh, forceIn)
                     End If
 
                     ' Recording the vehicle blocks the hijack prompt, because the check at 84

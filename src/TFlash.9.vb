@@ -272,9 +272,9 @@ Public Partial Class TFlash
             Game.Player.Character.Velocity = Vector3.Zero
             THelper.anim_stopPedAnim(animDict, anim, 2)
             target = Nothing
-            ek = True
-            el = Now
-            B0AAA()
+            bTimeSlowed = True
+            secsSinceClimbWall = Now
+            stopWooshSound()
             If gn = False Then
                 Game.TimeScale = 1.0
             End If
@@ -340,7 +340,7 @@ Public Partial Class TFlash
             ' The phase is picked by anim_time. Within 0.01 of chargeTime the player aims. Within
             ' animTimeAmountForHit of hitTime the hit happens: with hitTime 0.5 and the default
             ' 0.03, that window is 0.47 to 0.53. At any other time the animation is sped through.
-            If Math.Abs(anim_time - chargeTime) < 0.01 Then
+            If System.Math.Abs(anim_time - chargeTime) < 0.01 Then
                 Game.TimeScale = 0.1
 
                 If im > 1 Then
@@ -355,7 +355,7 @@ Public Partial Class TFlash
                 End If
 
                 Game.Player.Character.Rotation = THelper.directionToRotation(attackDir, 0)
-            ElseIf Math.Abs(anim_time - hitTime) < animTimeAmountForHit Then
+            ElseIf System.Math.Abs(anim_time - hitTime) < animTimeAmountForHit Then
                 If gn = False Then restoreTimeScale()
 
                 ' bPlayEffects lets the sound and screen effect fire only once per attack. The
@@ -408,7 +408,7 @@ Public Partial Class TFlash
                     End If
 
 
-                    kt(TSpeedMode.high)
+                    updateWooshSound(TSpeedMode.high)
                     Game.Player.Character.Rotation = THelper.directionToRotation(attackDir, 0)
 
                     If (Exists(target) = False OrElse (Game.Player.Character.Position.DistanceTo(target.Position) > 1)) OrElse (Game.Player.Character.Position.DistanceTo(startPos) < 2) Then
@@ -427,7 +427,7 @@ Public Partial Class TFlash
                     Game.TimeScale = 0.5
                 Else
                     Game.Player.Character.Velocity = Vector3.Zero
-                    B0AAA()
+                    stopWooshSound()
                 End If
 
                 Dim dist_coef As Double = 1.0
@@ -516,11 +516,11 @@ Public Partial Class TFlash
                 End If
 
                 If isPed(victim_ent) Then
-                    damagePed(victim_ent, Math.Max(150, 200 * Math.Max(1.0, speedCoef * 0.5) * forceCoef), 1)
+                    damagePed(victim_ent, System.Math.Max(150, 200 * System.Math.Max(1.0, speedCoef * 0.5) * forceCoef), 1)
 
                     Dim victim As New TVictim(victim_ent)
                     victim.flightDir = THelper.RotationToDirection(Game.Player.Character.Rotation) + Vector3.WorldUp * 0.3
-                    victim.desiredSpeed = Math.Max(10.0, 10.0 * speedCoef * forceCoef)
+                    victim.desiredSpeed = System.Math.Max(10.0, 10.0 * speedCoef * forceCoef)
                     victim.timeKeepForce = 100
                     meleeAttacksVictims.Add(victim)
                 Else
@@ -536,14 +536,14 @@ Public Partial Class TFlash
                         ' player. At speedCoef 5, that is 1250 damage with a radius of 50.
                         For r_offset As Double = 0.0 To 1.5 Step 0.1
                             Dim force_pos = veh.GetOffsetFromWorldCoords(Game.Player.Character.Position + dirV * r_offset)
-                            Native.Function.Call(Hash.SET_VEHICLE_DAMAGE, veh, force_pos.X, force_pos.Y, force_pos.Z, 1000 * Math.Max(1.0, speedCoef * 0.25), 20 * Math.Max(1.0, speedCoef * 0.5), 1)
+                            Native.Function.Call(Hash.SET_VEHICLE_DAMAGE, veh, force_pos.X, force_pos.Y, force_pos.Z, 1000 * System.Math.Max(1.0, speedCoef * 0.25), 20 * System.Math.Max(1.0, speedCoef * 0.5), 1)
                         Next
                     End If
 
                     Dim victim1 As New TVictim(victim_ent)
                     victim1.flightDir = THelper.RotationToDirection(Game.Player.Character.Rotation) + Vector3.WorldUp * 0.3
 
-                    victim1.desiredSpeed = Math.Max(5.0, 9.5 * speedCoef * forceCoef)
+                    victim1.desiredSpeed = System.Math.Max(5.0, 9.5 * speedCoef * forceCoef)
                     victim1.timeKeepForce = 100
                     meleeAttacksVictims.Add(victim1)
                 End If

@@ -101,9 +101,9 @@ Partial Public Class TFlash
     Dim trickRayList As New List(Of Integer)
     Dim bTrickCollision As Boolean = True
     Dim trickTarget As Entity = Nothing
-    Dim mAttackType As TAttackType = TAttackType.super_melee
-    Dim mQueuedAttacks As New List(Of MeleeAttack)
-    Dim mFinishedAttacks As New List(Of MeleeAttack)
+    Dim mAttackType As ᙅ = ᙅ.super_melee
+    Dim mQueuedAttacks As New List(Of a)
+    Dim mFinishedAttacks As New List(Of a)
     Dim mMeleeAttacks As New List(Of THelper.TMeleeAttack)
     Shared currentMeleeAttack As THelper.TMeleeAttack
     Dim fireTrapRay As Integer = -1
@@ -203,13 +203,12 @@ Partial Public Class TFlash
     Dim jackAnimName As String = "jack_dead_perp"
     Dim vehicleKey As Keys = Keys.F
     Dim prevVehicle As Vehicle = Nothing
-    Dim vehicleSeat As Integer = -1
     Dim oldSpeedForGlass As Double = 0
     Dim bCanEnterVehicle As Boolean = True
     Dim storedEntities As New List(Of Entity)
 
     Shared storedPeds As New List(Of Ped)
-    Shared groundPunchHold As MeleeAttack = Nothing
+    Shared groundPunchHold As a = Nothing
     Shared bTimeSlowed As Boolean = False
     Shared wooshSoundId As Integer = -1
     Shared wooshProp As Prop = Nothing
@@ -217,17 +216,17 @@ Partial Public Class TFlash
     Shared bWooshAttached As Boolean = True
     Shared bTrickActive As Boolean = False
     Shared trickSpeedFactor As Double = 1
-    Shared afterImages As New List(Of TAfterImage)
-    Shared mEffectLevel As TEffectLevel = TEffectLevel.full
+    Shared afterImages As New List(Of ᙃ)
+    Shared mEffectLevel As ᙄ = ᙄ.full
     Shared showHelper As Boolean = False
     Shared sharedRayList As New List(Of Integer)
-    Shared meleeAttacks As New List(Of MeleeAttack)
+    Shared meleeAttacks As New List(Of a)
     Shared bForceRoll As Boolean = False
     Shared bSpeedToggled As Boolean = False
     Shared bSlowToggled As Boolean = False
     Shared bPhaseActive As Boolean = False
     Shared bVortexActive As Boolean = False
-    Shared trackedPeds As New List(Of TTrackedPed)
+    Shared trackedPeds As New List(Of d)
     Shared wakeUpSpeed As Double = 1
     Shared hitPeds As New List(Of Ped)
     Shared GlobalWallSpeed As Double = 1
@@ -237,17 +236,17 @@ Partial Public Class TFlash
     Shared trailAlpha As Integer = 255
     Shared trailLength As Integer = 100
     Shared trailWidth As Integer = 50
-    Shared CustomCamsList As New List(Of TCustomCam)
+    Shared CustomCamsList As New List(Of f)
     Shared racingBike As Vehicle = Nothing
     Shared DoWallrunSpeedMultiply As Double = 0.1
 
     Private Sub loadAnimations()
-        THelper.checkAnimSetLoaded(animMoveGeneric, "move_m@generic")
-        THelper.checkAnimSetLoaded(animMeleeFps, "melee@unarmed@streamed_core_fps")
-        THelper.checkAnimSetLoaded(animMeleeFpsB, "melee@unarmed@streamed_core_fps")
-        THelper.checkAnimSetLoaded(animProjectile, "weapons@projectile@")
-        THelper.checkAnimSetLoaded(animDeadFall, "dead@fall")
-        THelper.checkAnimSetLoaded(animKnife, "melee@knife@streamed_core")
+        THelper.checkAnimSetLoaded(dc, "move_m@generic")
+        THelper.checkAnimSetLoaded(dg, "melee@unarmed@streamed_core_fps")
+        THelper.checkAnimSetLoaded(de, "melee@unarmed@streamed_core_fps")
+        THelper.checkAnimSetLoaded(animDictCombat1, "weapons@projectile@")
+        THelper.checkAnimSetLoaded(df, "dead@fall")
+        THelper.checkAnimSetLoaded(animDictStealth1, "melee@knife@streamed_core")
         THelper.checkAnimSetLoaded(animSkydive, "skydive@parachute@")
     End Sub
 
@@ -272,15 +271,15 @@ Partial Public Class TFlash
         myAmmoFile = "The Flash v1.0.4 by PelriRia"
         mySaveFile = "TFlash"
         mySaveText = "xxxxxxxxxx"
-        mySaveFileName = ".\scripts\The Flash Files\"
+        dt = ".\scripts\The Flash Files\"
         mControlsTick = Now
-        mToggleShowHelper = Keys.N
-        mPauseKey = Keys.LControlKey
-        mMenuCount = 5
+        dm = Keys.N
+        dn = Keys.LControlKey
+        dr = 5
         bFirstRun = True
-        mGameTime = 0
-        mFeatureStart = ""
-        animMoveGeneric = Nothing
+        B9AAA = 0
+        scubaExtraAnim = ""
+        dc = Nothing
         mCam = Nothing
         bSpecialMoveFinished = False
         bScriptLoaded = False
@@ -291,12 +290,12 @@ Partial Public Class TFlash
 
     ''' <summary>
     ''' Uses a scripted camera that trails the player only while the speed mode is above low, the
-    ''' follow view mode is not 4 and canUseSpecialCamera allows it; otherwise the scripted camera
+    ''' follow view mode is not 4 and getIsTimeStopWantedButNotCharged is False; otherwise the scripted camera
     ''' is destroyed and the game camera returns.
     ''' </summary>
     Private Sub UpdateMainCamera()
         Dim viewMode As Integer = Native.Function.Call(Of Integer)(Hash.GET_FOLLOW_PED_CAM_VIEW_MODE)
-        Dim camWantToChange As Boolean = viewMode = 4 OrElse mSpeedMode = TSpeedMode.low OrElse Not canUseSpecialCamera()
+        Dim camWantToChange As Boolean = viewMode = 4 OrElse im = TSpeedMode.low OrElse getIsTimeStopWantedButNotCharged()
         If camWantToChange Then
             DestroySpecialCamera()
         Else
@@ -352,8 +351,8 @@ Partial Public Class TFlash
     End Sub
 
     Private Sub doAllMeleeAttacksTick()
-        Dim a As MeleeAttack
-        For Each a In meleeAttacks
+        Dim a As a
+        For Each a In gi
             a.tick()
         Next
 
@@ -362,9 +361,9 @@ Partial Public Class TFlash
         ' restarts from that moment.
         If groundPunchHold IsNot Nothing AndAlso groundPunchHold.bAttacking = False Then
             groundPunchHold = Nothing
-            TimeCombo = Now
+            dy = Now
         End If
-        meleeAttackTick()
+        lb()
         THelper.meleeAttacksTick()
 
     End Sub
@@ -405,8 +404,8 @@ Partial Public Class TFlash
             THelper.ptfx_stop(fireTrapRay)
             fireTrapRay = -1
         End If
-        Dim customCam As TCustomCam
-        For Each customCam In CustomCamsList
+        Dim customCam As f
+        For Each customCam In C30A1
             customCam.stopRay()
         Next
     End Sub
@@ -414,45 +413,45 @@ Partial Public Class TFlash
     Private Sub jumpFreeFallTick()
         Dim MaxFreeFallSpeed As Double
         Dim UMult As Double
-        TimeJump_notPressed = Now
-        mTimeScale = 1
-        mFallMultiplier = 1
+        hw = Now
+        B8AAA = 1
+        hv = 1
         ' The player's velocity is overwritten every tick with jumpDirection, so gravity comes
         ' only from the Z changes below.
-        Game.Player.Character.Velocity = jumpDirection
+        Game.Player.Character.Velocity = fh
 
         Dim jumpButtonPressed As Boolean = THelper.isButtonPressed(THelper.controls.INPUT_JUMP)
         Dim DMod As Int32 = 10
         ' Once set here, canSwitchDirections stays true for this tick: jump released, more than
         ' 500 ms since free fall was set, or low speed mode.
-        If Not jumpButtonPressed OrElse Now.Subtract(timeFreeFallingSet).TotalMilliseconds > 500 OrElse mSpeedMode = TSpeedMode.low Then
+        If Not jumpButtonPressed OrElse Now.Subtract(fj).TotalMilliseconds > 500 OrElse im = TSpeedMode.low Then
             canSwitchDirections = True
         End If
         If Not jumpButtonPressed OrElse canSwitchDirections Then
             ' Downward speed grows each tick until Z passes -1000. In low mode with
             ' GlobalWallSpeed 1 the step is 10 * 0.75 = 7.5; it is 15 in med and 25 in high.
-            If jumpDirection.Z > -1000 Then
-                If mSpeedMode = TSpeedMode.med Then
+            If fh.Z > -1000 Then
+                If im = TSpeedMode.med Then
                     DMod = 15
-                ElseIf mSpeedMode = TSpeedMode.high Then
+                ElseIf im = TSpeedMode.high Then
                     DMod = 25
                 End If
-                If mSpeedMode <= TSpeedMode.low Then
-                    jumpDirection.Z -= (DMod * GlobalWallSpeed * 0.75)
+                If im <= TSpeedMode.low Then
+                    fh.Z -= (DMod * B20AA * 0.75)
                 Else
-                    jumpDirection.Z -= (DMod * GlobalWallSpeed)
+                    fh.Z -= (DMod * B20AA)
                 End If
             End If
         End If
 
-        If Not THelper.anim_isPlayingPedAnim(animDeadFall.dict, "dead_fall_up", 1) Then
+        If Not THelper.anim_isPlayingPedAnim(df.dict, "dead_fall_up", 1) Then
             If THelper.timeSinceLastAnimPlay() > 100 Then
-                THelper.anim_playPedAnim(animDeadFall.dict, "dead_fall_up", 100 * GlobalWallSpeed, animFlags.SecondaryNoInterruption, False)
+                THelper.anim_playPedAnim(df.dict, "dead_fall_up", 100 * B20AA, animFlags.SecondaryNoInterruption, False)
             End If
         Else
             ' Exact matches remap the wall-run multiplier: 0.2 becomes 1, 0.1 becomes 2 and 0.0
             ' becomes 10; any other value is used unchanged.
-            UMult = DoWallrunSpeedMultiply
+            UMult = jc
             If UMult = 0.2 Then
                 UMult = 1
             ElseIf UMult = 0.1 Then
@@ -463,7 +462,7 @@ Partial Public Class TFlash
             ' Example: with the default 0.1, UMult is 2, MaxFreeFallSpeed is 1 and the fall
             ' animation plays at 15 * GlobalWallSpeed.
             MaxFreeFallSpeed = 0.5 * UMult
-            THelper.anim_setAnimSpeed(animDeadFall.dict, "dead_fall_up", 15 * MaxFreeFallSpeed * GlobalWallSpeed)
+            THelper.anim_setAnimSpeed(df.dict, "dead_fall_up", 15 * MaxFreeFallSpeed * B20AA)
         End If
     End Sub
 
@@ -475,7 +474,7 @@ Partial Public Class TFlash
         Dim distance As Double
         If Not THelper.Exists(wooshProp) Then
             ' Creation is tried only when mGameTime is a multiple of 200, not on every tick.
-            If mGameTime Mod 200 = 0 Then
+            If B9AAA Mod 200 = 0 Then
                 wooshProp = World.CreateProp(wooshPropModel, THelper.getCreationPos(15, 15), False, False)
             End If
         Else
@@ -484,14 +483,14 @@ Partial Public Class TFlash
             camDirection = Vector3.Normalize(Game.Player.Character.GetOffsetFromWorldCoords(GameplayCamera.Position))
             distance = 45
             If speedMode = CType(-1, TSpeedMode) Then
-                speedMode = mSpeedMode
+                speedMode = im
             End If
             If speedMode = TSpeedMode.med Then
                 distance = 30
             ElseIf speedMode = TSpeedMode.high Then
                 distance = 20
             End If
-            If bTrickActive Then
+            If fq Then
                 distance = 10
             End If
             ' The hidden prop sits 60% of the distance along the camera direction, which gives 27,
@@ -531,35 +530,35 @@ Partial Public Class TFlash
     ''' frozen prop that marks the trick target.
     ''' </summary>
     Private Sub startTrick(ByVal target As Entity)
-        bTrickActive = True
-        timeTrickStarted = Now
+        fq = True
+        fs = Now
         trickStartPos = Game.Player.Character.Position
         Dim camDirection As Vector3 = GameplayCamera.Direction
         camDirection.Z = 0
         ' Z is zeroed but the vector is not normalized again, so the camera sits less than 8 units
         ' back when the gameplay camera is pitched.
         Dim camPos As Vector3 = GameplayCamera.Position - camDirection * 8.0F
-        trickCam = World.CreateCamera(camPos, GameplayCamera.Rotation, 50)
-        Dim afterImage As TAfterImage
+        fu = World.CreateCamera(camPos, GameplayCamera.Rotation, 50)
+        Dim afterImage As ᙃ
         Dim targetDirection As Vector3
         Dim heading As Double
         Dim propRotation As Vector3
         If THelper.Exists(target) Then
-            trickTargetPos = target.Position
-            afterImage = New TAfterImage(target, False)
-            If trickCam IsNot Nothing Then
-                trickCam.Direction = Vector3.Normalize(target.Position + Vector3.WorldUp - trickCam.Position)
+            fr = target.Position
+            afterImage = New ᙃ(target, False)
+            If fu IsNot Nothing Then
+                fu.Direction = Vector3.Normalize(target.Position + Vector3.WorldUp - fu.Position)
             End If
         Else
-            trickTargetPos = Game.Player.Character.Position
-            If trickCam IsNot Nothing Then
-                trickCam.Direction = Vector3.Normalize(trickTargetPos + Vector3.WorldUp - trickCam.Position)
+            fr = Game.Player.Character.Position
+            If fu IsNot Nothing Then
+                fu.Direction = Vector3.Normalize(fr + Vector3.WorldUp - fu.Position)
             End If
         End If
         Game.Player.Character.Task.ClearAllImmediately()
         trickSpeed = 5
-        THelper.anim_playPedAnim(animMoveGeneric.dict, "sprint", 50, animFlags.SecondaryNoInterruption, False)
-        trickProgress = 1
+        THelper.anim_playPedAnim(dc.dict, "sprint", 50, animFlags.SecondaryNoInterruption, False)
+        BFAAA = 1
         ' A sound ID is fetched only while none is held; the sound plays only if the ID came back
         ' positive.
         If windSoundId < 1 Then
@@ -569,8 +568,8 @@ Partial Public Class TFlash
             THelper.playSoundFromEntity(windSoundId, "Helicopter_Wind", Game.Player.Character, "BASEJUMPS_SOUNDS")
         End If
         THelper.setCollision(Game.Player.Character, True, True)
-        bTrickCollision = True
-        trickSpeedFactor = 1
+        ga = True
+        gb = 1
         trickTargetProp = World.CreateProp(targetPropModel, THelper.getCreationPos(15, 15), False, False)
         ' The short wait gives the new prop time to exist before the Exists check.
         Wait(10)
@@ -579,13 +578,13 @@ Partial Public Class TFlash
             trickTargetProp.IsVisible = False
             ' Attaching at the player-relative offset of the target, then detaching, leaves the
             ' prop at the target's world position.
-            trickTargetProp.AttachTo(Game.Player.Character, 0, Game.Player.Character.GetOffsetFromWorldCoords(trickTargetPos), Vector3.Zero)
+            trickTargetProp.AttachTo(Game.Player.Character, 0, Game.Player.Character.GetOffsetFromWorldCoords(fr), Vector3.Zero)
             ' Each zero wait lets the game apply the attach and the detach before the next step.
             Wait(0)
             trickTargetProp.Detach()
             Wait(0)
             trickTargetProp.FreezePosition = True
-            targetDirection = Vector3.Normalize(trickTargetPos - Game.Player.Character.Position)
+            targetDirection = Vector3.Normalize(fr - Game.Player.Character.Position)
             ' The prop faces 35 degrees off the direction toward the target; X and Y rotation are
             ' zeroed so only the yaw applies.
             heading = THelper.directionToHeading(targetDirection) - 35
@@ -595,7 +594,7 @@ Partial Public Class TFlash
             trickTargetProp.Rotation = propRotation
             ' From here on the trick aims 1.5 units above the placed prop, not at the raw target
             ' position.
-            trickTargetPos = trickTargetProp.Position + Vector3.WorldUp * 1.5F
+            fr = trickTargetProp.Position + Vector3.WorldUp * 1.5F
             THelper.setCollision(trickTargetProp, False, True)
             trickTargetProp.FreezePosition = True
             trickTargetProp.IsVisible = False
@@ -607,7 +606,7 @@ Partial Public Class TFlash
     ''' time scale and alpha.
     ''' </summary>
     Private Sub endTrick()
-        bTrickActive = False
+        fq = False
         Dim rayId As Integer
         For Each rayId In trickRayList
             THelper.ptfx_stop(rayId)
@@ -628,29 +627,29 @@ Partial Public Class TFlash
             End If
         Catch ex As Exception
         End Try
-        THelper.anim_stopPedAnim(animMoveGeneric.dict, "sprint", 100)
+        THelper.anim_stopPedAnim(dc.dict, "sprint", 100)
         cleanVariablesAfterDeath_full()
         stopWooshSound()
-        Dim afterImage As TAfterImage
-        For Each afterImage In afterImages
+        Dim afterImage As ᙃ
+        For Each afterImage In gc
             afterImage.finish()
         Next
         ' Every after-image is finished before the shared list is cleared.
-        afterImages.Clear()
+        gc.Clear()
         TimeSpecialMoveEnded = Now
         bSpecialMoveFinished = True
         Game.Player.Character.Velocity = Vector3.Zero
         Native.Function.Call(CType(1028689870813569457UL, Hash), Game.Player.Character, 80.0)
         ' Rendering goes back to the game camera before trickCam is destroyed.
         World.RenderingCamera = Nothing
-        If trickCam IsNot Nothing Then
-            trickCam.Destroy()
-            trickCam = Nothing
+        If fu IsNot Nothing Then
+            fu.Destroy()
+            fu = Nothing
         End If
         Game.TimeScale = 1
         Game.Player.Character.ResetAlpha()
         THelper.stopSound(windSoundId)
-        trickTimeScale = 1
+        fy = 1
     End Sub
 
 End Class
