@@ -237,6 +237,92 @@ Partial Public Class TFlash
         End If
     End Sub
 
+    ''' <summary>
+    ''' On the first tick runs the activation check and, only when it reports activated, loads the
+    ''' script. Returns whether the script is loaded.
+    ''' </summary>
+    Private Function md() As Boolean
+        If bFirstRun Then
+            bFirstRun = False
+            Dim activation As New moddingMethods(myAmmoFile)
+            activation.message(myAmmoFile)
+            If activation.bloaded Then loadScript()
+        End If
+        Return bScriptLoaded
+    End Function
+
+    ''' <summary>
+    ''' The loading step behind the activation check: assets, settings (with the declarations'
+    ''' defaults where a key is absent), suits and the two menus.
+    ''' </summary>
+    Friend Sub loadScript()
+        ec = New Random()
+        loadAnimations()
+        loadptfx()
+        wooshPropModel = New Model("prop_golf_ball")
+        targetPropModel = New Model("prop_golf_ball")
+        tgtLightningModelName = New Model("prop_golf_ball")
+
+        dp = New CustomIniFile(dt & mySaveFile & ".ini")
+        Ini2 = New CustomIniFile(".\scripts\menus.ini")
+        CGAA1 = dp.settingsGetInt32("attackMode", "general", CGAA1, True)
+        io = dp.settingsGetInt32("fxColor_R", "ray_colors", io, True)
+        ip = dp.settingsGetInt32("fxColor_g", "ray_colors", ip, True)
+        B30AA = dp.settingsGetInt32("fxColor_b", "ray_colors", B30AA, True)
+        ge = dp.settingsGetInt32("rayMode", "general", ge, True)
+        B20AA = dp.settingsGetDouble("tmpSpeedAmountCoef", "general", B20AA, True)
+        ki = dp.settingsGetBool("bSmashVehWindows", "general", ki, True)
+        BGAAA = dp.settingsGetBool("bDisableSmallRayFX", "general", BGAAA, True)
+        jb = dp.settingsGetBool("bEnabled", "general", True, True)
+        jc = dp.settingsGetDouble("timeScaleDesired", "general", jc, True)
+        untransPlayerHealth = dp.settingsGetInt32("suitHealth", "general", 500, True)
+        untransTgtHealth = dp.settingsGetInt32("suitArmor", "general", 100, True)
+        Dim menuKey As Keys = readKey("menuKey", Keys.F5)
+        dm = readKey("walkModeKey", dm)
+        dn = readKey("walkModeModifier", dn)
+        iv = readKey("superPunchKey", iv)
+        iw = readKey("tornadoKey", iw)
+        ix = readKey("heartAttackKey", ix)
+        iy = readKey("thrownLightningKey", iy)
+        useKey = readKey("attackModeMenuKey", useKey)
+        BA0AA = readKey("disarmKey", BA0AA)
+        C70A1 = readKey("hijackKey", C70A1)
+
+        B40AA = New TSuitClass(dt)
+        mMenu = New TMenu("The Flash", menuKey)
+        mMenu.addItem("nopowers", "Remove powers", "")
+        For Each suit As TSuitClass.TSuit In B40AA.suits
+            mMenu.addItem("suit_" & suit.name, suit.name & " (Ctrl+" & suit.hotkey.ToString() & ")", "", suit)
+        Next
+        mMenu.addItem("set_color_r", "Ray color red", CStr(io))
+        mMenu.addItem("set_color_g", "Ray color green", CStr(ip))
+        mMenu.addItem("set_color_b", "Ray color blue", CStr(B30AA))
+        mMenu.addItem("set_color_flash_cw", "Ray color preset: Flash", "")
+        mMenu.addItem("set_color_zoom_cw", "Ray color preset: Zoom", "")
+        mMenu.addItem("rayMode", "Ray mode", kx())
+        mMenu.addItem("autoSlowMo", "Auto slow motion", CStr(B20AA = 1))
+        mMenu.addItem("bSmashVehWindows", "Smash vehicle windows", CStr(Not ki))
+        mMenu.addItem("bDisableSmallRayFX", "Disable small ray effects", CStr(BGAAA))
+        mMenu.addItem("bEnabled", "Enabled", CStr(jb))
+        mMenu.addItem("timeScaleDesired", "Slow motion time scale", CStr(jc))
+        mMenu.addItem("close", "Close", "")
+        [me]()
+
+        mAttackMode = New TMenu("Attack mode", Keys.None)
+        mAttackMode.addItem("super_melee", "Supersonic Punch", "", ᙅ.super_melee)
+        mAttackMode.addItem("tornado", "Tornado", "", ᙅ.tornado)
+        mAttackMode.addItem("heart_attack", "Heart attack", "", ᙅ.heart_attack)
+        mAttackMode.addItem("thrown_light", "Thrown Lightning", "", ᙅ.thrown_light)
+        mAttackMode.index = CInt(CGAA1) - 1
+        bScriptLoaded = True
+    End Sub
+
+    Private Function readKey(name As String, defaultKey As Keys) As Keys
+        Dim key As Keys
+        If [Enum].TryParse(dp.settingsGetString(name, "keys", defaultKey.ToString(), True), True, key) Then Return key
+        Return defaultKey
+    End Function
+
     Private Sub ly(sender As Object, e As KeyEventArgs) Handles Me.KeyDown
         If e.KeyCode <> Keys.None Then
             ' Keys are ignored until the menu exists.
