@@ -167,7 +167,7 @@ Partial Public Class TFlash : Inherits Script
 
         If Not soundLoop_waterTow_done Then
             THelper.stopSound(soundLoop_waterTow)
-            soundLoop_waterFall_done = True
+            soundLoop_waterTow_done = True
         End If
 
         If Not soundLoop_waterFall_done Then
