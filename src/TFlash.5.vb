@@ -449,6 +449,7 @@ skipCapsuleStuff:
                 If fg Then jumpFreeFallTick()
 
                 mn()
+                mm()
 
 
                 If dl Then
