@@ -661,7 +661,7 @@ Public Module THelper
         Next
     End Sub
 
-    ' An entity kept flying along flightDir at desiredSpeed for timeKeepForce ms.
+    ' An entity kept flying along flightDir at desiredSpeed for timeKeepForce ms (at least one frame).
     Public Class TVictim
         Public flightDir As Vector3
         Public desiredSpeed As Double = 10
@@ -679,7 +679,7 @@ Public Module THelper
 
         ' False once done.
         Friend Function tick() As Boolean
-            If Not Exists(ent) OrElse Now.Subtract(started).TotalMilliseconds > timeKeepForce Then Return False
+            If Not Exists(ent) OrElse (bStarted AndAlso Now.Subtract(started).TotalMilliseconds > timeKeepForce) Then Return False
             If Not bStarted Then
                 bStarted = True
                 If isPed(ent) Then
