@@ -209,7 +209,10 @@ Namespace GTA
         Friend Sub [Step](dt As Single)
             Anims.RemoveAll(Function(a) a.Advance(dt))
             If Held() OrElse FreezePosition Then Return
+            Dim was = _position
             _position += _velocity * dt
+            ' A wall stops what moves into it; it may still move up or down along it.
+            If Host.InWall(_position, RestHeight) AndAlso Not Host.InWall(was, RestHeight) Then _position.X = was.X : _position.Y = was.Y
             Dim rest = Host.RestZ(_position, RestHeight)
             If _position.Z <= rest Then
                 _position.Z = rest

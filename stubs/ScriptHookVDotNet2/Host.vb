@@ -64,6 +64,12 @@ Namespace GTA
             _Player = New Player(New Ped(New Model("player_zero"), New Vector3(0, 0, 1)))
         End Sub
 
+        ''' <summary>As a character switch in the game: the player takes a new character where the old one stands; the old one stays as a ped.</summary>
+        Public Shared Function SwitchCharacter(Optional modelName As String = "player_one") As Ped
+            _Player = New Player(New Ped(New Model(modelName), Player.Character.Position)) With {.WantedLevel = Player.WantedLevel}
+            Return Player.Character
+        End Function
+
         Public Shared Function CreatePed(position As Vector3, Optional human As Boolean = True, Optional cop As Boolean = False) As Ped
             Return New Ped(New Model(If(cop, "s_m_y_cop_01", If(human, "a_m_y_genstreet_01", "a_c_deer"))), position)
         End Function
@@ -236,6 +242,14 @@ Namespace GTA
                 If x >= w(0).X AndAlso x <= w(1).X AndAlso y >= w(0).Y AndAlso y <= w(1).Y AndAlso w(1).Z <= z Then g = System.Math.Max(g, w(1).Z)
             Next
             Return g
+        End Function
+
+        ''' <summary>Whether p, restHeight above its bottom, is inside a wall below the wall's top.</summary>
+        Friend Shared Function InWall(p As Vector3, restHeight As Single) As Boolean
+            For Each w In Walls
+                If p.X > w(0).X AndAlso p.X < w(1).X AndAlso p.Y > w(0).Y AndAlso p.Y < w(1).Y AndAlso p.Z > w(0).Z AndAlso p.Z - restHeight < w(1).Z Then Return True
+            Next
+            Return False
         End Function
 
         Friend Shared Function WaterAt(p As Vector3, ByRef height As Single) As Boolean

@@ -178,6 +178,9 @@ Namespace GTA
                     PedArg(a)?.EnterVehicle(TryCast(Ent(a, 1), Vehicle), I(a, 2))
                 Case Hash.TASK_LEAVE_VEHICLE
                     PedArg(a)?.LeaveVehicle()
+                Case Hash.TASK_AIM_GUN_AT_COORD
+                    ' A new task replaces the ped's fight.
+                    If PedArg(a) IsNot Nothing Then PedArg(a).CombatTarget = Nothing
                 Case Hash.SHOOT_SINGLE_BULLET_BETWEEN_COORDS
                     ' Recorded; the bullet hurts the nearest ped within half a metre of its end point.
                     Host.Record(native)
