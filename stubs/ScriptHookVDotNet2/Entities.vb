@@ -377,7 +377,6 @@ Namespace GTA
         Public Property EngineHealth As Single = 1000
         Public Property PetrolTankHealth As Single = 1000
         Public Property EngineCanDegrade As Boolean = True
-        Friend ReadOnly SmashedWindows, OpenDoors, BrokenDoors As New HashSet(Of Integer)
         ' Bone indices 1..4 are these seat bones; seat s (-1 driver, 0 passenger, 1, 2 rear) is bone s + 2.
         Friend Shared ReadOnly SeatBoneNames As String() = {"seat_dside_f", "seat_pside_f", "seat_dside_r", "seat_pside_r"}
 
@@ -398,11 +397,9 @@ Namespace GTA
         End Function
 
         Public Sub SmashWindow(window As VehicleWindow)
-            SmashedWindows.Add(window)
         End Sub
 
         Public Sub BreakDoor(door As Integer)
-            BrokenDoors.Add(door)
         End Sub
 
         Friend Overrides ReadOnly Property RestHeight As Single
@@ -518,12 +515,11 @@ Namespace GTA
         End Sub
     End Class
 
-    ''' <summary>A model by name or hash; the kinds of vehicle are known for a few names.</summary>
+    ''' <summary>A model by name; the kinds of vehicle are known for a few names.</summary>
     Public Structure Model
         Public ReadOnly Hash As Integer
         Friend ReadOnly Name As String
         Public ReadOnly IsPed, IsHelicopter, IsPlane, IsTrain, IsBike, IsBicycle, IsBoat As Boolean
-        Private Shared ReadOnly Names As New Dictionary(Of Integer, String)
         Private Shared ReadOnly Kinds As New Dictionary(Of String, String)
         Private Shared ReadOnly Dimensions As New Dictionary(Of String, Vector3) From {
             {"ped", New Vector3(0.8F, 0.6F, 1.9F)}, {"car", New Vector3(2, 4.6F, 1.4F)}, {"heli", New Vector3(3, 13, 4)},
@@ -543,13 +539,8 @@ Namespace GTA
             Me.New(Host.ToInt(Host.Joaat(name)), name.ToLowerInvariant())
         End Sub
 
-        Public Sub New(hash As Integer)
-            Me.New(hash, Nothing)
-        End Sub
-
         Private Sub New(hash As Integer, name As String)
             Me.Hash = hash
-            If name IsNot Nothing Then Names(hash) = name Else Names.TryGetValue(hash, name)
             Me.Name = If(name, "")
             Dim kind = Me.Kind
             IsPed = kind = "ped"
@@ -560,14 +551,6 @@ Namespace GTA
             IsBicycle = kind = "bicycle"
             IsBoat = kind = "boat"
         End Sub
-
-        Public Shared Widening Operator CType(name As String) As Model
-            Return New Model(name)
-        End Operator
-
-        Public Shared Widening Operator CType(hash As Integer) As Model
-            Return New Model(hash)
-        End Operator
 
         Friend ReadOnly Property Kind As String
             Get

@@ -2,7 +2,6 @@
 ' Host is the game's side, for the host example and the tests: the world, the frames, the input and what the screen shows.
 Imports System.Windows.Forms
 Imports GTA.Math
-Imports GTA.Native
 
 Namespace GTA
 
@@ -18,8 +17,6 @@ Namespace GTA
         ''' <summary>Sounds playing under an id: id -> sound name.</summary>
         Public Shared ReadOnly Property PlayingSounds As New Dictionary(Of Integer, String)
         Public Shared ReadOnly Property ScreenEffects As New List(Of String)
-        ''' <summary>Natives the stand-in does not answer (and a few it records), latest last.</summary>
-        Public Shared ReadOnly Property NativeCalls As New List(Of Hash)
         Public Shared ReadOnly Property KeyboardAnswers As New Queue(Of String)
         Public Shared Property UsingController As Boolean
         ''' <summary>Seconds every animation lasts at speed 1.</summary>
@@ -33,8 +30,7 @@ Namespace GTA
         Friend Shared ReadOnly Loaded As New HashSet(Of String)
         Friend Shared ReadOnly EffectOwner As New Dictionary(Of Integer, Integer)
         Friend Shared ReadOnly HeldKeys As New HashSet(Of Keys)
-        Friend Shared ReadOnly Held, JustPressed, JustReleased, Disabled, ReleaseNext As New HashSet(Of Integer)
-        Friend Shared DisableAll As Boolean
+        Friend Shared ReadOnly Held, JustPressed, Disabled, ReleaseNext As New HashSet(Of Integer)
         Friend Shared MouseX, MouseY As Single
         Friend Shared TextEntry As String = ""
         Friend Shared GameTime, DeathTime As Double
@@ -53,10 +49,10 @@ Namespace GTA
         ''' <summary>A fresh world with only the player (at (0, 0, 1), health 200 of 200), time scale 1, empty records, nothing held.</summary>
         Public Shared Sub NewGame()
             Entities.Clear() : Walls.Clear() : Loaded.Clear() : EffectOwner.Clear() : scripts.Clear()
-            HeldKeys.Clear() : Held.Clear() : JustPressed.Clear() : JustReleased.Clear() : Disabled.Clear() : ReleaseNext.Clear()
-            Notifications.Clear() : Subtitles.Clear() : DrawnText.Clear() : NativeCalls.Clear() : KeyboardAnswers.Clear()
+            HeldKeys.Clear() : Held.Clear() : JustPressed.Clear() : Disabled.Clear() : ReleaseNext.Clear()
+            Notifications.Clear() : Subtitles.Clear() : DrawnText.Clear() : KeyboardAnswers.Clear()
             ActiveLoopedEffects.Clear() : PlayingSounds.Clear() : ScreenEffects.Clear()
-            DrawnLines = 0 : DrawnMarkers = 0 : DisableAll = False : MouseX = 0 : MouseY = 0
+            DrawnLines = 0 : DrawnMarkers = 0 : MouseX = 0 : MouseY = 0
             UsingController = False : AnimationLength = 1 : CameraDirection = Vector3.Zero
             hasWater = False : GameTime = 0 : DeathTime = -1 : lastFrame = Now
             Game.TimeScale = 1
@@ -149,10 +145,10 @@ Namespace GTA
         End Sub
 
         Private Shared Sub EndFrame()
-            JustPressed.Clear() : JustReleased.Clear() : Disabled.Clear()
-            DisableAll = False : MouseX = 0 : MouseY = 0
+            JustPressed.Clear() : Disabled.Clear()
+            MouseX = 0 : MouseY = 0
             For Each c In ReleaseNext
-                If Held.Remove(c) Then JustReleased.Add(c)
+                Held.Remove(c)
             Next
             ReleaseNext.Clear()
         End Sub
@@ -201,7 +197,7 @@ Namespace GTA
         End Sub
 
         Public Shared Sub ReleaseControl(index As Integer)
-            If Held.Remove(index) Then JustReleased.Add(index)
+            Held.Remove(index)
         End Sub
 
         ''' <summary>Just pressed on the next frame, held that one frame, released after it.</summary>
@@ -210,13 +206,13 @@ Namespace GTA
             ReleaseNext.Add(index)
         End Sub
 
-        ''' <summary>Mouse movement for the next frame (GET_CONTROL_NORMAL of LOOK_LR = 1 and LOOK_UD = 2).</summary>
+        ''' <summary>Mouse movement for the next frame (GET_DISABLED_CONTROL_NORMAL of LOOK_LR = 1 and LOOK_UD = 2).</summary>
         Public Shared Sub MoveMouse(dx As Single, dy As Single)
             MouseX = dx : MouseY = dy
         End Sub
 
         Friend Shared Function IsDisabled(control As Integer) As Boolean
-            Return DisableAll OrElse Disabled.Contains(control)
+            Return Disabled.Contains(control)
         End Function
 
         Friend Shared Function Register(e As Entity) As Integer
@@ -229,11 +225,6 @@ Namespace GTA
             lastId += 1
             Return lastId
         End Function
-
-        Friend Shared Sub Record(native As Hash)
-            NativeCalls.Add(native)
-            If NativeCalls.Count > 5000 Then NativeCalls.RemoveRange(0, 1000)
-        End Sub
 
         ''' <summary>Height of the map under (x, y) at or below z: the ground (0) or the top of a wall.</summary>
         Friend Shared Function GroundZ(x As Single, y As Single, z As Single) As Single

@@ -55,14 +55,8 @@ Namespace GTA.Math
         Public Shared Operator -(a As Vector3, b As Vector3) As Vector3
             Return New Vector3(a.X - b.X, a.Y - b.Y, a.Z - b.Z)
         End Operator
-        Public Shared Operator -(a As Vector3) As Vector3
-            Return New Vector3(-a.X, -a.Y, -a.Z)
-        End Operator
         Public Shared Operator *(a As Vector3, s As Single) As Vector3
             Return New Vector3(a.X * s, a.Y * s, a.Z * s)
-        End Operator
-        Public Shared Operator *(s As Single, a As Vector3) As Vector3
-            Return a * s
         End Operator
         Public Shared Operator /(a As Vector3, s As Single) As Vector3
             Return New Vector3(a.X / s, a.Y / s, a.Z / s)
@@ -88,24 +82,6 @@ Namespace GTA.Math
 
         Public Function Length() As Single
             Return CSng(System.Math.Sqrt(X * X + Y * Y))
-        End Function
-
-        Public Function DistanceTo(v As Vector2) As Single
-            Return (v - Me).Length()
-        End Function
-
-        Public Shared Operator +(a As Vector2, b As Vector2) As Vector2
-            Return New Vector2(a.X + b.X, a.Y + b.Y)
-        End Operator
-        Public Shared Operator -(a As Vector2, b As Vector2) As Vector2
-            Return New Vector2(a.X - b.X, a.Y - b.Y)
-        End Operator
-        Public Shared Operator *(a As Vector2, s As Single) As Vector2
-            Return New Vector2(a.X * s, a.Y * s)
-        End Operator
-
-        Public Overrides Function ToString() As String
-            Return String.Format("({0:0.00}, {1:0.00})", X, Y)
         End Function
     End Structure
 

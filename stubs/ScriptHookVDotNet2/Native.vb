@@ -2,7 +2,7 @@
 
 Namespace GTA.Native
 
-    ''' <summary>Calls a native: the stand-in answers from its world the natives the script needs (Natives.vb) and records the rest.</summary>
+    ''' <summary>Calls a native: the stand-in answers from its world the natives the script needs (Natives.vb).</summary>
     Public NotInheritable Class [Function]
         Public Shared Sub [Call](hash As Hash, ParamArray arguments As InputArgument())
             Natives.Invoke(hash, arguments)
@@ -13,7 +13,7 @@ Namespace GTA.Native
         End Function
     End Class
 
-    ''' <summary>A native's argument; entities and players pass their Handle, models their hash.</summary>
+    ''' <summary>A native's argument; entities and players pass their Handle.</summary>
     Public Class InputArgument
         Friend ReadOnly Value As Object
 
@@ -25,15 +25,6 @@ Namespace GTA.Native
             Return New InputArgument(v)
         End Operator
         Public Shared Widening Operator CType(v As Integer) As InputArgument
-            Return New InputArgument(v)
-        End Operator
-        Public Shared Widening Operator CType(v As UInteger) As InputArgument
-            Return New InputArgument(v)
-        End Operator
-        Public Shared Widening Operator CType(v As Long) As InputArgument
-            Return New InputArgument(v)
-        End Operator
-        Public Shared Widening Operator CType(v As ULong) As InputArgument
             Return New InputArgument(v)
         End Operator
         Public Shared Widening Operator CType(v As Single) As InputArgument
@@ -51,17 +42,8 @@ Namespace GTA.Native
         Public Shared Widening Operator CType(v As Player) As InputArgument
             Return New InputArgument(If(v Is Nothing, 0, v.Handle))
         End Operator
-        Public Shared Widening Operator CType(v As Model) As InputArgument
-            Return New InputArgument(v.Hash)
-        End Operator
-        Public Shared Widening Operator CType(v As Hash) As InputArgument
-            Return New InputArgument(CULng(v))
-        End Operator
         Public Shared Widening Operator CType(v As WeaponHash) As InputArgument
             Return New InputArgument(CUInt(v))
-        End Operator
-        Public Shared Widening Operator CType(v As Bone) As InputArgument
-            Return New InputArgument(CInt(v))
         End Operator
     End Class
 

@@ -1,5 +1,5 @@
 ' Stands in for the game (ScriptHookVDotNet v2 API) so the script builds and runs here; no part of the script.
-' The natives answered from the stand-in's world; every other native is recorded in Host.NativeCalls and gives the default.
+' The natives answered from the stand-in's world; every other native gives the default.
 ' Arguments follow the signatures in shared GTA-FACTS.md; an entity argument is its handle.
 Imports GTA.Math
 Imports GTA.Native
@@ -15,8 +15,6 @@ Namespace GTA
                     Host.Loaded.Add(S(a, 0))
                 Case Hash.HAS_ANIM_DICT_LOADED, Hash.HAS_NAMED_PTFX_ASSET_LOADED, Hash.HAS_WEAPON_ASSET_LOADED
                     Return Host.Loaded.Contains(S(a, 0))
-                Case Hash.REMOVE_ANIM_DICT
-                    Host.Loaded.Remove(S(a, 0))
 
                 ' Animations.
                 Case Hash.TASK_PLAY_ANIM
@@ -38,13 +36,10 @@ Namespace GTA
                     Host.ActiveLoopedEffects(id) = S(a, 0)
                     Host.EffectOwner(id) = I(a, 1)
                     Return id
-                Case Hash.START_PARTICLE_FX_NON_LOOPED_ON_ENTITY, Hash.START_PARTICLE_FX_NON_LOOPED_ON_PED_BONE, Hash.START_PARTICLE_FX_NON_LOOPED_AT_COORD
-                    Host.Record(native)
+                Case Hash.START_PARTICLE_FX_NON_LOOPED_ON_ENTITY, Hash.START_PARTICLE_FX_NON_LOOPED_ON_PED_BONE
                     Return True
-                Case Hash.STOP_PARTICLE_FX_LOOPED, Hash.REMOVE_PARTICLE_FX
+                Case Hash.STOP_PARTICLE_FX_LOOPED
                     Host.ActiveLoopedEffects.Remove(I(a, 0))
-                Case Hash.DOES_PARTICLE_FX_LOOPED_EXIST
-                    Return Host.ActiveLoopedEffects.ContainsKey(I(a, 0))
                 Case Hash.REMOVE_PARTICLE_FX_FROM_ENTITY
                     For Each pair In Host.EffectOwner.Where(Function(p) p.Value = I(a, 0)).ToList()
                         Host.ActiveLoopedEffects.Remove(pair.Key)
@@ -53,7 +48,7 @@ Namespace GTA
                 ' Sounds: an id > 0 keeps its sound until stopped.
                 Case Hash.GET_SOUND_ID
                     Return Host.NewId()
-                Case Hash.PLAY_SOUND_FROM_ENTITY, Hash.PLAY_SOUND_FROM_COORD, Hash.PLAY_SOUND_FRONTEND
+                Case Hash.PLAY_SOUND_FROM_ENTITY
                     If I(a, 0) > 0 Then Host.PlayingSounds(I(a, 0)) = S(a, 1)
                 Case Hash.STOP_SOUND, Hash.RELEASE_SOUND_ID
                     Host.PlayingSounds.Remove(I(a, 0))
@@ -61,27 +56,16 @@ Namespace GTA
                     Return Not Host.PlayingSounds.ContainsKey(I(a, 0))
 
                 ' Controls: (input group, control index).
-                Case Hash.IS_CONTROL_PRESSED
-                    Return Control(Host.Held, a, True)
-                Case Hash.IS_CONTROL_JUST_PRESSED
-                    Return Control(Host.JustPressed, a, True)
-                Case Hash.IS_CONTROL_JUST_RELEASED
-                    Return Control(Host.JustReleased, a, True)
                 Case Hash.IS_DISABLED_CONTROL_PRESSED
-                    Return Control(Host.Held, a, False)
+                    Return Control(Host.Held, a)
                 Case Hash.IS_DISABLED_CONTROL_JUST_PRESSED
-                    Return Control(Host.JustPressed, a, False)
-                Case Hash.IS_DISABLED_CONTROL_JUST_RELEASED
-                    Return Control(Host.JustReleased, a, False)
+                    Return Control(Host.JustPressed, a)
                 Case Hash.DISABLE_CONTROL_ACTION
                     Host.Disabled.Add(I(a, 1))
                 Case Hash.ENABLE_CONTROL_ACTION
                     Host.Disabled.Remove(I(a, 1))
-                Case Hash.DISABLE_ALL_CONTROL_ACTIONS
-                    Host.DisableAll = True
-                Case Hash.GET_CONTROL_NORMAL, Hash.GET_DISABLED_CONTROL_NORMAL
+                Case Hash.GET_DISABLED_CONTROL_NORMAL
                     Dim c = I(a, 1)
-                    If native = Hash.GET_CONTROL_NORMAL AndAlso Host.IsDisabled(c) Then Return 0F
                     Return If(c = 1, Host.MouseX, If(c = 2, Host.MouseY, If(Host.Held.Contains(c), 1.0F, 0F)))
                 Case Hash._GET_LAST_INPUT_METHOD
                     Return Not Host.UsingController
@@ -89,18 +73,12 @@ Namespace GTA
                 ' Drawing: text and lines are recorded for this frame.
                 Case Hash.DRAW_LINE
                     Host.DrawnLines += 1
-                Case Hash.DRAW_MARKER
-                    Host.DrawnMarkers += 1
                 Case Hash._SET_TEXT_ENTRY
                     Host.TextEntry = ""
                 Case Hash._ADD_TEXT_COMPONENT_STRING
                     Host.TextEntry &= S(a, 0)
                 Case Hash._DRAW_TEXT
                     Host.DrawnText.Add(String.Format("{0} @{1:0.###},{2:0.###}", Host.TextEntry, F(a, 0), F(a, 1)))
-                Case Hash.DRAW_RECT, Hash.SET_TEXT_FONT, Hash.SET_TEXT_SCALE, Hash.SET_TEXT_COLOUR, Hash.SET_TEXT_CENTRE,
-                     Hash.SET_TEXT_OUTLINE, Hash.SET_TEXT_DROPSHADOW, Hash._SET_PTFX_ASSET_NEXT_CALL, Hash.APPLY_PED_DAMAGE_PACK,
-                     Hash.PLAY_PAIN, Hash.IS_EXPLOSION_IN_SPHERE, Hash._SET_VEHICLE_DOOR_BREAKABLE
-                    ' Answered: nothing here to keep (no explosions happen in this world).
 
                 ' Entities.
                 Case Hash.SET_ENTITY_COLLISION
@@ -113,10 +91,6 @@ Namespace GTA
                     If Ent(a, 0) IsNot Nothing Then Ent(a, 0).HasGravity = B(a, 1)
                 Case Hash.ATTACH_ENTITY_TO_ENTITY
                     Ent(a, 0)?.AttachTo(Ent(a, 1), I(a, 2), V3(a, 3), V3(a, 6))
-                Case Hash.DETACH_ENTITY
-                    Ent(a, 0)?.Detach()
-                Case Hash.IS_ENTITY_ATTACHED
-                    Return Ent(a, 0)?.IsAttached()
                 Case Hash.IS_ENTITY_ATTACHED_TO_ANY_PED, Hash.IS_ENTITY_ATTACHED_TO_ANY_VEHICLE, Hash.IS_ENTITY_ATTACHED_TO_ANY_OBJECT
                     Dim e = Ent(a, 0)
                     If e Is Nothing OrElse Not e.IsAttached() Then Return False
@@ -165,14 +139,9 @@ Namespace GTA
                     If PedArg(a) IsNot Nothing Then PedArg(a).Armor = I(a, 1)
                 Case Hash.SET_PED_COMPONENT_VARIATION
                     If PedArg(a) IsNot Nothing Then PedArg(a).Variations(I(a, 1)) = {I(a, 2), I(a, 3)}
-                Case Hash.SET_PED_PROP_INDEX
-                    If PedArg(a) IsNot Nothing Then PedArg(a).Variations(100 + I(a, 1)) = {I(a, 2), I(a, 3)}
-                Case Hash.CLEAR_PED_PROP
-                    PedArg(a)?.Variations.Remove(100 + I(a, 1))
-                Case Hash.GET_PED_DRAWABLE_VARIATION, Hash.GET_PED_TEXTURE_VARIATION, Hash.GET_PED_PROP_INDEX
+                Case Hash.GET_PED_DRAWABLE_VARIATION, Hash.GET_PED_TEXTURE_VARIATION
                     Dim v As Integer() = Nothing
-                    Dim key = If(native = Hash.GET_PED_PROP_INDEX, 100, 0) + I(a, 1)
-                    If PedArg(a) Is Nothing OrElse Not PedArg(a).Variations.TryGetValue(key, v) Then Return If(key >= 100, -1, 0)
+                    If PedArg(a) Is Nothing OrElse Not PedArg(a).Variations.TryGetValue(I(a, 1), v) Then Return 0
                     Return v(If(native = Hash.GET_PED_TEXTURE_VARIATION, 1, 0))
                 Case Hash.SET_PED_INTO_VEHICLE, Hash.TASK_WARP_PED_INTO_VEHICLE
                     PedArg(a)?.EnterVehicle(TryCast(Ent(a, 1), Vehicle), I(a, 2))
@@ -182,8 +151,7 @@ Namespace GTA
                     ' A new task replaces the ped's fight.
                     If PedArg(a) IsNot Nothing Then PedArg(a).CombatTarget = Nothing
                 Case Hash.SHOOT_SINGLE_BULLET_BETWEEN_COORDS
-                    ' Recorded; the bullet hurts the nearest ped within half a metre of its end point.
-                    Host.Record(native)
+                    ' The bullet hurts the nearest ped within half a metre of its end point.
                     Dim victim = Host.Entities.Values.OfType(Of Ped)().Where(Function(p) p.Handle <> I(a, 9) AndAlso Not p.BulletProof AndAlso p.Position.DistanceTo(V3(a, 3)) < 0.5F + p.Radius).OrderBy(Function(p) p.Position.DistanceTo(V3(a, 3))).FirstOrDefault()
                     victim?.Damage(I(a, 6))
 
@@ -192,10 +160,6 @@ Namespace GTA
                     If VehArg(a) IsNot Nothing Then VehArg(a).EngineHealth = F(a, 1)
                 Case Hash.SET_VEHICLE_PETROL_TANK_HEALTH
                     If VehArg(a) IsNot Nothing Then VehArg(a).PetrolTankHealth = F(a, 1)
-                Case Hash.SET_VEHICLE_DOOR_OPEN
-                    VehArg(a)?.OpenDoors.Add(I(a, 1))
-                Case Hash.SET_VEHICLE_DOOR_BROKEN
-                    VehArg(a)?.BrokenDoors.Add(I(a, 1))
 
                 ' World and game.
                 Case Hash.GET_GROUND_Z_FOR_3D_COORD
@@ -220,8 +184,6 @@ Namespace GTA
                     Host.ScreenEffects.Remove(S(a, 0))
                 Case Hash._STOP_ALL_SCREEN_EFFECTS
                     Host.ScreenEffects.Clear()
-                Case Else
-                    Host.Record(native)
             End Select
             Return Nothing
         End Function
@@ -286,9 +248,8 @@ Namespace GTA
             Return Ent(a, 0)?.FindAnim(S(a, 1), S(a, 2))
         End Function
 
-        Private Function Control(states As HashSet(Of Integer), a As InputArgument(), respectDisable As Boolean) As Boolean
-            Dim c = I(a, 1)
-            Return states.Contains(c) AndAlso Not (respectDisable AndAlso Host.IsDisabled(c))
+        Private Function Control(states As HashSet(Of Integer), a As InputArgument()) As Boolean
+            Return states.Contains(I(a, 1))
         End Function
     End Module
 
