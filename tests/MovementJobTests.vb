@@ -119,6 +119,7 @@ Public Class MovementJobTests
         Host.CreatePed(Runner.Position + New Vector3(0, 20, 0))
         Hold(MoveUp, Sprint)
         Host.RunFrames(10)
+        Assert.Contains("Helicopter_Wind_Idle", Host.PlayingSounds.Values) ' the next run starts the wind again
         Host.PressControl(Attack)
         Dim most = 0
         For i = 1 To 60
