@@ -412,6 +412,7 @@ Partial Public Class TFlash
             t.timeOut = 100
             t.extraAttackerPush = 200
             t.radius = 1.5
+            THelper.meleeAttacks.Add(t)
 
             t = New THelper.TMeleeAttack(Game.Player.Character)
             t.anim = "vehicle_kick"
