@@ -887,7 +887,7 @@ skipCapsuleStuff:
 
                             ' Net yaw offsets: back 180, left +90, right -90, forward-left +45,
                             ' forward-right -45, back-left -225, back-right -135. eo takes the
-                            ' values shown for the heading offset.
+                            ' same headings for the heading offset (back-left as 135).
                             If DirBackwards Then
                                 _rot.Z -= 180
                                 _preferedAnim = "sprint"
@@ -900,7 +900,7 @@ skipCapsuleStuff:
                                 If DirBackwards Then
                                     _rot.Z -= 135
                                     _preferedAnim = "sprint"
-                                    eo = 145
+                                    eo = 135
                                 ElseIf go Then
                                     _rot.Z -= 45
                                     _preferedAnim = "sprint"
@@ -913,7 +913,7 @@ skipCapsuleStuff:
                                 If DirBackwards Then
                                     _rot.Z += 135
                                     _preferedAnim = "sprint"
-                                    eo = -145
+                                    eo = -135
                                 ElseIf go Then
                                     _rot.Z += 45
                                     _preferedAnim = "sprint"
