@@ -91,14 +91,14 @@ Partial Public Class TFlash
 
             Dim delay As Short = 250
             Dim speed As Double = Game.Player.Character.Velocity.Length()
-            If speed >= 500 Then
-                delay = 50
-            ElseIf speed >= 1500 Then
+            If speed >= 1500 Then
                 delay = 0
+            ElseIf speed >= 500 Then
+                delay = 50
             End If
 
             ' Wall running stays active for a grace period after the last wall contact. That
-            ' period is 250 ms normally and 50 ms at speed 500 or more.
+            ' period is 250 ms normally, 50 ms at speed 500 or more and none at 1500 or more.
             ih = Now.Subtract(ie).TotalMilliseconds < delay
             If ih Then
                 hw = Now
