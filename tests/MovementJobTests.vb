@@ -116,7 +116,7 @@ Public Class MovementJobTests
         Assert.Equal(1.0F, Game.TimeScale)
 
         ' A punch while running draws the hand rays (700 lines a frame) and the body rays on its victim (810).
-        Host.CreatePed(Runner.Position + New Vector3(0, 20, 0))
+        Host.CreatePed(Runner.Position + New Vector3(0, 15, 0))
         Hold(MoveUp, Sprint)
         Host.RunFrames(10)
         Assert.Contains("Helicopter_Wind_Idle", Host.PlayingSounds.Values) ' the next run starts the wind again
