@@ -134,7 +134,7 @@ Partial Public Class TFlash
                     Next
                     For Each ent As Entity In l
                         Try
-                            ' The player, fv and it are left out, so they keep their normal speed.
+                            ' The player, trickTargetProp and it are left out, so they keep their normal speed.
                             If THelper.Exists(ent) AndAlso ent.Handle <> Game.Player.Character.Handle AndAlso ent.Handle <> trickTargetProp.Handle AndAlso Not (THelper.Exists(it) AndAlso ent.Handle = it.Handle) Then
                                 ' The instance is not kept here; only the constructor's work is
                                 ' used.

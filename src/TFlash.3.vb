@@ -305,7 +305,7 @@ Partial Public Class TFlash
 
             End If
 
-            ' Freemode is re-enabled only when the player is standing.
+            ' The peds fighting the player are handled at once only when the player is standing.
             lc(True)
 
         End If
