@@ -794,8 +794,9 @@ skipCapsuleStuff:
 
                     ' ff holds the last speed, so effects and sounds change only when the speed
                     ' changes. boom.wav plays on leaving 1500 for a higher speed. boom3.wav plays
-                    ' on reaching 15000 and is rearmed below it.
-                    If Not ff = _speed Then
+                    ' on reaching 15000 and is rearmed below it. toggleMode stops every effect and
+                    ' sets pendingEffectReset, so the next run starts its effect again.
+                    If Not ff = _speed OrElse pendingEffectReset Then
                         'play screen effect
                         jumpDeselectPressed = True
                         If _speed = 1500 Then
@@ -832,6 +833,7 @@ skipCapsuleStuff:
                         End If
 
                         ff = _speed
+                        pendingEffectReset = False
                     End If
 
 

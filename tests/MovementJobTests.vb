@@ -225,9 +225,13 @@ Public Class MovementJobTests
         StartScript()
         WearRedSuit()
         Host.UsingController = controller
-        Hold(held.Split(","c).Select(AddressOf Integer.Parse).ToArray())
-        Host.RunFrames(30)
-        Assert.Equal({effect}, Host.ScreenEffects)
+        For run = 1 To 2 ' a second run at the same tier starts its effect again
+            Hold(held.Split(","c).Select(AddressOf Integer.Parse).ToArray())
+            Host.RunFrames(30)
+            Assert.Equal({effect}, Host.ScreenEffects)
+            ReleaseAll()
+            Host.RunFrames(90)
+        Next
     End Sub
 
     <Fact>
