@@ -28,8 +28,8 @@ Partial Public Class TFlash
             ' below, so the two must stay paired.
             Native.Function.Call(CType(&H5C8B2F450EE4328EUL, Hash), False)
 
-            ' ha is set only by the restore branch, so fn_restoreMovement runs once, on the first
-            ' active pass after a restore.
+            ' ha is set only by the restore branch and by mb, so timeStopPlayer runs once, on the
+            ' first active pass after a restore.
             If ha = True Then
                 ha = False
                 timeStopPlayer()

@@ -523,9 +523,11 @@ Partial Public Class TFlash
             ' The wanted level is read before the resets below so it can be put back afterwards.
             Dim wanted As Integer = Game.Player.WantedLevel
             THelper.allowRagdoll(Game.Player.Character)
-            ' Health is reset to 100 out of a maximum of 200.
+            ' Health is reset to 100 out of a maximum of 200. ha makes the next active pass apply
+            ' the suit's stats again, also when a suit is worn at once, as in a swap.
             Game.Player.Character.MaxHealth = 200
             Game.Player.Character.Health = 100
+            ha = True
             Native.Function.Call(CType(&HCEA04D83135264CCUL, Hash), Game.Player.Character, hb)
             ' Parts are fully removed only when both removeParts and fullRemove are true.
             C40A1.removeSuitParts(removeParts, removeParts AndAlso fullRemove)

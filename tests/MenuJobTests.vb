@@ -94,6 +94,7 @@ Public Class MenuJobTests
         Assert.Equal({5, 0}, Part(Host.Player.Character, 3))
         CtrlKey(Keys.D6)
         Assert.Equal({5, 1}, Part(Host.Player.Character, 3))
+        Assert.Equal({500, 500}, {Host.Player.Character.Health, Host.Player.Character.MaxHealth}) ' the swap keeps the stats
         CtrlKey(Keys.D6)
         Assert.Equal({0, 0}, Part(Host.Player.Character, 3))
     End Sub
