@@ -49,9 +49,11 @@ Public Class TSuitClass
         Dim drawables(11) As Integer
         Dim textures(11) As Integer
         ' What the ped wore before the first suit; shared, so that a swap to another suit
-        ' (equip without freshEquip) keeps it.
+        ' (equip without freshEquip) keeps it. outfitOwner is that ped until a full remove puts it
+        ' back, so a suit left on him (at death) is not stored as his outfit when worn again.
         Shared wornDrawables(11) As Integer
         Shared wornTextures(11) As Integer
+        Shared outfitOwner As Ped
 
         Public Sub New(fileName As String)
             Me.fileName = fileName
@@ -71,11 +73,12 @@ Public Class TSuitClass
         ''' </summary>
         Public Sub equip(ped As Ped, onlyDropped As Boolean, freshEquip As Boolean, setUser As Boolean)
             If Not THelper.Exists(ped) Then Exit Sub
-            If freshEquip Then
+            If freshEquip AndAlso Not (THelper.Exists(outfitOwner) AndAlso outfitOwner.Handle = ped.Handle) Then
                 For id As Integer = 0 To 11
                     wornDrawables(id) = getDrawable(ped, id)
                     wornTextures(id) = getTexture(ped, id)
                 Next
+                outfitOwner = ped
             End If
             For id As Integer = 0 To 11
                 If drawables(id) >= 0 Then
@@ -99,6 +102,7 @@ Public Class TSuitClass
                         setComponent(user, id, wornDrawables(id), wornTextures(id))
                     End If
                 Next
+                If fullRemove Then outfitOwner = Nothing
             End If
             user = Nothing
         End Sub

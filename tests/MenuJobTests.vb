@@ -115,6 +115,9 @@ Public Class MenuJobTests
         Host.RunFor(1100)
         WearRedSuit()
         Assert.Equal({500, 500, 100}, {player.Health, player.MaxHealth, player.Armor})
+        WearRedSuit() ' off: his own outfit, not the suit left on him at death
+        Assert.Equal({0, 0}, Part(player, 3))
+        WearRedSuit()
         Dim other As Ped = Host.SwitchCharacter()
         Host.RunFrames(2)
         Assert.Equal({100, 200}, {other.Health, other.MaxHealth})
