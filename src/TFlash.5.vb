@@ -1000,6 +1000,7 @@ skipCapsuleStuff:
 
                 Else
                     eg = 0
+                    im = TSpeedMode.low
 
                     If Now.Subtract(toggleOffTime).TotalMilliseconds < 1000 Then
                         B3AAA()

@@ -50,6 +50,15 @@ Public Class AttackJobTests
         Host.RunFor(500)
         Assert.True(victim.Health <= 50)
         Assert.True(victim.Position.Y > 6, "the victim flies away")
+        ' A turbo run (move, sprint and aim held) that has stopped leaves the tap working.
+        For Each c In {32, 21, INPUT_AIM} : Host.HoldControl(c) : Next
+        Host.RunFrames(30)
+        For Each c In {32, 21, INPUT_AIM} : Host.ReleaseControl(c) : Next
+        Host.RunFrames(120)
+        Dim another = Host.CreatePed(Game.Player.Character.Position + New Vector3(0, 5, 0))
+        Host.RunFrames(3)
+        Host.PressKey(Keys.E)
+        Assert.True(RunUntil(Function() another.Health < 200, 3000), "punches after a turbo run")
     End Sub
 
     <Fact>
