@@ -26,7 +26,7 @@ Partial Public Class TFlash
 
             ' This call gets False on every active pass and True only in the one-time restore
             ' below, so the two must stay paired.
-            Native.Function.Call(CType(&H5C8B2F450EE4328EUL, Hash), False)
+            Native.Function.Call(CType(&H5C8B2F450EE4328EUL, Hash), Game.Player, False)
 
             ' ha is set only by the restore branch and by mb, so timeStopPlayer runs once, on the
             ' first active pass after a restore.
@@ -86,7 +86,13 @@ Partial Public Class TFlash
                 ' reached on every inactive pass after the first second.
                 If bSpecialMoveFinished Then
                     bSpecialMoveFinished = False
-                    Native.Function.Call(CType(&H5C8B2F450EE4328EUL, Hash), True)
+                    Native.Function.Call(CType(&H5C8B2F450EE4328EUL, Hash), Game.Player, True)
+                    ' A stop that holds its last frame is ended here, since updateStopAnim runs only
+                    ' while a suit is active.
+                    If stopAnimActive Then
+                        stopAnimActive = False
+                        anim_stopPedAnim(stopAnimDict, stopAnimName, 2)
+                    End If
                     setEntityProofs(Game.Player.Character, False, False, False, False, False, False, False, False)
 
                     allowRagdoll(Game.Player.Character)

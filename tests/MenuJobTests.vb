@@ -53,6 +53,11 @@ Public Class MenuJobTests
         Host.ReleaseControl(21)
         Choose("Remove powers")
         Assert.Equal({0, 0}, Part(Host.Player.Character, 3))
+        ' The skid stop that the release began is ended without the suit, and does not hold the player.
+        Host.RunFrames(90)
+        For Each skid As String In {"rstop_l", "rstop_r"}
+            Assert.False(Native.Function.Call(Of Boolean)(Hash.IS_ENTITY_PLAYING_ANIM, Host.Player.Character, "move_m@generic", skid, 3))
+        Next
     End Sub
 
     <Fact>
