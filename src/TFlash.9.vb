@@ -252,6 +252,8 @@ Public Partial Class TFlash
             Game.Player.Character.Rotation = THelper.directionToRotation(attackDir, 0)
             startPos = Game.Player.Character.Position
 
+            ' The dash starts from 200 on every attack; running raises it by 15%.
+            attackSpeed = 200
             If im > 1 Then
                 attackSpeed *= 1.15
                 Game.Player.Character.Velocity += Vector3.WorldDown * 5
