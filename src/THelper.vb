@@ -171,7 +171,7 @@ Public Module THelper
 
     Public Function ptfx_startOnPedBone(ped As Entity, bone As Integer, fx As String, asset As String, off As Vector3, rot As Vector3, scale As Double) As Integer
         useAsset(asset)
-        Return nat(Of Integer)(Hash.START_PARTICLE_FX_LOOPED_ON_PED_BONE, fx, ped, off.X, off.Y, off.Z, rot.X, rot.Y, rot.Z, boneIndex(ped, bone), scale, False, False, False)
+        Return nat(Of Integer)(Hash.START_PARTICLE_FX_LOOPED_ON_PED_BONE, fx, ped, off.X, off.Y, off.Z, rot.X, rot.Y, rot.Z, bone, scale, False, False, False)
     End Function
 
     Public Sub ptfx_triggerOnEntity(ent As Entity, fx As String, asset As String, off As Vector3, rot As Vector3, scale As Double)
@@ -181,7 +181,7 @@ Public Module THelper
 
     Public Sub ptfx_triggerOnPedBone(ped As Entity, bone As Integer, fx As String, asset As String, off As Vector3, rot As Vector3, scale As Double)
         useAsset(asset)
-        nat(Hash.START_PARTICLE_FX_NON_LOOPED_ON_PED_BONE, fx, ped, off.X, off.Y, off.Z, rot.X, rot.Y, rot.Z, boneIndex(ped, bone), scale, False, False, False)
+        nat(Hash.START_PARTICLE_FX_NON_LOOPED_ON_PED_BONE, fx, ped, off.X, off.Y, off.Z, rot.X, rot.Y, rot.Z, bone, scale, False, False, False)
     End Sub
 
     Public Sub ptfx_setColor(handle As Integer, r As Double, g As Double, b As Double)
