@@ -41,12 +41,13 @@ Partial Public Class TFlash
 
         ' Entity under crosshair
         ' Frame skip, on avance dans les calculs que 1 frame sur 200
-        Dim maxDistance As Int16 = 20
+        Static maxDistance As Int16 = 20
         ' The raycast runs only when the counter is a multiple of 200 or no cached kf exists.
-        ' Otherwise the last target is reused, and maxDistance stays at 20 even for an airborne
-        ' aircraft.
+        ' Otherwise the last target is reused, with the reach found for it (75 for an airborne
+        ' aircraft).
         If Not ((TFlash.B9AAA Mod 200 <> 0) AndAlso Exists(kf)) Then
             kf = Nothing
+            maxDistance = 20
             ' The capsule starts 1.1 times the camera-to-player distance ahead of the camera, so
             ' it begins past the player. It ends 75 units out, and the player is also excluded
             ' from hits.

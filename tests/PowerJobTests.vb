@@ -111,13 +111,15 @@ Public Class PowerJobTests
         Assert.False(Shown("R - Disarm target"))
     End Sub
 
-    <Fact>
-    Public Sub HijackDashesToTheDoorThrowsTheDriverOutAndSeatsThePlayer()
+    <Theory>
+    <InlineData("sultan", 12, 0.5F)>
+    <InlineData("buzzard", 40, 4)> ' in the air: reached from 75 m on every frame, not only when the target is looked for
+    Public Sub HijackDashesToTheDoorThrowsTheDriverOutAndSeatsThePlayer(model As String, y As Single, z As Single)
         StartScript()
         WearRedSuit()
-        Dim car = Host.CreateVehicle(New Vector3(0, 12, 0.5F))
+        Dim car = Host.CreateVehicle(New Vector3(0, y, z), model)
         Dim driver = car.GetPedOnSeat(VehicleSeat.Driver)
-        Host.RunFrames(2)
+        Host.RunFrames(5)
         Assert.True(Shown("F - Hijack"))
         Host.PressKey(Keys.F)
         Host.RunFrames(3)
