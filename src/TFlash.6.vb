@@ -21,7 +21,7 @@ Partial Public Class TFlash
     Private fi As Boolean
     Private fj As Date
     Private gq As Boolean
-    Private hb As Double
+    Private hb As Integer
     Private he As Boolean
     Private C00A1 As Boolean
     Private hv As Double
