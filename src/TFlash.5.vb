@@ -469,7 +469,7 @@ skipCapsuleStuff:
 
 
                     If (Not iu AndAlso isButtonJustPressed(controls.INPUT_ATTACK)) OrElse (iu AndAlso isButtonJustPressed(controls.INPUT_DIVE)) Then
-                        kz(ᙅ.super_melee)
+                        kz(0)
                     End If
 
 

@@ -83,7 +83,7 @@ Public Class AttackJobTests
         Dim near = Host.CreatePed(New Vector3(3, 6, 1))
         Dim car = Host.CreateVehicle(New Vector3(-3, 7, 0.5F), withDriver:=False)
         Dim far = Host.CreatePed(New Vector3(40, 40, 1))
-        ' The keyboard's tap and attack fire the super punch; the controller's dive fires the chosen mode (lr).
+        ' The controller's dive fires the chosen mode (lr), standing or running.
         Host.UsingController = True
         Host.RunFrames(3)
         Host.PressControl(INPUT_DIVE)

@@ -6,8 +6,8 @@ Imports Xunit
 ''' <summary>
 ''' Jobs 13-16: heart attack, thrown lightning, disarm, vehicle hijack, driven as the game drives
 ''' them. The attack mode is chosen with its hotkey and fired with the controller's INPUT_DIVE
-''' (lr -> kz(0)), the only input that fires the chosen mode: the keyboard's quick-fire tap and
-''' the attack while running always fire the super punch (kz(super_melee)).
+''' (lr -> kz(0)) or the keyboard's attack while running; the keyboard's quick tap of the menu
+''' key always fires the super punch.
 ''' </summary>
 Public Class PowerJobTests
     Private Const InputDive As Integer = 55
@@ -41,7 +41,13 @@ Public Class PowerJobTests
         StartScript()
         WearRedSuit()
         Dim victim = Host.CreatePed(New Vector3(0, 5, 1))
-        FireMode(Keys.D3)
+        Host.PressKey(Keys.D3)
+        Host.RunFrames(3)
+        Host.HoldControl(32) ' the keyboard fires the chosen mode with attack while running
+        Host.RunFrames(2)
+        Host.PressControl(24)
+        Host.RunFrame()
+        Host.ReleaseControl(32)
         Assert.True(RunUntil(Function() victim.IsDead, 4000))
     End Sub
 
