@@ -66,8 +66,10 @@ Partial Public Class TFlash
                     hh = Game.Player.Character.IsDead
                 End If
             End If
-            ' Nothing below runs while the player is dead.
+            ' Nothing below runs while the player is dead, so a tornado is ended here, where kv
+            ' would end it.
             If Not bPlayerIsAlive Then
+                If fq Then endTrick()
                 Exit Sub
             End If
 

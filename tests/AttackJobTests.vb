@@ -102,6 +102,26 @@ Public Class AttackJobTests
     ' Rules
 
     <Fact>
+    Public Sub TornadoEndsWhenThePlayerDiesSoTheRespawnStands()
+        StartScript()
+        WearRedSuit()
+        Host.PressKey(Keys.D2)
+        Host.CreatePed(New Vector3(0, 5, 1))
+        Host.UsingController = True
+        Host.RunFrames(3)
+        Host.PressControl(INPUT_DIVE)
+        Host.RunFor(1000)
+        Dim player = Game.Player.Character
+        player.Health = 0
+        Host.RunFrames(2)
+        Assert.Null(World.RenderingCamera)
+        player.Position = New Vector3(100, 100, 1) ' the game brings the player back elsewhere
+        player.Health = 200
+        Host.RunFor(1000)
+        Assert.Equal(New Vector3(100, 100, 1), player.Position)
+    End Sub
+
+    <Fact>
     Public Sub ControllerCycleWrapsFromThrownLightningToSuperMelee()
         StartScript()
         WearRedSuit()
