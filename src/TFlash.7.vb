@@ -428,7 +428,7 @@ Partial Public Class TFlash : Inherits Script
                     attachOffset.Z = CSng(attachOffset.Z - 0.2)
                 End If
 
-                THelper.anim_playPedAnim(Game.Player.Character, jackAnimDict, jackAnimName, 8, THelper.animFlags.unk2_air, True)
+                THelper.anim_playPedAnimSecure(Game.Player.Character, jackAnimDict, jackAnimName, 8, THelper.animFlags.unk2_air, True)
 
                 ' Gives the animation time to start before it is checked below.
                 Wait(50)
