@@ -802,8 +802,9 @@ skipCapsuleStuff:
 
                     ' ff holds the last speed, so effects and sounds change only when the speed
                     ' changes. boom.wav plays on leaving 1500 for a higher speed. boom3.wav plays
-                    ' on reaching 15000 and is rearmed below it. toggleMode stops every effect and
-                    ' sets pendingEffectReset, so the next run starts its effect again.
+                    ' on reaching 15000 and is rearmed below it. toggleMode stops every effect,
+                    ' rearms both booms and sets pendingEffectReset, so the next run starts its
+                    ' effect and boom again.
                     If Not ff = _speed OrElse pendingEffectReset Then
                         'play screen effect
                         jumpDeselectPressed = True

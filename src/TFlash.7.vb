@@ -164,6 +164,8 @@ Partial Public Class TFlash : Inherits Script
 
         pendingReset = True
         pendingEffectReset = True
+        jz = True
+        ka = True
 
         If Not soundLoop_waterTow_done Then
             THelper.stopSound(soundLoop_waterTow)

@@ -22,6 +22,10 @@ Public Class MovementJobTests
         Return Native.Function.Call(Of Boolean)(Hash.IS_ENTITY_PLAYING_ANIM, Runner, dict, anim, 3)
     End Function
 
+    Private Shared Function Booms(Optional log As String = Nothing) As Integer
+        Return If(log, IO.File.ReadAllText(Folder & "log.txt")).Split({"boom.wav"}, StringSplitOptions.None).Length
+    End Function
+
     Private Shared Sub Hold(ParamArray controls As Integer())
         For Each c In controls
             Host.HoldControl(c)
@@ -120,6 +124,7 @@ Public Class MovementJobTests
         Hold(MoveUp, Sprint)
         Host.RunFrames(10)
         Assert.Contains("Helicopter_Wind_Idle", Host.PlayingSounds.Values) ' the next run starts the wind again
+        Assert.True(Booms() > Booms(log), "and its boom")
         Host.PressControl(Attack)
         Dim most = 0
         For i = 1 To 60
