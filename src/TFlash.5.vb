@@ -866,7 +866,7 @@ skipCapsuleStuff:
                     End If
                     If _speed = 15000 Then
                         ' Counts passes at 15000 and adds them to eg's target, so turbo keeps
-                        ' accelerating.
+                        ' accelerating until the run stops.
                         timeNoNPCwasNear += 1
                     Else
                         timeNoNPCwasNear = 0
@@ -1010,6 +1010,7 @@ skipCapsuleStuff:
                 Else
                     eg = 0
                     im = TSpeedMode.low
+                    timeNoNPCwasNear = 0
 
                     If Now.Subtract(toggleOffTime).TotalMilliseconds < 1000 Then
                         B3AAA()

@@ -240,6 +240,22 @@ Public Class MovementJobTests
     End Sub
 
     <Fact>
+    Public Sub TurboAcceleratesOnlyWithinItsRun()
+        StartScript()
+        WearRedSuit()
+        Dim speeds As New List(Of Single)
+        For Each frames In {300, 40}
+            Hold(MoveUp, Sprint, Aim)
+            Host.RunFrames(40)
+            speeds.Add(Runner.Velocity.Length())
+            Host.RunFrames(frames - 40)
+            ReleaseAll()
+            Host.RunFrames(90)
+        Next
+        Assert.InRange(speeds(1), speeds(0) * 0.95F, speeds(0) * 1.05F)
+    End Sub
+
+    <Fact>
     Public Sub IsEntInAirMeasuresTheFeetAboveWhatIsBelow()
         Host.NewGame()
         Host.AddWall(New Vector3(10, 10, 0), New Vector3(12, 12, 4))
