@@ -8,7 +8,7 @@ Imports GTA.Native
 Partial Public Class TFlash
     Inherits Script
 
-    Partial Private Class d
+    Partial Private Class TTrackedPed
 
         Sub New(ByVal pPed As Ped)
             p = pPed
@@ -18,7 +18,7 @@ Partial Public Class TFlash
                 If p.Handle = Game.Player.Character.Handle Then Exit Sub
                 ' A ped that is already tracked is only re-tasked and returns early, so it is
                 ' never added to gu twice.
-                For Each o As d In trackedPeds
+                For Each o As TTrackedPed In trackedPeds
                     ' Entries whose ped has gone are skipped instead of stopping the search.
                     Try
                         If THelper.Exists(o.p) AndAlso o.p.Handle = p.Handle Then
@@ -65,7 +65,7 @@ Partial Public Class TFlash
     ''' <summary>
     ''' One lightning trail attached to a player bone. Each instance adds itself to C30A1.
     ''' </summary>
-    Private Class f
+    Private Class TBoneTrail
         Public offsets As New List(Of Vector3)
         Public timerAlive As Date
         Public boneID As Integer
@@ -123,13 +123,13 @@ Partial Public Class TFlash
                     If k < 1 Then k = 2
                 End If
             End If
-            If ge <> ᙄ.disabled Then
+            If ge <> TRayMode.disabled Then
                 Dim mX As Double = 2.0
                 If fxTrail = -1 Then
                     fxTrail = THelper.ptfx_startOnPedBone(Game.Player.Character, boneID, "scr_tennis_ball_trail", "scr_minigametennis", boneOffset, Vector3.Zero, 1.5)
                     Native.Function.Call(CType(9191676997121112123UL, Hash), fxTrail, io / 255, ip / 255, B30AA / 255)
                 End If
-                If Not ge = ᙄ.no_core AndAlso Not fq Then
+                If Not ge = TRayMode.no_core AndAlso Not fq Then
                     If fxCore = -1 Then
                         fxCore = THelper.ptfx_startOnPedBone(Game.Player.Character, boneID, "scr_tennis_ball_trail", "scr_minigametennis", boneOffset, Vector3.Zero, 0.25)
                         ' Core colour channels are doubled by mX, so they can go above 1.
@@ -146,7 +146,7 @@ Partial Public Class TFlash
                         fxTrailDelayed = THelper.ptfx_startOnPedBone(Game.Player.Character, boneID, "scr_tennis_ball_trail", "scr_minigametennis", boneOffset, Vector3.Zero, 1.5)
                         Native.Function.Call(CType(9191676997121112123UL, Hash), fxTrailDelayed, io / 255, ip / 255, B30AA / 255)
                     End If
-                    If Not ge = ᙄ.no_core AndAlso Not fq Then
+                    If Not ge = TRayMode.no_core AndAlso Not fq Then
                         If fxCoreDelayed = -1 Then
                             fxCoreDelayed = THelper.ptfx_startOnPedBone(Game.Player.Character, boneID, "scr_tennis_ball_trail", "scr_minigametennis", boneOffset, Vector3.Zero, 0.25)
                             Native.Function.Call(CType(9191676997121112123UL, Hash), fxCoreDelayed, io / 255 * mX, ip / 255 * mX, B30AA / 255 * mX)
@@ -229,13 +229,13 @@ Partial Public Class TFlash
     ''' <summary>
     ''' disabled is 0, so an unset value means effects are off.
     ''' </summary>
-    Private Enum ᙄ
+    Private Enum TRayMode
         full = 1
         no_core = 2
         disabled = 0
     End Enum
 
-    Private Enum ᙅ
+    Private Enum TAttackType
         super_melee = 1
         tornado = 2
         heart_attack = 3

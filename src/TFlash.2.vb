@@ -26,8 +26,8 @@ Partial Public Class TFlash
     Private fw As Double, fy As Double = 1
     Private ga As Boolean = True
     Private gd As Entity
-    Private CGAA1 As ᙅ = ᙅ.super_melee
-    Private gf As New List(Of a), gg As New List(Of a)
+    Private CGAA1 As TAttackType = TAttackType.super_melee
+    Private gf As New List(Of TSuperPunch), gg As New List(Of TSuperPunch)
     Private gj As New List(Of THelper.TMeleeAttack)
     Private Shared gk As THelper.TMeleeAttack
     Private gv As Ped
@@ -39,19 +39,19 @@ Partial Public Class TFlash
     Private C40A1 As TSuitClass.TSuit
     Private jy As Boolean
     Private Shared ei As New List(Of Ped)
-    Private Shared ej As a
+    Private Shared ej As TSuperPunch
     Private Shared fn As Prop
     Private Shared fq As Boolean
     Private Shared gb As Double = 1
-    Private Shared gc As New List(Of ᙃ)
-    Private Shared ge As ᙄ = ᙄ.full
+    Private Shared gc As New List(Of TTornadoVictim)
+    Private Shared ge As TRayMode = TRayMode.full
     Private Shared gh As New List(Of Integer)
-    Private Shared gi As New List(Of a)
+    Private Shared gi As New List(Of TSuperPunch)
     Private Shared ib As New List(Of Ped)
     Private Shared ih As Boolean
     Private Shared im As TSpeedMode = TSpeedMode.low
     Private Shared io As Integer = 255, ip As Integer = 100, B30AA As Integer = 50
-    Private Shared C30A1 As New List(Of f)
+    Private Shared C30A1 As New List(Of TBoneTrail)
     Private Shared it As Vehicle
 
     ''' <summary>
@@ -138,7 +138,7 @@ Partial Public Class TFlash
                             If THelper.Exists(ent) AndAlso ent.Handle <> Game.Player.Character.Handle AndAlso ent.Handle <> trickTargetProp.Handle AndAlso Not (THelper.Exists(it) AndAlso ent.Handle = it.Handle) Then
                                 ' The instance is not kept here; only the constructor's work is
                                 ' used.
-                                Dim tg As New ᙃ(ent, True)
+                                Dim tg As New TTornadoVictim(ent, True)
                             End If
                         Catch
 
@@ -237,9 +237,9 @@ Partial Public Class TFlash
 
     Private Function kx() As String
         ' Any value other than full or no_core reads as "Disabled".
-        If ge = ᙄ.full Then
+        If ge = TRayMode.full Then
             Return "Full"
-        ElseIf ge = ᙄ.no_core Then
+        ElseIf ge = TRayMode.no_core Then
             Return "No core rays"
         Else
             Return "Disabled"
@@ -251,20 +251,20 @@ Partial Public Class TFlash
         ' Runs only while C30A1 is empty. tsf is overwritten on each line and nothing here adds to
         ' C30A1, so only the constructors' own effects count.
         If C30A1.Count = 0 Then
-            Dim tsf As New f(&H796E, Vector3.RelativeRight * 0.1F)
-            tsf = New f(&HCC4D, Nothing)
-            tsf = New f(&H3779, Nothing)
-            tsf = New f(&HDEAD, Nothing)
-            tsf = New f(&H49D9, Nothing)
-            tsf = New f(&H9D4D, Nothing)
-            tsf = New f(&HB1C5, Nothing)
-            tsf = New f(&H6E5C, Nothing)
-            tsf = New f(&HEEEB, Nothing)
-            tsf = New f(&H9000, Nothing)
-            tsf = New f(&HF9BB, Nothing)
+            Dim tsf As New TBoneTrail(&H796E, Vector3.RelativeRight * 0.1F)
+            tsf = New TBoneTrail(&HCC4D, Nothing)
+            tsf = New TBoneTrail(&H3779, Nothing)
+            tsf = New TBoneTrail(&HDEAD, Nothing)
+            tsf = New TBoneTrail(&H49D9, Nothing)
+            tsf = New TBoneTrail(&H9D4D, Nothing)
+            tsf = New TBoneTrail(&HB1C5, Nothing)
+            tsf = New TBoneTrail(&H6E5C, Nothing)
+            tsf = New TBoneTrail(&HEEEB, Nothing)
+            tsf = New TBoneTrail(&H9000, Nothing)
+            tsf = New TBoneTrail(&HF9BB, Nothing)
         End If
 
-        For Each tsf As f In C30A1
+        For Each tsf As TBoneTrail In C30A1
             tsf.tick()
         Next
     End Sub
@@ -273,7 +273,7 @@ Partial Public Class TFlash
     ''' Starts a speed ability. It does nothing while fg or ih is set, in high speed mode, while it
     ''' exists, while isEntInAir reports the player airborne, or while lk() is true.
     ''' </summary>
-    Private Sub kz(Optional ByVal ability As ᙅ = Nothing)
+    Private Sub kz(Optional ByVal ability As TAttackType = Nothing)
         If fg OrElse ih Then Return
         If im = TSpeedMode.high OrElse THelper.Exists(it) OrElse THelper.isEntInAir(Game.Player.Character, 1) Then Return
         If Not getIsTimeStopWantedButNotCharged() Then
@@ -283,18 +283,18 @@ Partial Public Class TFlash
             gh.Clear()
             If Not dl Then Native.Function.Call(CType(13330284274827555877UL, Hash), Game.Player.Character)
             dy = Now()
-            Dim sp As ᙅ = ability
+            Dim sp As TAttackType = ability
             ' Comparing an enum with Nothing tests for its zero value, so passing the zero member
             ' also falls back to CGAA1.
             If sp = Nothing Then sp = CGAA1
             hx = Now()
             ' heart_attack is the only ability that skips mk().
-            If sp <> ᙅ.heart_attack Then mk()
-            If sp = ᙅ.super_melee Then
+            If sp <> TAttackType.heart_attack Then mk()
+            If sp = TAttackType.super_melee Then
                 la()
-            ElseIf sp = ᙅ.tornado Then
+            ElseIf sp = TAttackType.tornado Then
                 startTrick(gd)
-            ElseIf sp = ᙅ.heart_attack Then
+            ElseIf sp = TAttackType.heart_attack Then
                 ' heart_attack needs no hc already present, and gd must be a ped within 10 m that
                 ' passes the native check.
                 If Not THelper.Exists(timeStopVictim) Then
@@ -302,7 +302,7 @@ Partial Public Class TFlash
                         startTimeStop(gd)
                     End If
                 End If
-            ElseIf sp = ᙅ.thrown_light Then
+            ElseIf sp = TAttackType.thrown_light Then
                 throwLightningObject()
             End If
         End If
@@ -311,7 +311,7 @@ Partial Public Class TFlash
     Private Sub la()
         ' The two throws are built once and are also registered in gi.
         If gf.Count = 0 Then
-            Dim tis As New a
+            Dim tis As New TSuperPunch
             tis.animDict = dg.dict
             tis.anim = "heavy_punch_a"
             tis.chargeTime = 0.244
@@ -319,7 +319,7 @@ Partial Public Class TFlash
             tis.endTime = 0.6
             gf.Add(tis)
             gi.Add(tis)
-            tis = New a
+            tis = New TSuperPunch
             tis.animDict = dg.dict
             tis.anim = "plyr_psycho_front_takedown_b"
             tis.chargeTime = 0.1895
@@ -342,7 +342,7 @@ Partial Public Class TFlash
             Loop
         End If
 
-        Dim tis2 As a = gg(0)
+        Dim tis2 As TSuperPunch = gg(0)
         gg.RemoveAt(0)
         ' Force follows speed: velocity / 700, clamped to 0.2..1. At 350 it is 0.5; at 70 it rises
         ' to the 0.2 floor.
@@ -493,7 +493,7 @@ Partial Public Class TFlash
             For Each p As Ped In ei
                 Try
                     If THelper.Exists(p) Then
-                        Dim o As New d(p)
+                        Dim o As New TTrackedPed(p)
                     End If
                 Catch
 

@@ -45,7 +45,7 @@ Partial Public Class TFlash
     Dim playerTransIsApprochingGoal As Boolean
     Private Shared transTime As Date
     Private Shared tgtLightningModelName As Model
-    Private Shared transActive As a
+    Private Shared transActive As TSuperPunch
     Private Shared isTimeStopActive As Boolean
     Private Shared playerTransAlpha As Double
     Private Shared lightningColorR As Integer

@@ -217,7 +217,7 @@ Partial Public Class TFlash
                 CGAA1 += 1
                 ' Wraps back to super_melee after the fourth mode. The player is forced unarmed on
                 ' every switch.
-                If CGAA1 > 4 Then CGAA1 = [ᙅ].super_melee
+                If CGAA1 > 4 Then CGAA1 = TAttackType.super_melee
                 Game.Player.Character.Weapons.Select(Game.Player.Character.Weapons(WeaponHash.Unarmed))
                 ls()
             End If
@@ -226,13 +226,13 @@ Partial Public Class TFlash
 
     Private Sub ls()
         ' Mode values not listed here show no subtitle.
-        If CGAA1 = [ᙅ].super_melee Then
+        If CGAA1 = TAttackType.super_melee Then
             GTA.UI.ShowSubtitle("Attack mode: Supersonic Punch")
-        ElseIf CGAA1 = [ᙅ].tornado Then
+        ElseIf CGAA1 = TAttackType.tornado Then
             GTA.UI.ShowSubtitle("Attack mode: Tornado")
-        ElseIf CGAA1 = [ᙅ].heart_attack Then
+        ElseIf CGAA1 = TAttackType.heart_attack Then
             GTA.UI.ShowSubtitle("Attack mode: ""Heart attack""")
-        ElseIf CGAA1 = [ᙅ].thrown_light Then
+        ElseIf CGAA1 = TAttackType.thrown_light Then
             GTA.UI.ShowSubtitle("Attack mode: Thrown Lightning")
         End If
     End Sub

@@ -294,11 +294,11 @@ Partial Public Class TFlash
                             ' Range rules: beyond 20 m, super_melee, heart_attack and tornado lose
                             ' the target. From 10 to 20 m, only heart_attack does.
                             If pedDist > 20 Then
-                                If CGAA1 = ᙅ.super_melee OrElse CGAA1 = ᙅ.heart_attack OrElse CGAA1 = ᙅ.tornado Then
+                                If CGAA1 = TAttackType.super_melee OrElse CGAA1 = TAttackType.heart_attack OrElse CGAA1 = TAttackType.tornado Then
                                     gd = Nothing 'Ped far away
                                 End If
                             ElseIf pedDist > 10 Then
-                                If CGAA1 = ᙅ.heart_attack Then
+                                If CGAA1 = TAttackType.heart_attack Then
                                     gd = Nothing 'Cant heart attack and run away
                                 End If
                             End If
@@ -311,16 +311,16 @@ skipCapsuleStuff:
 
                 'control thrown desired entity
                 If Exists(gd) Then
-                    If CGAA1 = ᙅ.tornado Then
+                    If CGAA1 = TAttackType.tornado Then
                         displayTimeStop()
 
-                    ElseIf CGAA1 = ᙅ.super_melee Then
+                    ElseIf CGAA1 = TAttackType.super_melee Then
                         displayTimeStop()
 
-                    ElseIf CGAA1 = ᙅ.thrown_light Then
+                    ElseIf CGAA1 = TAttackType.thrown_light Then
                         displayTimeStop()
 
-                    ElseIf CGAA1 = ᙅ.heart_attack Then
+                    ElseIf CGAA1 = TAttackType.heart_attack Then
                         If Not Exists(timeStopVictim) Then
                             If gd.IsAlive Then
                                 If isPed(gd) AndAlso Native.Function.Call(Of Boolean)(Hash.IS_PED_HUMAN, gd) Then
@@ -384,7 +384,7 @@ skipCapsuleStuff:
 
                         'quick select super melee
                     ElseIf bPlayerScoped AndAlso Now.Subtract(TimeStealthCheck).TotalMilliseconds < 300 Then
-                        kz(ᙅ.super_melee)
+                        kz(TAttackType.super_melee)
 
                     End If
 

@@ -309,10 +309,10 @@ Partial Public Class TFlash
         [me]()
 
         mAttackMode = New TMenu("Attack mode", Keys.None)
-        mAttackMode.addItem("super_melee", "Supersonic Punch", "", ᙅ.super_melee)
-        mAttackMode.addItem("tornado", "Tornado", "", ᙅ.tornado)
-        mAttackMode.addItem("heart_attack", "Heart attack", "", ᙅ.heart_attack)
-        mAttackMode.addItem("thrown_light", "Thrown Lightning", "", ᙅ.thrown_light)
+        mAttackMode.addItem("super_melee", "Supersonic Punch", "", TAttackType.super_melee)
+        mAttackMode.addItem("tornado", "Tornado", "", TAttackType.tornado)
+        mAttackMode.addItem("heart_attack", "Heart attack", "", TAttackType.heart_attack)
+        mAttackMode.addItem("thrown_light", "Thrown Lightning", "", TAttackType.thrown_light)
         mAttackMode.index = CInt(CGAA1) - 1
         bScriptLoaded = True
     End Sub
@@ -349,24 +349,24 @@ Partial Public Class TFlash
 
             If jb AndAlso C40A1 IsNot Nothing Then
                 If e.KeyCode = iv Then
-                    CGAA1 = ᙅ.super_melee
+                    CGAA1 = TAttackType.super_melee
                     ' Hotkeys save the attack mode as its integer value and keep the menu index in
                     ' step with it.
                     dp.WriteINI("attackMode", "general", CStr(CInt(CGAA1)))
                     mAttackMode.index = 0
                     ls()
                 ElseIf e.KeyCode = iw Then
-                    CGAA1 = ᙅ.tornado
+                    CGAA1 = TAttackType.tornado
                     dp.WriteINI("attackMode", "general", CStr(CInt(CGAA1)))
                     mAttackMode.index = 1
                     ls()
                 ElseIf e.KeyCode = ix Then
-                    CGAA1 = ᙅ.heart_attack
+                    CGAA1 = TAttackType.heart_attack
                     dp.WriteINI("attackMode", "general", CStr(CInt(CGAA1)))
                     mAttackMode.index = 2
                     ls()
                 ElseIf e.KeyCode = iy Then
-                    CGAA1 = ᙅ.thrown_light
+                    CGAA1 = TAttackType.thrown_light
                     dp.WriteINI("attackMode", "general", CStr(CInt(CGAA1)))
                     mAttackMode.index = 3
                     ls()
@@ -443,9 +443,9 @@ Partial Public Class TFlash
                         UI.ShowSubtitle("New color set...")
                         cleanVariablesAfterDeath_full()
                     ElseIf mMenu.selectedItem().name = "rayMode" Then
-                        ge = CType(ge + 1, ᙄ)
+                        ge = CType(ge + 1, TRayMode)
                         ' Cycles through values 0 to 2, then back to disabled.
-                        If ge > 2 Then ge = ᙄ.disabled
+                        If ge > 2 Then ge = TRayMode.disabled
                         mMenu.selectedItem().value = kx()
                         dp.WriteINI("rayMode", "general", CStr(CInt(ge)))
                         cleanVariablesAfterDeath_full()

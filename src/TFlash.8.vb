@@ -398,7 +398,7 @@ Partial Public Class TFlash
 
 #Region "Class Members"
 
-    Partial Private Class ᙃ
+    Partial Private Class TTornadoVictim
         Public ent As Entity
         Private mp As DateTime
         Private mq As Short
@@ -427,7 +427,7 @@ Partial Public Class TFlash
 
                 ' The entity is registered in gc once per handle. On a duplicate the constructor
                 ' returns before gc.Add, so this instance stays unregistered.
-                For Each _tGScrip As ᙃ In gc
+                For Each _tGScrip As TTornadoVictim In gc
                     Try
                         If Exists(_tGScrip.ent) AndAlso _tGScrip.ent.Handle = ent.Handle Then
                             Return

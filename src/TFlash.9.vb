@@ -7,7 +7,7 @@ Imports System.Media
 Public Partial Class TFlash
     Inherits Script
 
-    Private Partial Class ᙃ
+    Private Partial Class TTornadoVictim
 
         ''' <summary>
         ''' Runs once per frame. Any exception ends the effect, including the one thrown when the
@@ -205,7 +205,7 @@ Public Partial Class TFlash
         End Sub
     End Class
 
-    Private Class a
+    Private Class TSuperPunch
         Public startTime As Double = 0.0
         Public chargeTime As Double = 0.0
         Public hitTime As Double = 0.0
@@ -553,7 +553,7 @@ Public Partial Class TFlash
         End Sub
     End Class
 
-    Private Partial Class d
+    Private Partial Class TTrackedPed
         Public p As Ped
         Private ng As Weapon
         Private nh As Integer

@@ -101,9 +101,9 @@ Partial Public Class TFlash
     Dim trickRayList As New List(Of Integer)
     Dim bTrickCollision As Boolean = True
     Dim trickTarget As Entity = Nothing
-    Dim mAttackType As ᙅ = ᙅ.super_melee
-    Dim mQueuedAttacks As New List(Of a)
-    Dim mFinishedAttacks As New List(Of a)
+    Dim mAttackType As TAttackType = TAttackType.super_melee
+    Dim mQueuedAttacks As New List(Of TSuperPunch)
+    Dim mFinishedAttacks As New List(Of TSuperPunch)
     Dim mMeleeAttacks As New List(Of THelper.TMeleeAttack)
     Shared currentMeleeAttack As THelper.TMeleeAttack
     Dim fireTrapRay As Integer = -1
@@ -208,7 +208,7 @@ Partial Public Class TFlash
     Dim storedEntities As New List(Of Entity)
 
     Shared storedPeds As New List(Of Ped)
-    Shared groundPunchHold As a = Nothing
+    Shared groundPunchHold As TSuperPunch = Nothing
     Shared bTimeSlowed As Boolean = False
     Shared wooshSoundId As Integer = -1
     Shared wooshProp As Prop = Nothing
@@ -216,17 +216,17 @@ Partial Public Class TFlash
     Shared bWooshAttached As Boolean = True
     Shared bTrickActive As Boolean = False
     Shared trickSpeedFactor As Double = 1
-    Shared afterImages As New List(Of ᙃ)
-    Shared mEffectLevel As ᙄ = ᙄ.full
+    Shared afterImages As New List(Of TTornadoVictim)
+    Shared mEffectLevel As TRayMode = TRayMode.full
     Shared showHelper As Boolean = False
     Shared sharedRayList As New List(Of Integer)
-    Shared meleeAttacks As New List(Of a)
+    Shared meleeAttacks As New List(Of TSuperPunch)
     Shared bForceRoll As Boolean = False
     Shared bSpeedToggled As Boolean = False
     Shared bSlowToggled As Boolean = False
     Shared bPhaseActive As Boolean = False
     Shared bVortexActive As Boolean = False
-    Shared trackedPeds As New List(Of d)
+    Shared trackedPeds As New List(Of TTrackedPed)
     Shared wakeUpSpeed As Double = 1
     Shared hitPeds As New List(Of Ped)
     Shared GlobalWallSpeed As Double = 1
@@ -236,7 +236,7 @@ Partial Public Class TFlash
     Shared trailAlpha As Integer = 255
     Shared trailLength As Integer = 100
     Shared trailWidth As Integer = 50
-    Shared CustomCamsList As New List(Of f)
+    Shared CustomCamsList As New List(Of TBoneTrail)
     Shared racingBike As Vehicle = Nothing
     Shared DoWallrunSpeedMultiply As Double = 0.1
 
@@ -351,7 +351,7 @@ Partial Public Class TFlash
     End Sub
 
     Private Sub doAllMeleeAttacksTick()
-        Dim a As a
+        Dim a As TSuperPunch
         For Each a In gi
             a.tick()
         Next
@@ -404,7 +404,7 @@ Partial Public Class TFlash
             THelper.ptfx_stop(fireTrapRay)
             fireTrapRay = -1
         End If
-        Dim customCam As f
+        Dim customCam As TBoneTrail
         For Each customCam In C30A1
             customCam.stopRay()
         Next
@@ -539,13 +539,13 @@ Partial Public Class TFlash
         ' back when the gameplay camera is pitched.
         Dim camPos As Vector3 = GameplayCamera.Position - camDirection * 8.0F
         fu = World.CreateCamera(camPos, GameplayCamera.Rotation, 50)
-        Dim afterImage As ᙃ
+        Dim afterImage As TTornadoVictim
         Dim targetDirection As Vector3
         Dim heading As Double
         Dim propRotation As Vector3
         If THelper.Exists(target) Then
             fr = target.Position
-            afterImage = New ᙃ(target, False)
+            afterImage = New TTornadoVictim(target, False)
             If fu IsNot Nothing Then
                 fu.Direction = Vector3.Normalize(target.Position + Vector3.WorldUp - fu.Position)
             End If
@@ -630,7 +630,7 @@ Partial Public Class TFlash
         THelper.anim_stopPedAnim(dc.dict, "sprint", 100)
         cleanVariablesAfterDeath_full()
         stopWooshSound()
-        Dim afterImage As ᙃ
+        Dim afterImage As TTornadoVictim
         For Each afterImage In gc
             afterImage.finish()
         Next
