@@ -56,9 +56,9 @@ Partial Public Class TFlash
 
     ''' <summary>
     ''' Runs the free camera while fq is set. Any exception, including the timeout thrown below,
-    ''' ends the mode through ku.
+    ''' ends the mode through endTrick.
     ''' </summary>
-    Private Sub kv() 'camera
+    Private Sub trickTick() 'camera
         If fq Then
             THelper.drawTextWithRect("Press WASD, Shift/Control to change camera position", 0.76, 0.92, 0.85)
             THelper.drawTextWithRect("Use mouse to change camera rotation", 0.825, 0.95, 0.93)
@@ -74,9 +74,9 @@ Partial Public Class TFlash
                     gc(i).tick()
                 Next
 
-                ky()
+                boneTrailsTick()
                 updateWooshSound(TSpeedMode.none)
-                kw(fr)
+                trickMoveTo(fr)
 
                 If fu IsNot Nothing Then
                     World.RenderingCamera = fu
@@ -148,7 +148,7 @@ Partial Public Class TFlash
 
                 Dim current As Date = Now()
                 Dim elapsed As TimeSpan = current.Subtract(fs)
-                ' The mode ends 7 s after fs. The throw lands in the catch below, which calls ku.
+                ' The mode ends 7 s after fs. The throw lands in the catch below, which calls endTrick.
                 If elapsed.TotalMilliseconds > 7000 Then
                     Throw New Exception("done")
                 End If
@@ -162,7 +162,7 @@ Partial Public Class TFlash
     ''' Moves the player toward target at high speed for one tick and drives the spinning prop and
     ''' light effect.
     ''' </summary>
-    Private Sub kw(ByVal target As Vector3)
+    Private Sub trickMoveTo(ByVal target As Vector3)
         THelper.setEntityProofs(Game.Player.Character, False, True, True, True, True, False, False, False)
         THelper.avoidRagdoll(Game.Player.Character, 5000, False)
 
@@ -235,7 +235,7 @@ Partial Public Class TFlash
         End If
     End Sub
 
-    Private Function kx() As String
+    Private Function rayModeName() As String
         ' Any value other than full or no_core reads as "Disabled".
         If ge = TRayMode.full Then
             Return "Full"
@@ -246,7 +246,7 @@ Partial Public Class TFlash
         End If
     End Function
 
-    Private Sub ky()
+    Private Sub boneTrailsTick()
         jy = True
         ' Runs only while C30A1 is empty. tsf is overwritten on each line and nothing here adds to
         ' C30A1, so only the constructors' own effects count.
@@ -271,12 +271,12 @@ Partial Public Class TFlash
 
     ''' <summary>
     ''' Starts a speed ability. It does nothing while fg or ih is set, in high speed mode, while it
-    ''' exists, while isEntInAir reports the player airborne, or while lk() is true.
+    ''' exists, while isEntInAir reports the player airborne, or while isPowerBusy() is true.
     ''' </summary>
-    Private Sub kz(Optional ByVal ability As TAttackType = Nothing)
+    Private Sub startAttack(Optional ByVal ability As TAttackType = Nothing)
         If fg OrElse ih Then Return
         If im = TSpeedMode.high OrElse THelper.Exists(it) OrElse THelper.isEntInAir(Game.Player.Character, 1) Then Return
-        If Not getIsTimeStopWantedButNotCharged() Then
+        If Not isPowerBusy() Then
             ib.Clear()
             loadAnimations()
             loadptfx()
@@ -288,10 +288,10 @@ Partial Public Class TFlash
             ' also falls back to CGAA1.
             If sp = Nothing Then sp = CGAA1
             hx = Now()
-            ' heart_attack is the only ability that skips mk().
-            If sp <> TAttackType.heart_attack Then mk()
+            ' heart_attack is the only ability that skips fireBullet().
+            If sp <> TAttackType.heart_attack Then fireBullet()
             If sp = TAttackType.super_melee Then
-                la()
+                startSuperPunch()
             ElseIf sp = TAttackType.tornado Then
                 startTrick(gd)
             ElseIf sp = TAttackType.heart_attack Then
@@ -299,7 +299,7 @@ Partial Public Class TFlash
                 ' passes the native check.
                 If Not THelper.Exists(timeStopVictim) Then
                     If THelper.Exists(gd) AndAlso THelper.isPed(gd) AndAlso Native.Function.Call(Of Boolean)(CType(13366690418504398749UL, Hash), gd) AndAlso gd.Position.DistanceTo(Game.Player.Character.Position) < 10 Then
-                        startTimeStop(gd)
+                        startHeartAttack(gd)
                     End If
                 End If
             ElseIf sp = TAttackType.thrown_light Then
@@ -308,7 +308,7 @@ Partial Public Class TFlash
         End If
     End Sub
 
-    Private Sub la()
+    Private Sub startSuperPunch()
         ' The two throws are built once and are also registered in gi.
         If gf.Count = 0 Then
             Dim tis As New TSuperPunch
@@ -355,7 +355,7 @@ Partial Public Class TFlash
         End If
     End Sub
 
-    Private Sub lb()
+    Private Sub meleeAttackTick()
         ' Built only once. The times are positions within each animation.
         If THelper.meleeAttacks.Count = 0 Then
             Dim t As New THelper.TMeleeAttack(Game.Player.Character)
@@ -442,8 +442,8 @@ Partial Public Class TFlash
 
         Dim target As Entity = THelper.getTargetedEntity(Nothing, 2, True, True, True, Nothing)
         ' With iu set, the trigger is reload. Otherwise it is attack without aim. No new attack
-        ' starts while one is running, while fg, ih, dl or lk() holds, or while em is 0.5.
-        If gk Is Nothing AndAlso Not fg AndAlso Not ih AndAlso Not dl AndAlso Not getIsTimeStopWantedButNotCharged() AndAlso ((Not iu AndAlso THelper.isButtonJustPressed(THelper.controls.INPUT_ATTACK) AndAlso Not THelper.isButtonPressed(THelper.controls.INPUT_AIM)) OrElse (iu AndAlso THelper.isButtonJustPressed(THelper.controls.INPUT_RELOAD))) AndAlso em <> 0.5 Then
+        ' starts while one is running, while fg, ih, dl or isPowerBusy() holds, or while em is 0.5.
+        If gk Is Nothing AndAlso Not fg AndAlso Not ih AndAlso Not dl AndAlso Not isPowerBusy() AndAlso ((Not iu AndAlso THelper.isButtonJustPressed(THelper.controls.INPUT_ATTACK) AndAlso Not THelper.isButtonPressed(THelper.controls.INPUT_AIM)) OrElse (iu AndAlso THelper.isButtonJustPressed(THelper.controls.INPUT_RELOAD))) AndAlso em <> 0.5 Then
             gk = gj(0)
             gj.RemoveAt(0)
 
@@ -464,27 +464,27 @@ Partial Public Class TFlash
                 Game.Player.Character.Heading = CSng(THelper.directionToHeading(GameplayCamera.Direction))
             End If
 
-            mk()
+            fireBullet()
             gk.hitForceCoef = 0.2
             Game.TimeScale = 1
             gk.attack(target, Vector3.Zero)
         End If
 
-        ' While the attack runs, ky and kt keep ticking. Once bEnded is set, kr and B0AAA run once
+        ' While the attack runs, boneTrailsTick and updateWooshSound keep ticking. Once bEnded is set, stopAllRays and stopWooshSound run once
         ' and gk is freed for the next attack.
         If Not gk Is Nothing Then
             If gk.bEnded Then
                 gk = Nothing
-                cleanVariablesAfterDeath_full()
+                stopAllRays()
                 stopWooshSound()
             Else
-                ky()
+                boneTrailsTick()
                 updateWooshSound(TSpeedMode.none)
             End If
         End If
     End Sub
 
-    Private Sub lc(Optional ByVal force As Boolean = False)
+    Private Sub trackFightingPeds(Optional ByVal force As Boolean = False)
         CBAA1 = True
         eh = Now()
         ' Runs on every 100th counter value unless force is set. A failure on one ped is ignored
@@ -506,7 +506,7 @@ Partial Public Class TFlash
     ''' Line of sight to ped, using rays at heights from -0.2 to 0.2 around its position. Any ray
     ''' that hits something other than ped fails the check. A ray that hits nothing counts as clear.
     ''' </summary>
-    Private Function ld(ByVal ped As Ped) As Boolean
+    Private Function hasLineOfSight(ByVal ped As Ped) As Boolean
         Dim ray As RaycastResult = World.Raycast(Game.Player.Character.Position, ped.Position, IntersectOptions.Everything, Game.Player.Character)
 
         For height As Double = -0.2 To 0.2 Step 0.1
@@ -521,8 +521,8 @@ Partial Public Class TFlash
     ''' <summary>
     ''' Starts a disarm on ped. It is refused while hc or gv exists, or without line of sight.
     ''' </summary>
-    Private Sub B1AAA(ByVal ped As Ped)
-        If THelper.Exists(timeStopVictim) OrElse THelper.Exists(gv) OrElse Not ld(ped) Then Return
+    Private Sub startDisarm(ByVal ped As Ped)
+        If THelper.Exists(timeStopVictim) OrElse THelper.Exists(gv) OrElse Not hasLineOfSight(ped) Then Return
 
         gv = ped
         gx = False
@@ -531,19 +531,19 @@ Partial Public Class TFlash
         Game.Player.Character.Heading = CSng(THelper.directionToHeading(Vector3.Normalize(gv.Position - Game.Player.Character.Position)))
         gw = True
         If dl Then toggleMode()
-        If THelper.isCop(gv) Then mk()
-        ' force makes lc run now instead of waiting for the counter.
-        lc(True)
+        If THelper.isCop(gv) Then fireBullet()
+        ' force makes trackFightingPeds run now instead of waiting for the counter.
+        trackFightingPeds(True)
     End Sub
 
     ''' <summary>
     ''' Drives the disarm each tick while gv exists. Otherwise it shows the prompt for an armed
     ''' target.
     ''' </summary>
-    Private Sub C1AA1()
+    Private Sub disarmTick()
         Try
             If THelper.Exists(gv) Then
-                ky()
+                boneTrailsTick()
                 If Not gy Then updateWooshSound(TSpeedMode.none)
                 If Not THelper.anim_isPlayingPedAnim(de.dict, "heavy_punch_a", 1) Then
                     If THelper.timeSinceLastAnimPlay() > 100 Then
@@ -564,7 +564,7 @@ Partial Public Class TFlash
 
                     THelper.anim_setAnimSpeed(de.dict, "heavy_punch_a", 1)
                     Dim time As Double = THelper.anim_getAnimTime(de.dict, "heavy_punch_a")
-                    ' Skips the wind-up. 0.244 to 0.369 is the same charge-to-hit window that la
+                    ' Skips the wind-up. 0.244 to 0.369 is the same charge-to-hit window that startSuperPunch
                     ' uses for heavy_punch_a.
                     If time < 0.24 Then THelper.anim_setAnimTime(de.dict, "heavy_punch_a", 0.244)
                     If time > 0.369 Then
@@ -587,9 +587,9 @@ Partial Public Class TFlash
                         End If
                     End If
 
-                    ' Past 0.6 the punch is over, and le ends the disarm.
+                    ' Past 0.6 the punch is over, and endDisarm ends the disarm.
                     If time > 0.6 Then
-                        endTransformation()
+                        endDisarm()
                     End If
                 End If
             Else
@@ -597,7 +597,7 @@ Partial Public Class TFlash
                 ' Clean-up runs only if the punch had started.
                 If gx Then
                     gx = False
-                    cleanVariablesAfterDeath_full()
+                    stopAllRays()
 
                     Game.TimeScale = 1
                     THelper.anim_stopPedAnim(de.dict, "heavy_punch_a", 2)
@@ -606,7 +606,7 @@ Partial Public Class TFlash
                 If Not THelper.Exists(gv) Then
                     ' The empty branch is the pass case. The prompt shows only for a living, armed
                     ' ped within 10 m, in line of sight, that passes the native check.
-                    If THelper.Exists(gd) AndAlso gd.IsAlive AndAlso THelper.isPed(gd) AndAlso Native.Function.Call(Of Boolean)(CType(13366690418504398749UL, Hash), gd) AndAlso CType(gd, Ped).Weapons.Current.Hash <> WeaponHash.Unarmed AndAlso gd.Position.DistanceTo(Game.Player.Character.Position) < 10 AndAlso ld(gd) Then
+                    If THelper.Exists(gd) AndAlso gd.IsAlive AndAlso THelper.isPed(gd) AndAlso Native.Function.Call(Of Boolean)(CType(13366690418504398749UL, Hash), gd) AndAlso CType(gd, Ped).Weapons.Current.Hash <> WeaponHash.Unarmed AndAlso gd.Position.DistanceTo(Game.Player.Character.Position) < 10 AndAlso hasLineOfSight(gd) Then
                     ElseIf THelper.Exists(gd) Then
                         Return
                     Else
@@ -620,14 +620,14 @@ Partial Public Class TFlash
                     End If
 
                     If THelper._iskeyPressed(BA0AA) OrElse (iu AndAlso THelper.isButtonJustPressed(THelper.controls.INPUT_SPRINT)) Then
-                        B1AAA(gd)
+                        startDisarm(gd)
                     End If
                 End If
             End If
         Catch ex As Exception
-            ' Any error ends the disarm through le.
+            ' Any error ends the disarm through endDisarm.
             THelper.logMsg("Error on disarm method: " & ex.Message, True, True, True)
-            endTransformation()
+            endDisarm()
         End Try
     End Sub
 

@@ -7,7 +7,7 @@ Partial Public Class TFlash
     Inherits Script
 
     ''' <summary>
-    ''' timeStopTakedown and handleLightningThrow advance one step per call and keep their progress
+    ''' heartAttackTick and handleLightningThrow advance one step per call and keep their progress
     ''' in the fields below.
     ''' </summary>
     Dim animDictCombat1, animDictMelee1, animDictStealth1 As THelper.TAnimDict
@@ -52,7 +52,7 @@ Partial Public Class TFlash
     Private Shared lightningColorG As Integer
     Private Shared lightningColorB As Integer
 
-    Private Sub endTransformation()
+    Private Sub endDisarm()
 
         THelper.anim_stopPedAnim(de.dict, "heavy_punch_a", 2)
 
@@ -71,13 +71,13 @@ Partial Public Class TFlash
 
         Game.TimeScale = 1
 
-        cleanVariablesAfterDeath_full()
+        stopAllRays()
         stopWooshSound()
-        lc(True)
+        trackFightingPeds(True)
 
     End Sub
 
-    Private Sub timeStopPlayer()
+    Private Sub applySuitStats()
 
         Native.Function.Call(CType(17723414459326929363UL, Hash), Game.Player.Character, untransPlayerHealth)
         If Game.Player.Character.Health < untransPlayerHealth Then Game.Player.Character.Health = untransPlayerHealth
@@ -90,18 +90,18 @@ Partial Public Class TFlash
     ''' <summary>
     ''' Runs the knife takedown on timeStopVictim, keyed on the knife anim's progress.
     ''' </summary>
-    Private Sub timeStopTakedown()
+    Private Sub heartAttackTick()
 
         If THelper.Exists(timeStopVictim) Then
 
-            ' If the player is ragdolled or dead, timeStopMurder runs but skips the throw, which
+            ' If the player is ragdolled or dead, endHeartAttack runs but skips the throw, which
             ' needs a standing player.
             If Game.Player.Character.IsRagdoll OrElse Game.Player.Character.IsDead Then
-                timeStopMurder()
+                endHeartAttack()
                 Exit Sub
             End If
 
-            ky()
+            boneTrailsTick()
 
             If Not THelper.anim_isPlayingPedAnim(animDictStealth1.dict, "knife_short_range_0", 1) Then
 
@@ -260,7 +260,7 @@ Partial Public Class TFlash
                 End If
 
                 ' Past 0.6 the takedown is finished and the victim is thrown.
-                If animTime > 0.6 Then timeStopMurder()
+                If animTime > 0.6 Then endHeartAttack()
 
             End If
 
@@ -269,7 +269,7 @@ Partial Public Class TFlash
             If timeStopHasForcedMovementState Then
                 timeStopHasForcedMovementState = False
 
-                cleanVariablesAfterDeath_full()
+                stopAllRays()
                 Game.TimeScale = 1
 
                 THelper.anim_stopPedAnim(animDictStealth1.dict, "knife_short_range_0", 2)
@@ -279,7 +279,7 @@ Partial Public Class TFlash
 
     End Sub
 
-    Private Sub timeStopMurder()
+    Private Sub endHeartAttack()
 
         THelper.anim_stopPedAnim(animDictStealth1.dict, "knife_short_range_0", 2)
 
@@ -306,7 +306,7 @@ Partial Public Class TFlash
             End If
 
             ' The peds fighting the player are handled at once only when the player is standing.
-            lc(True)
+            trackFightingPeds(True)
 
         End If
 
@@ -315,17 +315,17 @@ Partial Public Class TFlash
         timeStopHasForcedMovementState = False
 
         Game.TimeScale = 1
-        cleanVariablesAfterDeath_full()
+        stopAllRays()
         stopWooshSound()
 
     End Sub
 
-    Private Sub startTimeStop(ByVal p As Ped)
+    Private Sub startHeartAttack(ByVal p As Ped)
 
         ' No time stop starts while a grabbed ped exists, and only one victim is held at a time.
         If THelper.Exists(gv) Then Exit Sub
 
-        If Not THelper.Exists(timeStopVictim) AndAlso p.IsAlive AndAlso ld(p) Then
+        If Not THelper.Exists(timeStopVictim) AndAlso p.IsAlive AndAlso hasLineOfSight(p) Then
             timeStopVictim = p
             timeStopHasForcedMovementState = False
             timeStopHasDrainedHealth = False
@@ -349,12 +349,12 @@ Partial Public Class TFlash
                                 GameplayCamera.Position,
                                 False, True, 1, 25, 10000, 100)
 
-            lc(True)
+            trackFightingPeds(True)
         End If
 
     End Sub
 
-    Private Sub displayTimeStop()
+    Private Sub drawTargetMarker()
 
         Try
 
@@ -389,16 +389,16 @@ Partial Public Class TFlash
 
     End Sub
 
-    Private Function getIsTimeStopWantedButNotCharged() As Boolean
+    Private Function isPowerBusy() As Boolean
         ' True when any other power is busy, which blocks a new throw.
-        Return fq OrElse gx OrElse timeStopHasForcedMovementState OrElse isLightningCharging OrElse Not getIsGrabPedNotOngoingOrActive()
+        Return fq OrElse gx OrElse timeStopHasForcedMovementState OrElse isLightningCharging OrElse Not noPunchRunning()
     End Function
 
-    Private Shared Function getIsGrabPedNotOngoingOrActive() As Boolean
+    Private Shared Function noPunchRunning() As Boolean
         Return groundPunchHold Is Nothing AndAlso gk Is Nothing
     End Function
 
-    Private Function getLightningGrabSpeed() As Double
+    Private Function lightningTimeFactor() As Double
         ' A grab speed of 2 doubles the flight timers, e.g. 1000 ms to 2000 ms and 150 ms to 300
         ' ms.
         Return If(playerTransIsApprochingGoal, 2, 1)
@@ -406,7 +406,7 @@ Partial Public Class TFlash
 
     Private Sub throwLightningObject()
 
-        If getIsTimeStopWantedButNotCharged() Then
+        If isPowerBusy() Then
             Exit Sub
         End If
 
@@ -489,7 +489,7 @@ Partial Public Class TFlash
         timeStopProp = Nothing
 
         Game.TimeScale = 1
-        cleanVariablesAfterDeath_full()
+        stopAllRays()
         stopWooshSound()
 
         isLightningCharging = False
@@ -512,12 +512,12 @@ Partial Public Class TFlash
 
             If lightningHasHit Then
 
-                lp()
+                handleLightningHit()
                 Exit Sub
 
             End If
 
-            ky()
+            boneTrailsTick()
             updateWooshSound(TSpeedMode.none)
 
             Dim timeStopPropPos As Vector3 = timeStopProp.Position
@@ -546,11 +546,11 @@ Partial Public Class TFlash
                         (Not timeStopRayObj.DitHitEntity OrElse
                          timeStopRayObj.HitEntity.Handle <> Game.Player.Character.Handle)) _
                     OrElse distToCam > 150 _
-                    OrElse Now.Subtract(timeStopStartTime).TotalMilliseconds > 1000 * getLightningGrabSpeed() _
+                    OrElse Now.Subtract(timeStopStartTime).TotalMilliseconds > 1000 * lightningTimeFactor() _
                     OrElse (timeStopProp.Velocity.Length() < timeStopThrowSpeed * 0.5 AndAlso
-                            Now.Subtract(timeStopStartTime).TotalMilliseconds > 150 * getLightningGrabSpeed()) Then
+                            Now.Subtract(timeStopStartTime).TotalMilliseconds > 150 * lightningTimeFactor()) Then
 
-                    lo()
+                    lightningObjectImpact()
                     Exit Sub
                 End If
 
@@ -564,7 +564,7 @@ Partial Public Class TFlash
                 ' The speed starts at 100 and grows by 5 every tick of flight.
                 timeStopThrowSpeed += 5
 
-                lq()
+                drawLightningBolt()
 
                 'hide knife after thrown
                 If THelper.anim_getAnimTime(animDictCombat1.dict, "throw_m_fb_stand") > 0.2135 Then

@@ -26,7 +26,7 @@ Partial Public Class TFlash
     Private Shared gn As Boolean
     Private Shared ia As Double = 1
 
-    Private Sub lo()
+    Private Sub lightningObjectImpact()
         Dim frontHitPos As Vector3
         timeStopProp.Velocity = Vector3.Zero
         timeStopProp.Rotation = directionToRotation(timeStopKnifeStartPos, 0)
@@ -34,9 +34,9 @@ Partial Public Class TFlash
         ptfx_triggerOnEntity(timeStopProp, "bul_carmetal", "scr_fbi5a", frontHitPos, New Vector3(90, 0, 0), 5)
         World.DrawLightWithRange(timeStopProp.Position, Color.FromArgb(50, io, ip, B30AA), 5, 1)
         lightningHasHit = True
-        ' This starts the impact timer that lp measures.
+        ' This starts the impact timer that handleLightningHit measures.
         timeStopStartTime = Now()
-        cleanVariablesAfterDeath_full()
+        stopAllRays()
         stopWooshSound()
         Game.TimeScale = 1
         isRestrictedThrowInteraction = False
@@ -91,16 +91,16 @@ Partial Public Class TFlash
         Next
     End Sub
 
-    Private Sub lp()
+    Private Sub handleLightningHit()
         Dim timeElapsed As Date = Now()
         Dim timeOut As TimeSpan = timeElapsed.Subtract(timeStopStartTime)
-        ' The impact effect ends once 500 × lm() ms have passed since lo set hn.
-        If timeOut.TotalMilliseconds > 500 * getLightningGrabSpeed() Then
+        ' The impact effect ends once 500 × lightningTimeFactor() ms have passed since lightningObjectImpact set hn.
+        If timeOut.TotalMilliseconds > 500 * lightningTimeFactor() Then
             releaseLightningObject()
         Else
             ' Cuts the throw animation short once its phase passes 0.2135.
             If anim_isPlayingPedAnim(animDictCombat1.dict, "throw_m_fb_stand", 1) Then If anim_getAnimTime(animDictCombat1.dict, "throw_m_fb_stand") > 0.2135 Then anim_stopPedAnim(animDictCombat1.dict, "throw_m_fb_stand", 2)
-            lq()
+            drawLightningBolt()
             If Not BGAAA Then
                 For Each vic As Entity In B10AA
                     ' Each arc step covers a tenth of the victim distance and eleven steps are
@@ -130,7 +130,7 @@ Partial Public Class TFlash
         End If
     End Sub
 
-    Private Sub lq()
+    Private Sub drawLightningBolt()
         ' Line and light alpha fall off linearly with camera distance. At 75 m the white core
         ' drops from 100 to 50.
         Dim dist As Double = (timeStopProp.Position.DistanceTo(GameplayCamera.Position)), l1 As New Vector3, l2 As Vector3, initLines As Integer = 10
@@ -207,24 +207,24 @@ Partial Public Class TFlash
         End If
     End Sub
 
-    Private Sub lr()
+    Private Sub controllerInput()
         If iu Then
             toggleControl(controls.INPUT_COVER, False)
             toggleControl(controls.INPUT_SELECT_WEAPON, False)
             If Native.Function.Call(Of Boolean)(CType(&H9F65DBC537E59AD5UL, Hash), Game.Player.Character) OrElse Native.Function.Call(Of Boolean)(CType(&H60DFD0691A170B88UL, Hash), Game.Player.Character, 0) Then Game.Player.Character.Task.ClearAllImmediately()
-            If isButtonJustPressed(controls.INPUT_DIVE) Then kz(0)
+            If isButtonJustPressed(controls.INPUT_DIVE) Then startAttack(0)
             If isButtonJustPressed(controls.INPUT_PICKUP) Then
                 CGAA1 += 1
                 ' Wraps back to super_melee after the fourth mode. The player is forced unarmed on
                 ' every switch.
                 If CGAA1 > 4 Then CGAA1 = TAttackType.super_melee
                 Game.Player.Character.Weapons.Select(Game.Player.Character.Weapons(WeaponHash.Unarmed))
-                ls()
+                showAttackMode()
             End If
         End If
     End Sub
 
-    Private Sub ls()
+    Private Sub showAttackMode()
         ' Mode values not listed here show no subtitle.
         If CGAA1 = TAttackType.super_melee Then
             GTA.UI.ShowSubtitle("Attack mode: Supersonic Punch")
@@ -237,7 +237,7 @@ Partial Public Class TFlash
         End If
     End Sub
 
-    Private Sub lt()
+    Private Sub drawHandRays()
         Dim rayTime As Short = 500
         If gn Then rayTime = 1500
         Dim timeElapsed As Date = Now()
@@ -253,7 +253,7 @@ Partial Public Class TFlash
         End If
     End Sub
 
-    Private Sub lu()
+    Private Sub drawHitPedRays()
         Dim rayTime As Short = 1000
         If gn Then rayTime = 5000
         Dim timeElapsed As Date = Now()

@@ -20,7 +20,7 @@ Partial Public Class TFlash
     ''' Each pass either applies the active mode (jb set and C40A1 present) or, once that has been
     ''' off for over a second, restores normal play once.
     ''' </summary>
-    Private Sub lv()
+    Private Sub suitTick()
 
         If jb AndAlso C40A1 IsNot Nothing Then
 
@@ -28,11 +28,11 @@ Partial Public Class TFlash
             ' below, so the two must stay paired.
             Native.Function.Call(CType(&H5C8B2F450EE4328EUL, Hash), Game.Player, False)
 
-            ' ha is set only by the restore branch and by mb, so timeStopPlayer runs once, on the
+            ' ha is set only by the restore branch and by removeSuit, so applySuitStats runs once, on the
             ' first active pass after a restore.
             If ha = True Then
                 ha = False
-                timeStopPlayer()
+                applySuitStats()
             End If
             bSpecialMoveFinished = True
             ' dx is refreshed on every active pass, so the restore below waits 1000 ms after the
@@ -60,13 +60,13 @@ Partial Public Class TFlash
                     Do While Not Game.Player.CanControlCharacter AndAlso Not timedOut(5000)
                         Script.Wait(100)
                     Loop
-                    mb(False, False, False)
+                    removeSuit(False, False, False)
                     Exit Sub
                 Else
                     hh = Game.Player.Character.IsDead
                 End If
             End If
-            ' Nothing below runs while the player is dead, so a tornado is ended here, where kv
+            ' Nothing below runs while the player is dead, so a tornado is ended here, where trickTick
             ' would end it.
             If Not bPlayerIsAlive Then
                 If fq Then endTrick()
@@ -116,12 +116,12 @@ Partial Public Class TFlash
 
         If jb AndAlso C40A1 IsNot Nothing Then
 
-            ml()
+            drawHostileMarkers()
 
             ' The mode ends as soon as C40A1.user no longer exists or is not the player's current
             ' character.
             If Not (Exists(C40A1.user) AndAlso C40A1.user.Handle = Game.Player.Character.Handle) Then
-                mb(False, False, False)
+                removeSuit(False, False, False)
                 Exit Sub
             End If
 
@@ -130,16 +130,16 @@ Partial Public Class TFlash
             Else
                 If jy AndAlso Not fg Then
                     ' While dl is on, hw is kept current, so jy only clears once dl has been off
-                    ' for over 1000 ms and neither lk() nor C00A1 holds.
-                    If Now.Subtract(hw).TotalMilliseconds > 1000 AndAlso Not getIsTimeStopWantedButNotCharged() AndAlso Not isLightningCharging Then
+                    ' for over 1000 ms and neither isPowerBusy() nor C00A1 holds.
+                    If Now.Subtract(hw).TotalMilliseconds > 1000 AndAlso Not isPowerBusy() AndAlso Not isLightningCharging Then
                         jy = False
-                        cleanVariablesAfterDeath_full()
+                        stopAllRays()
                     End If
                 End If
             End If
 
 
-            mi()
+            hijackTick()
 
             ' While it exists, the rest of the update is skipped.
             If Exists(it) Then
@@ -147,8 +147,8 @@ Partial Public Class TFlash
             End If
 
 
-            lt()
-            lu()
+            drawHandRays()
+            drawHitPedRays()
 
             If jm Then
                 ' jm lasts at most 1000 ms from jl. After the first 200 ms, any upward velocity
@@ -161,23 +161,23 @@ Partial Public Class TFlash
                     Game.Player.Character.Task.ClearAllImmediately()
                 End If
             End If
-            ' hx marks the last pass where lk() held. It gives the 100 ms guard on the duck
+            ' hx marks the last pass where isPowerBusy() held. It gives the 100 ms guard on the duck
             ' toggle, the hu snap and the fast animation start.
-            If getIsTimeStopWantedButNotCharged() Then hx = Now
+            If isPowerBusy() Then hx = Now
 
-            C1AA1()
+            disarmTick()
 
-            timeStopTakedown()
+            heartAttackTick()
             updateStopAnim()
             doAllMeleeAttacksTick()
-            lw()
+            wallRunTick()
             If isEntInAir(Game.Player.Character) Then lastAirTime = Now
 
             If Not gw AndAlso Not timeStopHasForcedMovementState Then
                 If Not fg AndAlso Now.Subtract(hx).TotalMilliseconds > 100 AndAlso isButtonJustPressed(controls.INPUT_DUCK) Then
                     gq = Not gq
                     If gq Then
-                        cleanVariablesAfterDeath_full()
+                        stopAllRays()
                         stopWooshSound()
                         UI.ShowSubtitle("Walk mode: ON")
                     Else
@@ -200,20 +200,20 @@ Partial Public Class TFlash
                 ' Sprinting always cancels walk mode.
                 If instantMode Then gq = False
 
-                kv()
+                trickTick()
                 If fq Then Exit Sub
 
-                lr()
+                controllerInput()
 
-                If Not getIsGrabPedNotOngoingOrActive() Then
-                    ky()
+                If Not noPunchRunning() Then
+                    boneTrailsTick()
                     Exit Sub
                 End If
 
                 If bTimeSlowed Then
                     bTimeSlowed = (Now.Subtract(secsSinceClimbWall).TotalMilliseconds < 1000)
                     If Not bTimeSlowed Then
-                        cleanVariablesAfterDeath_full()
+                        stopAllRays()
                         stopWooshSound()
                     End If
                 End If
@@ -221,16 +221,16 @@ Partial Public Class TFlash
                 ' Any movement key or fg counts as movement, unless walk mode is on. fg overrides
                 ' walk mode.
                 If (go OrElse DirBackwards OrElse CHAA1 OrElse BHAAA OrElse fg) AndAlso (Not gq OrElse fg) Then
-                    If Not dl AndAlso Not getIsTimeStopWantedButNotCharged() Then toggleMode()
+                    If Not dl AndAlso Not isPowerBusy() Then toggleMode()
                 Else
                     hy = Now
                     If dl Then toggleMode()
                 End If
 
-                ' dy is stamped while speed exceeds 200, so lc(False) keeps running until 1500 ms
+                ' dy is stamped while speed exceeds 200, so trackFightingPeds(False) keeps running until 1500 ms
                 ' after the last fast pass.
                 If dl AndAlso Now.Subtract(dy).TotalMilliseconds < 1500 Then
-                    lc(False)
+                    trackFightingPeds(False)
                 Else
                     If CBAA1 Then
                         CBAA1 = (Now.Subtract(eh).TotalMilliseconds < 2000)
@@ -245,7 +245,7 @@ Partial Public Class TFlash
                 End If
 
                 'Find entity in crosshair
-                If Not getIsTimeStopWantedButNotCharged() Then
+                If Not isPowerBusy() Then
                     If Exists(it) Then
                         gd = Nothing
                         GoTo skipCapsuleStuff
@@ -312,20 +312,20 @@ skipCapsuleStuff:
                 'control thrown desired entity
                 If Exists(gd) Then
                     If CGAA1 = TAttackType.tornado Then
-                        displayTimeStop()
+                        drawTargetMarker()
 
                     ElseIf CGAA1 = TAttackType.super_melee Then
-                        displayTimeStop()
+                        drawTargetMarker()
 
                     ElseIf CGAA1 = TAttackType.thrown_light Then
-                        displayTimeStop()
+                        drawTargetMarker()
 
                     ElseIf CGAA1 = TAttackType.heart_attack Then
                         If Not Exists(timeStopVictim) Then
                             If gd.IsAlive Then
                                 If isPed(gd) AndAlso Native.Function.Call(Of Boolean)(Hash.IS_PED_HUMAN, gd) Then
                                     If gd.Position.DistanceTo(Game.Player.Character.Position) < 10 Then
-                                        If ld(gd) Then displayTimeStop()
+                                        If hasLineOfSight(gd) Then drawTargetMarker()
                                     End If
                                 End If
                             End If
@@ -384,7 +384,7 @@ skipCapsuleStuff:
 
                         'quick select super melee
                     ElseIf bPlayerScoped AndAlso Now.Subtract(TimeStealthCheck).TotalMilliseconds < 300 Then
-                        kz(TAttackType.super_melee)
+                        startAttack(TAttackType.super_melee)
 
                     End If
 
@@ -413,9 +413,9 @@ skipCapsuleStuff:
 
                 'force slow time
                 'Bullet cam
-                If gn AndAlso (Not getIsTimeStopWantedButNotCharged() OrElse (isLightningCharging AndAlso Exists(timeStopProp) AndAlso Not timeStopProp.IsAttached())) Then
-                    If Not mg() Then
-                        ' Within 1000 ms of lk(), slow motion starts fully at 0.1. Otherwise hu
+                If gn AndAlso (Not isPowerBusy() OrElse (isLightningCharging AndAlso Exists(timeStopProp) AndAlso Not timeStopProp.IsAttached())) Then
+                    If Not isRunStopPlaying() Then
+                        ' Within 1000 ms of isPowerBusy(), slow motion starts fully at 0.1. Otherwise hu
                         ' falls 0.05 per pass from 1.
                         If Now.Subtract(hx).TotalMilliseconds < 1000 Then
                             mSpeedFactor = 0.1
@@ -425,7 +425,7 @@ skipCapsuleStuff:
                         If mSpeedFactor > 0.1 Then mSpeedFactor -= 0.05
 
 
-                        If Not dl AndAlso Not getIsTimeStopWantedButNotCharged() AndAlso Not Exists(timeStopVictim) AndAlso Game.Player.Character.Weapons.Current.Hash = WeaponHash.Unarmed AndAlso Not isLightningCharging Then
+                        If Not dl AndAlso Not isPowerBusy() AndAlso Not Exists(timeStopVictim) AndAlso Game.Player.Character.Weapons.Current.Hash = WeaponHash.Unarmed AndAlso Not isLightningCharging Then
 
                             If Not anim_isPlayingPedAnim(dc.dict, "idle", 1) Then
                                 anim_playPedAnim(dc.dict, "idle", 8.0, animFlags.cancelable, False)
@@ -456,8 +456,8 @@ skipCapsuleStuff:
 
                 If fg Then jumpFreeFallTick()
 
-                mn()
-                mm()
+                smashThroughTick()
+                knockDownPedsAhead()
 
 
                 If dl Then
@@ -471,7 +471,7 @@ skipCapsuleStuff:
 
 
                     If (Not iu AndAlso isButtonJustPressed(controls.INPUT_ATTACK)) OrElse (iu AndAlso isButtonJustPressed(controls.INPUT_DIVE)) Then
-                        kz(0)
+                        startAttack(0)
                     End If
 
 
@@ -483,7 +483,7 @@ skipCapsuleStuff:
                         updateWooshSound(TSpeedMode.none)
                     Else
                         stopWooshSound()
-                        cleanVariablesAfterDeath_full()
+                        stopAllRays()
                         Native.Function.Call(Hash._STOP_SCREEN_EFFECT, "MP_Celeb_Win")
                         Native.Function.Call(Hash._STOP_SCREEN_EFFECT, "MP_Celeb_Win_Out")
                         Native.Function.Call(Hash._STOP_SCREEN_EFFECT, "RaceTurbo")
@@ -732,7 +732,7 @@ skipCapsuleStuff:
                         _speed = 700
                     End If
 
-                    Dim _isMoving As Boolean = Not getIsGrabPedNotOngoingOrActive()
+                    Dim _isMoving As Boolean = Not noPunchRunning()
                     If Not ((Not bCanChangeCamPitch AndAlso (Not usingController() OrElse Not instantMode)) OrElse _isMoving OrElse _itExists) Then
 
                         ep += (eo - ep) * 0.5
@@ -751,7 +751,7 @@ skipCapsuleStuff:
                     Dim bUsingTurbo As Boolean = False
                     If go OrElse DirBackwards OrElse CHAA1 OrElse BHAAA OrElse fg OrElse fq Then
 
-                        ky()
+                        boneTrailsTick()
 
                         If fg OrElse fq Then Exit Sub
 
@@ -947,7 +947,7 @@ skipCapsuleStuff:
                     If Not (fg OrElse fq OrElse Not bCanChangeCamPitch OrElse _isMoving) Then
                         If _overWater = False Then
 
-                            lx(False)
+                            followGround(False)
 
                         Else
 
@@ -977,7 +977,7 @@ skipCapsuleStuff:
                                 Game.Player.Character.Task.ClearAllImmediately()
                                 Dim animSpeed As Double = 30
                                 ' hy is stamped whenever no movement key is held. So the fast
-                                ' start applies when sprinting, within 1 s of lk(), or after
+                                ' start applies when sprinting, within 1 s of isPowerBusy(), or after
                                 ' movement has been held for over a second.
                                 If instantMode OrElse Now.Subtract(hx).TotalMilliseconds < 1000 OrElse Now.Subtract(hy).TotalMilliseconds > 1000 Then
                                     animSpeed = 200
@@ -1013,7 +1013,7 @@ skipCapsuleStuff:
                     timeNoNPCwasNear = 0
 
                     If Now.Subtract(toggleOffTime).TotalMilliseconds < 1000 Then
-                        B3AAA()
+                        stopRunAnims()
                     End If
                     'end effect if applicable
                     If jumpDeselectPressed Then

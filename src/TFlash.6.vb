@@ -49,9 +49,9 @@ Partial Public Class TFlash
     Private Shared ik As Vector3 = Vector3.WorldDown * 1000.0F
     Private Shared jc As Double = 0.1
 
-    Private Sub lw()
+    Private Sub wallRunTick()
         ' Wall probing is skipped during a dive or inside a vehicle.
-        If getIsGrabPedNotOngoingOrActive() AndAlso Not fg AndAlso Not THelper.Exists(it) Then
+        If noPunchRunning() AndAlso Not fg AndAlso Not THelper.Exists(it) Then
             Dim found As Boolean = False
             If dl AndAlso go Then
                 Dim ped As Entity = Game.Player.Character
@@ -122,7 +122,7 @@ Partial Public Class TFlash
         End If
     End Sub
 
-    Private Shared Sub lx(Optional gentle As Boolean = False)
+    Private Shared Sub followGround(Optional gentle As Boolean = False)
         If Not ih AndAlso Not fq Then
             Dim startPos As Vector3 = Game.Player.Character.Position + Vector3.WorldDown
             Dim inAir As Boolean = THelper.isEntInAir(Game.Player.Character, 1.5)
@@ -143,7 +143,7 @@ Partial Public Class TFlash
                     ' unless the character is airborne.
                     If System.Math.Abs(startPos.Z - ray.HitCoords.Z) > 0.2 AndAlso (Now.Subtract(ij).TotalMilliseconds > 200 OrElse inAir) Then
                         If ray.HitCoords.Z > ik.Z Then
-                            If getIsGrabPedNotOngoingOrActive() Then
+                            If noPunchRunning() Then
                                 ij = Now
                                 ' When moving slowly with go set, the target is one unit above the
                                 ' step so the character clears it.
@@ -172,8 +172,8 @@ Partial Public Class TFlash
                 End If
             Next
 
-            ' An upward correction needs ll(), but pulling down to lower ground does not.
-            If ik <> startPos AndAlso (getIsGrabPedNotOngoingOrActive() OrElse ik.Z < startPos.Z) Then
+            ' An upward correction needs noPunchRunning(), but pulling down to lower ground does not.
+            If ik <> startPos AndAlso (noPunchRunning() OrElse ik.Z < startPos.Z) Then
                 ' Positive when the character stands less than 0.95 above the target, which lifts
                 ' it. For example, Z 10 over a target of 9.5 gives 0.45, and over 8.5 gives -0.55,
                 ' which pulls it down.
@@ -210,7 +210,7 @@ Partial Public Class TFlash
         End If
     End Sub
 
-    Private Sub B3AAA()
+    Private Sub stopRunAnims()
         ' All four run animations blend out over 500 ms, and eg is reset with them.
         THelper.anim_stopPedAnim(dc.dict, "walk", 500)
         THelper.anim_stopPedAnim(dc.dict, "sprint", 500)
@@ -219,8 +219,8 @@ Partial Public Class TFlash
         eg = 0
     End Sub
 
-    Private Sub C3AA1(sender As Object, e As EventArgs) Handles Me.Tick
-        If md() Then
+    Private Sub onTick(sender As Object, e As EventArgs) Handles Me.Tick
+        If loadOnFirstTick() Then
             menuDisplayTick()
             mMenu.menuTick()
             mAttackMode.menuTick()
@@ -232,7 +232,7 @@ Partial Public Class TFlash
             End If
             it = Game.Player.Character.CurrentVehicle
             iu = THelper.usingController()
-            lv()
+            suitTick()
             THelper.avoidRagdollTick()
         End If
     End Sub
@@ -241,7 +241,7 @@ Partial Public Class TFlash
     ''' On the first tick runs the activation check and, only when it reports activated, loads the
     ''' script. Returns whether the script is loaded.
     ''' </summary>
-    Private Function md() As Boolean
+    Private Function loadOnFirstTick() As Boolean
         If bFirstRun Then
             bFirstRun = False
             Dim activation As New moddingMethods(myAmmoFile)
@@ -299,14 +299,14 @@ Partial Public Class TFlash
         mMenu.addItem("set_color_b", "Ray color blue", CStr(B30AA))
         mMenu.addItem("set_color_flash_cw", "Ray color preset: Flash", "")
         mMenu.addItem("set_color_zoom_cw", "Ray color preset: Zoom", "")
-        mMenu.addItem("rayMode", "Ray mode", kx())
+        mMenu.addItem("rayMode", "Ray mode", rayModeName())
         mMenu.addItem("autoSlowMo", "Auto slow motion", CStr(B20AA = 1))
         mMenu.addItem("bSmashVehWindows", "Smash vehicle windows", CStr(Not ki))
         mMenu.addItem("bDisableSmallRayFX", "Disable small ray effects", CStr(BGAAA))
         mMenu.addItem("bEnabled", "Enabled", CStr(jb))
         mMenu.addItem("timeScaleDesired", "Slow motion time scale", CStr(jc))
         mMenu.addItem("close", "Close", "")
-        [me]()
+        checkTimeScaleDesired()
 
         mAttackMode = New TMenu("Attack mode", Keys.None)
         mAttackMode.addItem("super_melee", "Supersonic Punch", "", TAttackType.super_melee)
@@ -323,7 +323,7 @@ Partial Public Class TFlash
         Return defaultKey
     End Function
 
-    Private Sub ly(sender As Object, e As KeyEventArgs) Handles Me.KeyDown
+    Private Sub onKeyDown(sender As Object, e As KeyEventArgs) Handles Me.KeyDown
         If e.KeyCode <> Keys.None Then
             ' Keys are ignored until the menu exists.
             If mMenu Is Nothing Then
@@ -337,7 +337,7 @@ Partial Public Class TFlash
                     If jb AndAlso C40A1 IsNot Nothing Then
                         gq = Not gq
                         If gq Then
-                            cleanVariablesAfterDeath_full()
+                            stopAllRays()
                             stopWooshSound()
                             UI.ShowSubtitle("Walk mode: ON")
                         Else
@@ -354,22 +354,22 @@ Partial Public Class TFlash
                     ' step with it.
                     dp.WriteINI("attackMode", "general", CStr(CInt(CGAA1)))
                     mAttackMode.index = 0
-                    ls()
+                    showAttackMode()
                 ElseIf e.KeyCode = iw Then
                     CGAA1 = TAttackType.tornado
                     dp.WriteINI("attackMode", "general", CStr(CInt(CGAA1)))
                     mAttackMode.index = 1
-                    ls()
+                    showAttackMode()
                 ElseIf e.KeyCode = ix Then
                     CGAA1 = TAttackType.heart_attack
                     dp.WriteINI("attackMode", "general", CStr(CInt(CGAA1)))
                     mAttackMode.index = 2
-                    ls()
+                    showAttackMode()
                 ElseIf e.KeyCode = iy Then
                     CGAA1 = TAttackType.thrown_light
                     dp.WriteINI("attackMode", "general", CStr(CInt(CGAA1)))
                     mAttackMode.index = 3
-                    ls()
+                    showAttackMode()
                 End If
             End If
 
@@ -380,9 +380,9 @@ Partial Public Class TFlash
                         ' Ctrl plus the hotkey of the worn suit removes it. Another suit's hotkey
                         ' swaps to that suit.
                         If C40A1 Is hotkeySuit Then
-                            mb(True, True, True)
+                            removeSuit(True, True, True)
                         Else
-                            mc(hotkeySuit)
+                            wearSuit(hotkeySuit)
                         End If
                     End If
                 End If
@@ -392,10 +392,10 @@ Partial Public Class TFlash
                 If mMenu.keyDown(e.KeyCode) = TMenu.menuResult.selectItem Then
                     If mMenu.selectedItem().name.StartsWith("nopowers") Then
                         If dl Then toggleMode()
-                        mb(True, True, True)
+                        removeSuit(True, True, True)
                     ElseIf mMenu.selectedItem().name.StartsWith("suit_") Then
                         If jb Then
-                            mc(CType(mMenu.selectedItem().obj, TSuitClass.TSuit))
+                            wearSuit(CType(mMenu.selectedItem().obj, TSuitClass.TSuit))
                         Else
                             UI.Notify("Attention!!! The Flash script mod is disabled, enable it to use the powers...", True)
                             UI.ShowSubtitle("Attention!!! The Flash script mod is disabled, enable it to use the powers...", 10000)
@@ -408,20 +408,20 @@ Partial Public Class TFlash
                         dp.WriteINI("fxColor_R", "ray_colors", CStr(io))
                         ' The colour is also written into the worn suit's file, so it follows the
                         ' suit.
-                        ma()
-                        cleanVariablesAfterDeath_full()
+                        saveColorToSuit()
+                        stopAllRays()
                     ElseIf mMenu.selectedItem().name = "set_color_g" Then
                         ip = System.Math.Max(0, System.Math.Min(255, mMenu.getUserInp_Integer(ip, "Define the Green component of the Ray color", CStr(ip), 10)))
                         mMenu.selectedItem().value = CStr(ip)
                         dp.WriteINI("fxColor_g", "ray_colors", CStr(ip))
-                        ma()
-                        cleanVariablesAfterDeath_full()
+                        saveColorToSuit()
+                        stopAllRays()
                     ElseIf mMenu.selectedItem().name = "set_color_b" Then
                         B30AA = System.Math.Max(0, System.Math.Min(255, mMenu.getUserInp_Integer(B30AA, "Define the Blue component of the Ray color", CStr(B30AA), 10)))
                         mMenu.selectedItem().value = CStr(B30AA)
                         dp.WriteINI("fxColor_b", "ray_colors", CStr(B30AA))
-                        ma()
-                        cleanVariablesAfterDeath_full()
+                        saveColorToSuit()
+                        stopAllRays()
                     ElseIf mMenu.selectedItem().name = "set_color_flash_cw" Then
                         io = 255
                         ip = 100
@@ -429,9 +429,9 @@ Partial Public Class TFlash
                         dp.WriteINI("fxColor_R", "ray_colors", CStr(io))
                         dp.WriteINI("fxColor_g", "ray_colors", CStr(ip))
                         dp.WriteINI("fxColor_b", "ray_colors", CStr(B30AA))
-                        ma()
+                        saveColorToSuit()
                         UI.ShowSubtitle("New color set...")
-                        cleanVariablesAfterDeath_full()
+                        stopAllRays()
                     ElseIf mMenu.selectedItem().name = "set_color_zoom_cw" Then
                         io = 50
                         ip = 100
@@ -439,16 +439,16 @@ Partial Public Class TFlash
                         dp.WriteINI("fxColor_R", "ray_colors", CStr(io))
                         dp.WriteINI("fxColor_g", "ray_colors", CStr(ip))
                         dp.WriteINI("fxColor_b", "ray_colors", CStr(B30AA))
-                        ma()
+                        saveColorToSuit()
                         UI.ShowSubtitle("New color set...")
-                        cleanVariablesAfterDeath_full()
+                        stopAllRays()
                     ElseIf mMenu.selectedItem().name = "rayMode" Then
                         ge = CType(ge + 1, TRayMode)
                         ' Cycles through values 0 to 2, then back to disabled.
                         If ge > 2 Then ge = TRayMode.disabled
-                        mMenu.selectedItem().value = kx()
+                        mMenu.selectedItem().value = rayModeName()
                         dp.WriteINI("rayMode", "general", CStr(CInt(ge)))
-                        cleanVariablesAfterDeath_full()
+                        stopAllRays()
                     ElseIf mMenu.selectedItem().name = "autoSlowMo" Then
                         ' Toggles between 1 and 0.2. The menu shows True for 1.
                         If B20AA = 1 Then
@@ -469,7 +469,7 @@ Partial Public Class TFlash
                     ElseIf mMenu.selectedItem().name = "bEnabled" Then
                         ' While the mod is enabled, any worn suit is removed before the flag
                         ' flips.
-                        If jb AndAlso C40A1 IsNot Nothing Then mb(True, True, True)
+                        If jb AndAlso C40A1 IsNot Nothing Then removeSuit(True, True, True)
                         If dl Then toggleMode()
                         jb = Not jb
                         If dl Then toggleMode()
@@ -490,13 +490,13 @@ Partial Public Class TFlash
         End If
     End Sub
 
-    Private Sub lz(sender As Object, e As KeyEventArgs) Handles Me.KeyUp
+    Private Sub onKeyUp(sender As Object, e As KeyEventArgs) Handles Me.KeyUp
     End Sub
 
     ''' <summary>
     ''' Does nothing when no suit is worn.
     ''' </summary>
-    Private Sub ma()
+    Private Sub saveColorToSuit()
         If C40A1 IsNot Nothing Then
             Dim ini As New CustomIniFile(C40A1.fileName)
             ini.WriteINI("color_r", "fx_color", CStr(io))
@@ -508,14 +508,14 @@ Partial Public Class TFlash
     ''' <summary>
     ''' Returns False and changes nothing when no suit is worn.
     ''' </summary>
-    Private Function mb(fullRemove As Boolean, Optional removeParts As Boolean = True, Optional restoreWanted As Boolean = True) As Boolean
+    Private Function removeSuit(fullRemove As Boolean, Optional removeParts As Boolean = True, Optional restoreWanted As Boolean = True) As Boolean
         If C40A1 IsNot Nothing Then
             kh = 0
-            cleanVariablesAfterDeath_full()
+            stopAllRays()
             stopWooshSound()
-            If getIsTimeStopWantedButNotCharged() Then
+            If isPowerBusy() Then
                 If fq Then endTrick()
-                If timeStopHasForcedMovementState Then timeStopMurder()
+                If timeStopHasForcedMovementState Then endHeartAttack()
                 If isLightningCharging Then releaseLightningObject()
             End If
             DestroySpecialCamera()
@@ -541,7 +541,7 @@ Partial Public Class TFlash
         End If
     End Function
 
-    Private Sub mc(suit As TSuitClass.TSuit)
+    Private Sub wearSuit(suit As TSuitClass.TSuit)
         Dim wanted As Integer = Game.Player.WantedLevel
         If dl Then toggleMode()
         If C40A1 IsNot suit Then
@@ -549,7 +549,7 @@ Partial Public Class TFlash
             If C40A1 IsNot Nothing Then
                 ' Swapping suits takes the old one off without a full remove and tells equip that
                 ' this is not a fresh equip.
-                If mb(False, True, True) Then freshEquip = False
+                If removeSuit(False, True, True) Then freshEquip = False
             End If
             C40A1 = suit
             C40A1.equip(Game.Player.Character, False, freshEquip, True)
@@ -571,7 +571,7 @@ Partial Public Class TFlash
         Game.Player.WantedLevel = wanted
     End Sub
 
-    Private Sub [me]()
+    Private Sub checkTimeScaleDesired()
         ' Only 0.1 and 0.2 are valid. Anything else is reset to 0.1 and saved.
         If jc <> 0.1 AndAlso jc <> 0.2 Then
             jc = 0.1
@@ -580,7 +580,7 @@ Partial Public Class TFlash
         End If
     End Sub
 
-    Private Sub mf()
+    Private Sub dive()
         If Not fg AndAlso Not THelper.isEntOverWater(Game.Player.Character, 2) Then
             ' Diving needs 3 units of air below, more than 500 ms since the last wall contact and
             ' more than 1500 ms since the last dive. Otherwise the character is stopped dead.
@@ -609,7 +609,7 @@ Partial Public Class TFlash
         End If
     End Sub
 
-    Private Function mg() As Boolean
+    Private Function isRunStopPlaying() As Boolean
         If THelper.anim_isPlayingPedAnim(dc.dict, "rstop_l", 1) AndAlso THelper.anim_getAnimTime(dc.dict, "rstop_l") > 0.5 Then THelper.anim_stopPedAnim(dc.dict, "rstop_l", 2)
         If THelper.anim_isPlayingPedAnim(dc.dict, "rstop_r", 1) AndAlso THelper.anim_getAnimTime(dc.dict, "rstop_r") > 0.5 Then THelper.anim_stopPedAnim(dc.dict, "rstop_r", 2)
         If THelper.anim_isPlayingPedAnim(dc.dict, "wstop_l", 1) AndAlso THelper.anim_getAnimTime(dc.dict, "wstop_l") > 0.25 Then THelper.anim_stopPedAnim(dc.dict, "wstop_l", 2)

@@ -64,7 +64,7 @@ Partial Public Class TFlash : Inherits Script
     Private Shared currentHijackVehicle As Vehicle
 
     Private Sub updateStopAnim()
-        Dim disable As Boolean = mg()
+        Dim disable As Boolean = isRunStopPlaying()
 
         ' Controls are only re-enabled when they change from disabled to enabled, not on every
         ' frame.
@@ -160,7 +160,7 @@ Partial Public Class TFlash : Inherits Script
         ' when toggling.
         Dim startVelocity As Vector3 = Game.Player.Character.Velocity
 
-        B3AAA()
+        stopRunAnims()
 
         pendingReset = True
         pendingEffectReset = True
@@ -195,7 +195,7 @@ Partial Public Class TFlash : Inherits Script
             THelper.stopSound(soundLoop_jetpack)
         End If
 
-        cleanVariablesAfterDeath_full()
+        stopAllRays()
 
         ' Turning on is refused, and the flag put back, when no unlocked suit is active, the
         ' player is ragdolled, dead or not in control, or a hijack vehicle exists.

@@ -21,7 +21,7 @@ Partial Public Class TFlash
 
 #Region "Class Init"
 
-    Private Sub mi()
+    Private Sub hijackTick()
         If Exists(TFlash.it) Then
             If isButtonPressed(controls.INPUT_ENTER) Then
                 ' Keeps reading the current vehicle until the player no longer has one. Tasks are
@@ -35,7 +35,7 @@ Partial Public Class TFlash
             End If
         End If
 
-        If getIsTimeStopWantedButNotCharged() Then
+        If isPowerBusy() Then
             Return
         End If
 
@@ -69,7 +69,7 @@ Partial Public Class TFlash
         If Exists(veh) AndAlso isVehicle(veh) AndAlso Not Exists(TFlash.it) AndAlso Not veh.Model.IsTrain Then
             Dim m_bSpecialVeh = veh.Model.IsBicycle OrElse veh.Model.IsBike OrElse veh.Model.IsBoat
             Dim vExtDoorPos As Vector3, vIntDoorPos As Vector3
-            mj(veh, vExtDoorPos, vIntDoorPos) 'get door position using seat_dside_f or seat_f, offset by heading 90
+            getDoorPositions(veh, vExtDoorPos, vIntDoorPos) 'get door position using seat_dside_f or seat_f, offset by heading 90
             If Game.Player.Character.Position.DistanceTo(vExtDoorPos) < maxDistance Then
                 Dim forceIn As Boolean = False
                 ' Bikes, bicycles and boats always use forceIn, as does any case where the player
@@ -117,7 +117,7 @@ Partial Public Class TFlash
                     ' This loop ends only when the player is within 1 unit of the door point. The
                     ' point is recomputed every pass because the vehicle can keep moving.
                     Do While Game.Player.Character.Position.DistanceTo(vExtDoorPos) > 1
-                        mj(veh, vExtDoorPos, vIntDoorPos)
+                        getDoorPositions(veh, vExtDoorPos, vIntDoorPos)
                         If Not fg3 Then
                             ' Ground targets are snapped to ground height plus 1, so the run stays
                             ' level. Airborne aircraft are approached directly in 3D at double
@@ -139,7 +139,7 @@ Partial Public Class TFlash
                         Else
                             anim_setAnimSpeed(dc.dict, "sprint", 15)
                         End If
-                        ky()
+                        boneTrailsTick()
 
                         updateWooshSound(CType(-1, TSpeedMode))
                     Loop
@@ -156,7 +156,7 @@ Partial Public Class TFlash
                     stopWooshSound()
 
                     If m_bSpecialVeh Then
-                        cleanVariablesAfterDeath_full()
+                        stopAllRays()
                         Dim driver As Ped = veh.GetPedOnSeat(VehicleSeat.Driver)
                         If Exists(driver) Then
                             driver.Task.ClearAll()
@@ -185,7 +185,7 @@ Partial Public Class TFlash
         End If
     End Sub
 
-    Private Function mj(vehicle As Vehicle, ByRef extDoorPos As Vector3, ByRef intDoorPos As Vector3) As Vector3
+    Private Function getDoorPositions(vehicle As Vehicle, ByRef extDoorPos As Vector3, ByRef intDoorPos As Vector3) As Vector3
         If vehicle.Model.IsHelicopter OrElse vehicle.Model.IsPlane Then
             extDoorPos = getEntityBoneCoord(vehicle, "seat_dside_f")
             ' A zero vector means the bone lookup found nothing. The code then falls back to the
@@ -228,7 +228,7 @@ Partial Public Class TFlash
 
 #Region "FireBullets"
 
-    Private Sub mk()
+    Private Sub fireBullet()
         Dim shooter As Entity = Game.Player.Character
         If Exists(gd) Then
             Dim targetPed As Ped = Nothing
@@ -277,7 +277,7 @@ Partial Public Class TFlash
 
 #Region "Bullet Markers"
 
-    Private Sub ml()
+    Private Sub drawHostileMarkers()
         For Each i As Ped In ei
             Try
                 ' Each ped is wrapped in its own Try, so a ped that becomes invalid mid-loop skips
@@ -298,7 +298,7 @@ Partial Public Class TFlash
 
 #Region "Headshot Vehicle Wheels"
 
-    Private Sub mm()
+    Private Sub knockDownPedsAhead()
         Try
             If Game.Player.Character.Velocity.Length > 20 Then
 
@@ -318,7 +318,7 @@ Partial Public Class TFlash
 
 #Region "Melee CloseCombat"
 
-    Private Sub mn()
+    Private Sub smashThroughTick()
         If Not ki Then
             Return
         End If
@@ -343,7 +343,7 @@ Partial Public Class TFlash
                 Do While posY <= 1.5
                     rayRes = World.Raycast(Game.Player.Character.Position, Game.Player.Character.GetOffsetInWorldCoords(Vector3.RelativeLeft * 3 * posX + Vector3.RelativeTop * CSng(posY) + Vector3.RelativeFront * 1), IntersectOptions.Everything, Game.Player.Character)
                     If rayRes.DitHitEntity Then
-                        mo(rayRes.HitEntity)
+                        smashEntity(rayRes.HitEntity)
                     End If
                     posY += 0.5
                 Loop
@@ -353,7 +353,7 @@ Partial Public Class TFlash
         End Try
     End Sub
 
-    Private Sub mo(target As Entity)
+    Private Sub smashEntity(target As Entity)
         If entityListContains(kj, target.Handle) Then
             Exit Sub
         End If

@@ -477,7 +477,7 @@ Public Partial Class TFlash
                 End If
             End If
 
-            lx(True)
+            followGround(True)
 
             ' The attack ends once the animation passes endTime.
             If anim_time > endTime Then

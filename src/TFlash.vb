@@ -290,12 +290,12 @@ Partial Public Class TFlash
 
     ''' <summary>
     ''' Uses a scripted camera that trails the player only while the speed mode is above low, the
-    ''' follow view mode is not 4 and getIsTimeStopWantedButNotCharged is False; otherwise the scripted camera
+    ''' follow view mode is not 4 and isPowerBusy is False; otherwise the scripted camera
     ''' is destroyed and the game camera returns.
     ''' </summary>
     Private Sub UpdateMainCamera()
         Dim viewMode As Integer = Native.Function.Call(Of Integer)(Hash.GET_FOLLOW_PED_CAM_VIEW_MODE)
-        Dim camWantToChange As Boolean = viewMode = 4 OrElse im = TSpeedMode.low OrElse getIsTimeStopWantedButNotCharged()
+        Dim camWantToChange As Boolean = viewMode = 4 OrElse im = TSpeedMode.low OrElse isPowerBusy()
         If camWantToChange Then
             DestroySpecialCamera()
         Else
@@ -363,7 +363,7 @@ Partial Public Class TFlash
             groundPunchHold = Nothing
             dy = Now
         End If
-        lb()
+        meleeAttackTick()
         THelper.meleeAttacksTick()
 
     End Sub
@@ -377,14 +377,14 @@ Partial Public Class TFlash
     ''' Stops the effects but keeps their handles in mRayList; only the _full variant clears the
     ''' list.
     ''' </summary>
-    Private Sub cleanVariablesAfterDeath()
+    Private Sub stopListedRays()
         Dim o As Integer
         For Each o In mRayList
             THelper.ptfx_stop(o)
         Next
     End Sub
-    Private Sub cleanVariablesAfterDeath_full()
-        cleanVariablesAfterDeath()
+    Private Sub stopAllRays()
+        stopListedRays()
         mRayList.Clear()
         ' A handle of -1 means no effect is running; each handle is reset to -1 after stopping so
         ' a second cleanup skips it.
@@ -628,7 +628,7 @@ Partial Public Class TFlash
         Catch ex As Exception
         End Try
         THelper.anim_stopPedAnim(dc.dict, "sprint", 100)
-        cleanVariablesAfterDeath_full()
+        stopAllRays()
         stopWooshSound()
         Dim afterImage As TTornadoVictim
         For Each afterImage In gc
