@@ -42,8 +42,8 @@ Partial Public Class TFlash
             p.AlwaysKeepTask = False
             If THelper.isCop(p) Then
                 ' The target point is 100 units along the direction the ped faces.
-                Dim dP As Vector3 = p.Position + THelper.RotationToDirection(p.Rotation) * 100
-                Native.Function.Call(CType(7381949471095111073UL, Hash), p, dP.X, dP.Y, dP.Z, 2000, 0, 0)
+                Dim aimPoint As Vector3 = p.Position + THelper.RotationToDirection(p.Rotation) * 100
+                Native.Function.Call(CType(7381949471095111073UL, Hash), p, aimPoint.X, aimPoint.Y, aimPoint.Z, 2000, 0, 0)
                 ' Keep-task is turned on only for cops. Other peds keep it off.
                 p.AlwaysKeepTask = True
             End If
@@ -99,22 +99,22 @@ Partial Public Class TFlash
                     Dim Bpos As Vector3 = Game.Player.Character.GetBoneCoord(boneID, boneOffset)
                     Dim Epos As Vector3 = Game.Player.Character.GetOffsetInWorldCoords(offsets(0))
                     ' The line value falls as the path ages. For example, 50 of 100 ms gives 75.
-                    Dim dp As Double = 150.0 * (1 - (thisLifeSpan / lifeSpan))
+                    Dim lineAlpha As Double = 150.0 * (1 - (thisLifeSpan / lifeSpan))
                     Dim k As Integer = lineCount
                     For i As Int16 = 0 To offsets.Count - 2
                         Bpos = Game.Player.Character.GetOffsetInWorldCoords(offsets(i))
                         Epos = Game.Player.Character.GetOffsetInWorldCoords(offsets(i + 1))
                         ' The value also falls along the path. With six offsets the divisor is 4,
-                        ' so at dp 75 the values are 75, 56.25, 37.5, 18.75 and 0. This needs at
+                        ' so at lineAlpha 75 the values are 75, 56.25, 37.5, 18.75 and 0. This needs at
                         ' least three offsets.
-                        Dim dd As Double = dp * (1 - i / (offsets.Count - 2))
+                        Dim segmentAlpha As Double = lineAlpha * (1 - i / (offsets.Count - 2))
                         For j As Int16 = 1 To k
                             ' With lineCount 5 the third line is drawn white and the others use
                             ' the tint.
                             If Ceiling(lineCount / 2) = j Then
-                                THelper.draw3dLine(Bpos + Vector3.WorldUp * 0.002F * j, Epos + Vector3.WorldUp * 0.002F * j, 255, 255, 255, dd)
+                                THelper.draw3dLine(Bpos + Vector3.WorldUp * 0.002F * j, Epos + Vector3.WorldUp * 0.002F * j, 255, 255, 255, segmentAlpha)
                             Else
-                                THelper.draw3dLine(Bpos + Vector3.WorldUp * 0.002F * j, Epos + Vector3.WorldUp * 0.002F * j, io, ip, B30AA, dd)
+                                THelper.draw3dLine(Bpos + Vector3.WorldUp * 0.002F * j, Epos + Vector3.WorldUp * 0.002F * j, io, ip, B30AA, segmentAlpha)
                             End If
                         Next
                         World.DrawLightWithRange(Bpos, Color.FromArgb(50, io, ip, B30AA), 0.75, 1)
@@ -124,7 +124,7 @@ Partial Public Class TFlash
                 End If
             End If
             If ge <> TRayMode.disabled Then
-                Dim mX As Double = 2.0
+                Dim coreBoost As Double = 2.0
                 If fxTrail = -1 Then
                     fxTrail = THelper.ptfx_startOnPedBone(Game.Player.Character, boneID, "scr_tennis_ball_trail", "scr_minigametennis", boneOffset, Vector3.Zero, 1.5)
                     Native.Function.Call(CType(9191676997121112123UL, Hash), fxTrail, io / 255, ip / 255, B30AA / 255)
@@ -132,16 +132,16 @@ Partial Public Class TFlash
                 If Not ge = TRayMode.no_core AndAlso Not fq Then
                     If fxCore = -1 Then
                         fxCore = THelper.ptfx_startOnPedBone(Game.Player.Character, boneID, "scr_tennis_ball_trail", "scr_minigametennis", boneOffset, Vector3.Zero, 0.25)
-                        ' Core colour channels are doubled by mX, so they can go above 1.
-                        Native.Function.Call(CType(9191676997121112123UL, Hash), fxCore, io / 255 * mX, ip / 255 * mX, B30AA / 255 * mX)
+                        ' Core colour channels are doubled by coreBoost, so they can go above 1.
+                        Native.Function.Call(CType(9191676997121112123UL, Hash), fxCore, io / 255 * coreBoost, ip / 255 * coreBoost, B30AA / 255 * coreBoost)
                     End If
                 End If
-                Dim dH As Double = 5000
-                If fq Then dH = 1000
+                Dim delayMs As Double = 5000
+                If fq Then delayMs = 1000
                 ' This check overrides the fq value. Any B20AA other than 1 gives 250 ms.
-                If Not B20AA = 1 Then dH = 250
-                ' The delayed pair starts only once dH ms have passed since the last stopRay.
-                If fxTrailDelayed = -1 AndAlso Now.Subtract(lastStopTime).TotalMilliseconds > dH Then
+                If Not B20AA = 1 Then delayMs = 250
+                ' The delayed pair starts only once delayMs ms have passed since the last stopRay.
+                If fxTrailDelayed = -1 AndAlso Now.Subtract(lastStopTime).TotalMilliseconds > delayMs Then
                     If fxTrailDelayed = -1 Then
                         fxTrailDelayed = THelper.ptfx_startOnPedBone(Game.Player.Character, boneID, "scr_tennis_ball_trail", "scr_minigametennis", boneOffset, Vector3.Zero, 1.5)
                         Native.Function.Call(CType(9191676997121112123UL, Hash), fxTrailDelayed, io / 255, ip / 255, B30AA / 255)
@@ -149,28 +149,28 @@ Partial Public Class TFlash
                     If Not ge = TRayMode.no_core AndAlso Not fq Then
                         If fxCoreDelayed = -1 Then
                             fxCoreDelayed = THelper.ptfx_startOnPedBone(Game.Player.Character, boneID, "scr_tennis_ball_trail", "scr_minigametennis", boneOffset, Vector3.Zero, 0.25)
-                            Native.Function.Call(CType(9191676997121112123UL, Hash), fxCoreDelayed, io / 255 * mX, ip / 255 * mX, B30AA / 255 * mX)
+                            Native.Function.Call(CType(9191676997121112123UL, Hash), fxCoreDelayed, io / 255 * coreBoost, ip / 255 * coreBoost, B30AA / 255 * coreBoost)
                         End If
                     End If
                 End If
                 ' The value is clamped to the range 0.85 to 1. Below 850 units of speed it stays
                 ' 0.85, for example 30/1000 gives 0.85.
-                Dim dQ As Double = 1 * Min(1, Max(0.85, CSng(Game.Player.Character.Velocity.Length / 1000)))
+                Dim velocityFactor As Double = 1 * Min(1, Max(0.85, CSng(Game.Player.Character.Velocity.Length / 1000)))
                 If fxTrail <> -1 Then
-                    Native.Function.Call(CType(12989032969121712429UL, Hash), fxTrail, dQ)
-                    Native.Function.Call(CType(8243915066403984430UL, Hash), fxTrail, dQ)
+                    Native.Function.Call(CType(12989032969121712429UL, Hash), fxTrail, velocityFactor)
+                    Native.Function.Call(CType(8243915066403984430UL, Hash), fxTrail, velocityFactor)
                 End If
                 If fxCore <> -1 Then
-                    Native.Function.Call(CType(12989032969121712429UL, Hash), fxCore, dQ / 6)
-                    Native.Function.Call(CType(8243915066403984430UL, Hash), fxCore, dQ)
+                    Native.Function.Call(CType(12989032969121712429UL, Hash), fxCore, velocityFactor / 6)
+                    Native.Function.Call(CType(8243915066403984430UL, Hash), fxCore, velocityFactor)
                 End If
                 If fxTrailDelayed <> -1 Then
-                    Native.Function.Call(CType(12989032969121712429UL, Hash), fxTrailDelayed, dQ)
-                    Native.Function.Call(CType(8243915066403984430UL, Hash), fxTrailDelayed, dQ)
+                    Native.Function.Call(CType(12989032969121712429UL, Hash), fxTrailDelayed, velocityFactor)
+                    Native.Function.Call(CType(8243915066403984430UL, Hash), fxTrailDelayed, velocityFactor)
                 End If
                 If fxCoreDelayed <> -1 Then
-                    Native.Function.Call(CType(12989032969121712429UL, Hash), fxCoreDelayed, dQ / 6)
-                    Native.Function.Call(CType(8243915066403984430UL, Hash), fxCoreDelayed, dQ)
+                    Native.Function.Call(CType(12989032969121712429UL, Hash), fxCoreDelayed, velocityFactor / 6)
+                    Native.Function.Call(CType(8243915066403984430UL, Hash), fxCoreDelayed, velocityFactor)
                 End If
             End If
         End Sub

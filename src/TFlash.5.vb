@@ -261,26 +261,26 @@ Partial Public Class TFlash
 
                     ' The capsule radius widens from 0.1 to 2 in 0.1 steps. The first hit is
                     ' taken, so a target nearest the crosshair line wins over a wider match.
-                    Dim gg As Double = 0.1
-                    Do While gg <= 2
-                        castedEnt = World.RaycastCapsule(pos, pos + (GameplayCamera.Direction * 100.0F), CSng(gg), IntersectOptions.Peds1, Game.Player.Character)
+                    Dim capsuleRadius As Double = 0.1
+                    Do While capsuleRadius <= 2
+                        castedEnt = World.RaycastCapsule(pos, pos + (GameplayCamera.Direction * 100.0F), CSng(capsuleRadius), IntersectOptions.Peds1, Game.Player.Character)
                         If castedEnt.DitHitEntity Then
                             bHitEntity = True
                             Exit Do
                         End If
-                        gg += 0.1
+                        capsuleRadius += 0.1
                     Loop
                     ' Mission entities are tried only when no ped was hit, with a thinner radius
                     ' range starting at 0.01.
                     If Not bHitEntity Then
-                        gg = 0.01
-                        Do While gg <= 1
-                            castedEnt = World.RaycastCapsule(pos, pos + (GameplayCamera.Direction * 100.0F), CSng(gg), IntersectOptions.Mission_Entities, Game.Player.Character)
+                        capsuleRadius = 0.01
+                        Do While capsuleRadius <= 1
+                            castedEnt = World.RaycastCapsule(pos, pos + (GameplayCamera.Direction * 100.0F), CSng(capsuleRadius), IntersectOptions.Mission_Entities, Game.Player.Character)
                             If castedEnt.DitHitEntity Then
                                 bHitEntity = True
                                 Exit Do
                             End If
-                            gg += 0.1
+                            capsuleRadius += 0.1
                         Loop
                     End If
                     If bHitEntity AndAlso castedEnt.DitHitEntity Then

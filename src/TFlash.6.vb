@@ -498,10 +498,10 @@ Partial Public Class TFlash
     ''' </summary>
     Private Sub saveColorToSuit()
         If C40A1 IsNot Nothing Then
-            Dim ini As New CustomIniFile(C40A1.fileName)
-            ini.WriteINI("color_r", "fx_color", CStr(io))
-            ini.WriteINI("color_g", "fx_color", CStr(ip))
-            ini.WriteINI("color_b", "fx_color", CStr(B30AA))
+            Dim suitIni As New CustomIniFile(C40A1.fileName)
+            suitIni.WriteINI("color_r", "fx_color", CStr(io))
+            suitIni.WriteINI("color_g", "fx_color", CStr(ip))
+            suitIni.WriteINI("color_b", "fx_color", CStr(B30AA))
         End If
     End Sub
 
@@ -553,12 +553,12 @@ Partial Public Class TFlash
             End If
             C40A1 = suit
             C40A1.equip(Game.Player.Character, False, freshEquip, True)
-            Dim ini As New CustomIniFile(C40A1.fileName)
+            Dim suitIni As New CustomIniFile(C40A1.fileName)
             ' Colours come from the new suit's file, keeping the current values where the file has
             ' none.
-            io = ini.settingsGetInt32("color_r", "fx_color", io, True)
-            ip = ini.settingsGetInt32("color_g", "fx_color", ip, True)
-            B30AA = ini.settingsGetInt32("color_b", "fx_color", B30AA, True)
+            io = suitIni.settingsGetInt32("color_r", "fx_color", io, True)
+            ip = suitIni.settingsGetInt32("color_g", "fx_color", ip, True)
+            B30AA = suitIni.settingsGetInt32("color_b", "fx_color", B30AA, True)
         End If
         ' Attacks are rebound to the character even when the same suit is picked again.
         For Each attack As THelper.TMeleeAttack In THelper.meleeAttacks
