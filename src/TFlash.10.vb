@@ -11,17 +11,17 @@ Partial Public Class TFlash
     Partial Private Class TTrackedPed
 
         Sub New(ByVal pPed As Ped)
-            p = pPed
-            If Not THelper.Exists(p) Then Exit Sub
-            ng = p.Weapons.Current
-            If p.IsInCombatAgainst(Game.Player.Character) Then
-                If p.Handle = Game.Player.Character.Handle Then Exit Sub
+            ped = pPed
+            If Not THelper.Exists(ped) Then Exit Sub
+            weapon = ped.Weapons.Current
+            If ped.IsInCombatAgainst(Game.Player.Character) Then
+                If ped.Handle = Game.Player.Character.Handle Then Exit Sub
                 ' A ped that is already tracked is only re-tasked and returns early, so it is
-                ' never added to gu twice.
+                ' never added to trackedPeds twice.
                 For Each o As TTrackedPed In trackedPeds
                     ' Entries whose ped has gone are skipped instead of stopping the search.
                     Try
-                        If THelper.Exists(o.p) AndAlso o.p.Handle = p.Handle Then
+                        If THelper.Exists(o.ped) AndAlso o.ped.Handle = ped.Handle Then
                             o.taskIt()
                             Exit Sub
                         End If
@@ -29,9 +29,9 @@ Partial Public Class TFlash
                     End Try
                 Next
                 ' The ammo count is recorded only for peds that are newly tracked.
-                nh = ng.Ammo
+                ammo = weapon.Ammo
                 taskIt()
-                Native.Function.Call(CType(602347721261201873UL, Hash), p, 0.25)
+                Native.Function.Call(CType(602347721261201873UL, Hash), ped, 0.25)
             Else
                 Exit Sub
             End If
@@ -39,23 +39,23 @@ Partial Public Class TFlash
         End Sub
 
         Public Sub taskIt()
-            p.AlwaysKeepTask = False
-            If THelper.isCop(p) Then
+            ped.AlwaysKeepTask = False
+            If THelper.isCop(ped) Then
                 ' The target point is 100 units along the direction the ped faces.
-                Dim aimPoint As Vector3 = p.Position + THelper.RotationToDirection(p.Rotation) * 100
-                Native.Function.Call(CType(7381949471095111073UL, Hash), p, aimPoint.X, aimPoint.Y, aimPoint.Z, 2000, 0, 0)
+                Dim aimPoint As Vector3 = ped.Position + THelper.RotationToDirection(ped.Rotation) * 100
+                Native.Function.Call(CType(7381949471095111073UL, Hash), ped, aimPoint.X, aimPoint.Y, aimPoint.Z, 2000, 0, 0)
                 ' Keep-task is turned on only for cops. Other peds keep it off.
-                p.AlwaysKeepTask = True
+                ped.AlwaysKeepTask = True
             End If
         End Sub
 
         ''' <summary>
-        ''' Always takes the entry out of gu, even when restoring the fight task fails.
+        ''' Always takes the entry out of trackedPeds, even when restoring the fight task fails.
         ''' </summary>
         Public Sub remove()
             Try
-                p.Task.ClearAll()
-                p.Task.FightAgainst(Game.Player.Character)
+                ped.Task.ClearAll()
+                ped.Task.FightAgainst(Game.Player.Character)
             Catch
             End Try
             trackedPeds.Remove(Me)
@@ -63,7 +63,7 @@ Partial Public Class TFlash
     End Class
 
     ''' <summary>
-    ''' One lightning trail attached to a player bone. Each instance adds itself to C30A1.
+    ''' One lightning trail attached to a player bone. Each instance adds itself to boneTrails.
     ''' </summary>
     Private Class TBoneTrail
         Public offsets As New List(Of Vector3)
@@ -86,7 +86,7 @@ Partial Public Class TFlash
             boneOffset = pOffset
             resetTrail()
             lastStopTime = Now()
-            C30A1.Add(Me)
+            boneTrails.Add(Me)
         End Sub
 
         Public Sub tick()
@@ -95,7 +95,7 @@ Partial Public Class TFlash
             If thisLifeSpan > lifeSpan Then
                 resetTrail()
             Else
-                If Not BGAAA AndAlso Game.Player.Character.Velocity.Length > 5.0F Then
+                If Not bDisableSmallRayFX AndAlso Game.Player.Character.Velocity.Length > 5.0F Then
                     Dim Bpos As Vector3 = Game.Player.Character.GetBoneCoord(boneID, boneOffset)
                     Dim Epos As Vector3 = Game.Player.Character.GetOffsetInWorldCoords(offsets(0))
                     ' The line value falls as the path ages. For example, 50 of 100 ms gives 75.
@@ -114,42 +114,42 @@ Partial Public Class TFlash
                             If Ceiling(lineCount / 2) = j Then
                                 THelper.draw3dLine(Bpos + Vector3.WorldUp * 0.002F * j, Epos + Vector3.WorldUp * 0.002F * j, 255, 255, 255, segmentAlpha)
                             Else
-                                THelper.draw3dLine(Bpos + Vector3.WorldUp * 0.002F * j, Epos + Vector3.WorldUp * 0.002F * j, io, ip, B30AA, segmentAlpha)
+                                THelper.draw3dLine(Bpos + Vector3.WorldUp * 0.002F * j, Epos + Vector3.WorldUp * 0.002F * j, rayColorR, rayColorG, rayColorB, segmentAlpha)
                             End If
                         Next
-                        World.DrawLightWithRange(Bpos, Color.FromArgb(50, io, ip, B30AA), 0.75, 1)
+                        World.DrawLightWithRange(Bpos, Color.FromArgb(50, rayColorR, rayColorG, rayColorB), 0.75, 1)
                     Next
                     k -= 1
                     If k < 1 Then k = 2
                 End If
             End If
-            If ge <> TRayMode.disabled Then
+            If mRayMode <> TRayMode.disabled Then
                 Dim coreBoost As Double = 2.0
                 If fxTrail = -1 Then
                     fxTrail = THelper.ptfx_startOnPedBone(Game.Player.Character, boneID, "scr_tennis_ball_trail", "scr_minigametennis", boneOffset, Vector3.Zero, 1.5)
-                    Native.Function.Call(CType(9191676997121112123UL, Hash), fxTrail, io / 255, ip / 255, B30AA / 255)
+                    Native.Function.Call(CType(9191676997121112123UL, Hash), fxTrail, rayColorR / 255, rayColorG / 255, rayColorB / 255)
                 End If
-                If Not ge = TRayMode.no_core AndAlso Not fq Then
+                If Not mRayMode = TRayMode.no_core AndAlso Not bTrickActive Then
                     If fxCore = -1 Then
                         fxCore = THelper.ptfx_startOnPedBone(Game.Player.Character, boneID, "scr_tennis_ball_trail", "scr_minigametennis", boneOffset, Vector3.Zero, 0.25)
                         ' Core colour channels are doubled by coreBoost, so they can go above 1.
-                        Native.Function.Call(CType(9191676997121112123UL, Hash), fxCore, io / 255 * coreBoost, ip / 255 * coreBoost, B30AA / 255 * coreBoost)
+                        Native.Function.Call(CType(9191676997121112123UL, Hash), fxCore, rayColorR / 255 * coreBoost, rayColorG / 255 * coreBoost, rayColorB / 255 * coreBoost)
                     End If
                 End If
                 Dim delayMs As Double = 5000
-                If fq Then delayMs = 1000
-                ' This check overrides the fq value. Any B20AA other than 1 gives 250 ms.
-                If Not B20AA = 1 Then delayMs = 250
+                If bTrickActive Then delayMs = 1000
+                ' This check overrides the bTrickActive value. Any speedAmountCoef other than 1 gives 250 ms.
+                If Not speedAmountCoef = 1 Then delayMs = 250
                 ' The delayed pair starts only once delayMs ms have passed since the last stopRay.
                 If fxTrailDelayed = -1 AndAlso Now.Subtract(lastStopTime).TotalMilliseconds > delayMs Then
                     If fxTrailDelayed = -1 Then
                         fxTrailDelayed = THelper.ptfx_startOnPedBone(Game.Player.Character, boneID, "scr_tennis_ball_trail", "scr_minigametennis", boneOffset, Vector3.Zero, 1.5)
-                        Native.Function.Call(CType(9191676997121112123UL, Hash), fxTrailDelayed, io / 255, ip / 255, B30AA / 255)
+                        Native.Function.Call(CType(9191676997121112123UL, Hash), fxTrailDelayed, rayColorR / 255, rayColorG / 255, rayColorB / 255)
                     End If
-                    If Not ge = TRayMode.no_core AndAlso Not fq Then
+                    If Not mRayMode = TRayMode.no_core AndAlso Not bTrickActive Then
                         If fxCoreDelayed = -1 Then
                             fxCoreDelayed = THelper.ptfx_startOnPedBone(Game.Player.Character, boneID, "scr_tennis_ball_trail", "scr_minigametennis", boneOffset, Vector3.Zero, 0.25)
-                            Native.Function.Call(CType(9191676997121112123UL, Hash), fxCoreDelayed, io / 255 * coreBoost, ip / 255 * coreBoost, B30AA / 255 * coreBoost)
+                            Native.Function.Call(CType(9191676997121112123UL, Hash), fxCoreDelayed, rayColorR / 255 * coreBoost, rayColorG / 255 * coreBoost, rayColorB / 255 * coreBoost)
                         End If
                     End If
                 End If
@@ -211,10 +211,10 @@ Partial Public Class TFlash
             offsets.Add(Game.Player.Character.GetOffsetFromWorldCoords(screenPositions))
             ' Each step goes against the velocity. Its length is a random value clamped to
             ' 0.1–0.3, and the vertical jitter stays within ±0.25.
-            Dim pos As Vector3 = screenPositions + (Vel.Around(1 / 10) + Vector3.WorldUp * ec.NextDouble * (25 / 100) + Vector3.WorldUp * ec.NextDouble * (-25 / 100)) * Max(10 / 100, Min(30 / 100, ec.NextDouble))
+            Dim pos As Vector3 = screenPositions + (Vel.Around(1 / 10) + Vector3.WorldUp * rnd.NextDouble * (25 / 100) + Vector3.WorldUp * rnd.NextDouble * (-25 / 100)) * Max(10 / 100, Min(30 / 100, rnd.NextDouble))
             For i As Int16 = 1 To segmentCount
                 offsets.Add(Game.Player.Character.GetOffsetFromWorldCoords(pos))
-                pos += (Vel.Around(1 / 10) + Vector3.WorldUp * ec.NextDouble * (25 / 100) + Vector3.WorldUp * ec.NextDouble * (-25 / 100)) * Max(10 / 100, Min(30 / 100, ec.NextDouble))
+                pos += (Vel.Around(1 / 10) + Vector3.WorldUp * rnd.NextDouble * (25 / 100) + Vector3.WorldUp * rnd.NextDouble * (-25 / 100)) * Max(10 / 100, Min(30 / 100, rnd.NextDouble))
             Next
         End Sub
     End Class

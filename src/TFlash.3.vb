@@ -10,64 +10,45 @@ Partial Public Class TFlash
     ''' heartAttackTick and handleLightningThrow advance one step per call and keep their progress
     ''' in the fields below.
     ''' </summary>
-    Dim animDictCombat1, animDictMelee1, animDictStealth1 As THelper.TAnimDict
-    Dim isLearningCombat1 As Boolean
-    Private Shared soundDir As String
-    Private Shared tickCounter As Short
     Private Shared rnd As Random
-    Dim tgtOrb As Entity
-    Private Shared meleeAttack As THelper.TMeleeAttack
-    Dim tgtPed As Ped
-    Dim isTransformed As Boolean
-    Dim isTransitioning As Boolean
-    Dim untransTgtHealth As Integer
-    Dim untransPlayerHealth As Integer
-    Dim untransPlayerArmor As Double
-    Dim timeStopVictim As Ped
-    Dim timeStopHasDrainedHealth As Boolean
-    Dim timeStopHasForcedMovementState As Boolean
-    Dim timeStopVictimAnimPending As Boolean
-    Dim timeStopAnim As String
-    Dim timeStopProp As Prop
+    Dim suitArmor As Integer
+    Dim suitHealth As Integer
+    Dim heartAttackVictim As Ped
+    Dim bVictimBled As Boolean
+    Dim bHeartAttackActive As Boolean
+    Dim bVictimAnimPending As Boolean
+    Dim victimAnim As String
+    Dim lightningProp As Prop
     Dim isLightningCharging As Boolean
-    Dim timeStopKnifeStartPos As Vector3
-    Dim timeStopParticle1 As Integer
-    Dim timeStopParticle2 As Integer
-    Dim timeStopParticle3 As Integer
-    Dim timeStopStartTime As Date
+    Dim lightningDirection As Vector3
+    Dim lightningFx1 As Integer
+    Dim lightningFx2 As Integer
+    Dim lightningFx3 As Integer
+    Dim lightningStartTime As Date
     Dim lightningHasHit As Boolean
-    Dim isRestrictedThrowInteraction As Boolean
-    Dim timeStopThrowSpeed As Double
-    Dim timeStopOrbs As List(Of Vector3)
-    Dim timeStopHasSpawned As Boolean
-    Dim timeStopEnts As List(Of Entity)
-    Dim timeStopChargeTime As Date
+    Dim bLightningInFlight As Boolean
+    Dim lightningSpeed As Double
+    Dim bLightningSpawned As Boolean
+    Dim lightningChargeTime As Date
     Dim playerTransIsApprochingGoal As Boolean
-    Private Shared transTime As Date
-    Private Shared tgtLightningModelName As Model
-    Private Shared transActive As TSuperPunch
-    Private Shared isTimeStopActive As Boolean
-    Private Shared playerTransAlpha As Double
-    Private Shared lightningColorR As Integer
-    Private Shared lightningColorG As Integer
-    Private Shared lightningColorB As Integer
+    Private Shared lightningPropModel As Model
 
     Private Sub endDisarm()
 
-        THelper.anim_stopPedAnim(de.dict, "heavy_punch_a", 2)
+        THelper.anim_stopPedAnim(animMeleeFpsB.dict, "heavy_punch_a", 2)
 
-        ' tgtPed may already be gone; failures are ignored so that the reset below still runs.
+        ' disarmPed may already be gone; failures are ignored so that the reset below still runs.
         Try
-            gv.Detach()
-            gv.Weapons.RemoveAll()
-            gv.CanSwitchWeapons = True
+            disarmPed.Detach()
+            disarmPed.Weapons.RemoveAll()
+            disarmPed.CanSwitchWeapons = True
         Catch ex As Exception
 
         End Try
 
-        gv = Nothing
-        gx = False
-        gw = False
+        disarmPed = Nothing
+        bDisarmPunching = False
+        bDisarming = False
 
         Game.TimeScale = 1
 
@@ -79,20 +60,20 @@ Partial Public Class TFlash
 
     Private Sub applySuitStats()
 
-        Native.Function.Call(CType(17723414459326929363UL, Hash), Game.Player.Character, untransPlayerHealth)
-        If Game.Player.Character.Health < untransPlayerHealth Then Game.Player.Character.Health = untransPlayerHealth
-        hb = Game.Player.Character.Armor
+        Native.Function.Call(CType(17723414459326929363UL, Hash), Game.Player.Character, suitHealth)
+        If Game.Player.Character.Health < suitHealth Then Game.Player.Character.Health = suitHealth
+        armorBeforeSuit = Game.Player.Character.Armor
 
-        Native.Function.Call(CType(14888985593447081164UL, Hash), Game.Player.Character, untransTgtHealth)
+        Native.Function.Call(CType(14888985593447081164UL, Hash), Game.Player.Character, suitArmor)
 
     End Sub
 
     ''' <summary>
-    ''' Runs the knife takedown on timeStopVictim, keyed on the knife anim's progress.
+    ''' Runs the knife takedown on heartAttackVictim, keyed on the knife anim's progress.
     ''' </summary>
     Private Sub heartAttackTick()
 
-        If THelper.Exists(timeStopVictim) Then
+        If THelper.Exists(heartAttackVictim) Then
 
             ' If the player is ragdolled or dead, endHeartAttack runs but skips the throw, which
             ' needs a standing player.
@@ -103,12 +84,12 @@ Partial Public Class TFlash
 
             boneTrailsTick()
 
-            If Not THelper.anim_isPlayingPedAnim(animDictStealth1.dict, "knife_short_range_0", 1) Then
+            If Not THelper.anim_isPlayingPedAnim(animKnife.dict, "knife_short_range_0", 1) Then
 
                 ' The 100 ms gap throttles replay requests while the anim is not yet reported as
                 ' playing.
                 If THelper.timeSinceLastAnimPlay > 100 Then
-                    THelper.anim_playPedAnim(animDictStealth1.dict, "knife_short_range_0",
+                    THelper.anim_playPedAnim(animKnife.dict, "knife_short_range_0",
                                              10, THelper.animFlags.unk2_air, False)
                 End If
 
@@ -116,52 +97,52 @@ Partial Public Class TFlash
 
                 ' While this flag is set, throws are blocked and the cleanup below runs if the
                 ' victim vanishes.
-                timeStopHasForcedMovementState = True
+                bHeartAttackActive = True
 
                 'force movement to hit him
                 Dim newPos As Vector3 = Game.Player.Character.GetOffsetInWorldCoords(Vector3.RelativeFront * 0.8 + Vector3.RelativeRight * 0.05)
                 ' Velocity is proportional to the gap, so a victim 2 units from the target point
                 ' moves at 10 units/s and slows as he closes.
-                timeStopVictim.Velocity = (newPos - timeStopVictim.Position) * 5
+                heartAttackVictim.Velocity = (newPos - heartAttackVictim.Position) * 5
 
                 ' Rear takedowns turn the victim away from the player and front takedowns turn him
                 ' toward the player. The 0 or 180 attach rotation and the throw force below follow
                 ' the same split.
-                If timeStopAnim = "victim_knife_rear_takedown" Then
-                    timeStopVictim.Heading = THelper.directionToHeading(Vector3.Normalize(timeStopVictim.Position - Game.Player.Character.Position))
+                If victimAnim = "victim_knife_rear_takedown" Then
+                    heartAttackVictim.Heading = THelper.directionToHeading(Vector3.Normalize(heartAttackVictim.Position - Game.Player.Character.Position))
                 Else
-                    timeStopVictim.Heading = THelper.directionToHeading(Vector3.Normalize(Game.Player.Character.Position - timeStopVictim.Position))
+                    heartAttackVictim.Heading = THelper.directionToHeading(Vector3.Normalize(Game.Player.Character.Position - heartAttackVictim.Position))
                 End If
 
-                Native.Function.Call(CType(7744612924842995801UL, Hash), timeStopVictim, False)
-                Native.Function.Call(CType(7166301455914477326UL, Hash), timeStopVictim, False)
-                Native.Function.Call(CType(1058443069242033984UL, Hash), timeStopVictim, False)
-                Native.Function.Call(CType(13470842991174582308UL, Hash), timeStopVictim, False)
-                Native.Function.Call(CType(17884882337142951235UL, Hash), timeStopVictim, False)
-                Native.Function.Call(CType(12765514099411209770UL, Hash), timeStopVictim, False)
-                Native.Function.Call(CType(11496187148832857076UL, Hash), timeStopVictim, True)
+                Native.Function.Call(CType(7744612924842995801UL, Hash), heartAttackVictim, False)
+                Native.Function.Call(CType(7166301455914477326UL, Hash), heartAttackVictim, False)
+                Native.Function.Call(CType(1058443069242033984UL, Hash), heartAttackVictim, False)
+                Native.Function.Call(CType(13470842991174582308UL, Hash), heartAttackVictim, False)
+                Native.Function.Call(CType(17884882337142951235UL, Hash), heartAttackVictim, False)
+                Native.Function.Call(CType(12765514099411209770UL, Hash), heartAttackVictim, False)
+                Native.Function.Call(CType(11496187148832857076UL, Hash), heartAttackVictim, True)
 
                 'pull him in
-                Dim newDistToP As Double = Game.Player.Character.Position.DistanceTo(timeStopVictim.Position)
+                Dim newDistToP As Double = Game.Player.Character.Position.DistanceTo(heartAttackVictim.Position)
                 ' The player is only pulled beyond 2 units; a 3-unit gap gives 30 units/s.
                 If newDistToP > 2 Then
-                    Game.Player.Character.Velocity = (timeStopVictim.Position - Game.Player.Character.Position) * 10
+                    Game.Player.Character.Velocity = (heartAttackVictim.Position - Game.Player.Character.Position) * 10
                 End If
 
-                Dim animTime As Double = THelper.anim_getAnimTime(animDictStealth1.dict, "knife_short_range_0")
+                Dim animTime As Double = THelper.anim_getAnimTime(animKnife.dict, "knife_short_range_0")
 
-                If Not THelper.anim_isPlayingPedAnim(timeStopVictim, animDictStealth1.dict, timeStopAnim, 1) Then
+                If Not THelper.anim_isPlayingPedAnim(heartAttackVictim, animKnife.dict, victimAnim, 1) Then
 
                     ' The victim anim is requested only until it is seen playing; after that the
                     ' pending flag stays off, so it is never restarted.
-                    If timeStopVictimAnimPending AndAlso THelper.timeSinceLastAnimPlay() > 100 Then
-                        THelper.anim_playPedAnimSecure(timeStopVictim, animDictStealth1.dict, timeStopAnim, 10,
+                    If bVictimAnimPending AndAlso THelper.timeSinceLastAnimPlay() > 100 Then
+                        THelper.anim_playPedAnimSecure(heartAttackVictim, animKnife.dict, victimAnim, 10,
                                                        THelper.animFlags.unk2_air, False)
                     End If
 
                 Else
 
-                    timeStopVictimAnimPending = False
+                    bVictimAnimPending = False
 
                 End If
 
@@ -176,18 +157,18 @@ Partial Public Class TFlash
                 ' the first tick in the window only.
                 If animTime > 0.37 AndAlso animTime < 0.39 Then
 
-                    THelper.anim_setAnimSpeed(animDictStealth1.dict, "knife_short_range_0", 0.02)
+                    THelper.anim_setAnimSpeed(animKnife.dict, "knife_short_range_0", 0.02)
 
-                    If Not timeStopVictim.IsAttachedTo(Game.Player.Character) Then
+                    If Not heartAttackVictim.IsAttachedTo(Game.Player.Character) Then
 
-                        If timeStopAnim = "victim_knife_rear_takedown" Then
-                            THelper.attachEntToEnt(timeStopVictim, Game.Player.Character, 24816, 0, New Vector3(-0.2, 0.8, 0.3), New Vector3(0, 0, 0), False, False, False, False, True)
+                        If victimAnim = "victim_knife_rear_takedown" Then
+                            THelper.attachEntToEnt(heartAttackVictim, Game.Player.Character, 24816, 0, New Vector3(-0.2, 0.8, 0.3), New Vector3(0, 0, 0), False, False, False, False, True)
                         Else
-                            THelper.attachEntToEnt(timeStopVictim, Game.Player.Character, 24816, 0, New Vector3(-0.2, 0.8, 0.3), New Vector3(0, 0, 180), False, False, False, False, True)
+                            THelper.attachEntToEnt(heartAttackVictim, Game.Player.Character, 24816, 0, New Vector3(-0.2, 0.8, 0.3), New Vector3(0, 0, 180), False, False, False, False, True)
                         End If
 
                         ' rnd.Next(1, 3) gives 1 or 2, so ht_1 or ht_2 plays.
-                        THelper.play3DSound(dt & "ht_" & ec.Next(1, 3) & ".wav",
+                        THelper.play3DSound(dataFolder & "ht_" & rnd.Next(1, 3) & ".wav",
                                             GameplayCamera.Position,
                                             False, True, 1, 25, 10000, 100)
 
@@ -195,49 +176,49 @@ Partial Public Class TFlash
 
                     End If
 
-                    hz = Now
-                    ia = 0.5
+                    timeLastHit = Now
+                    handRayLength = 0.5
 
                     'blood
-                    If B9AAA Mod 20 = 0 Then
+                    If tickCounter Mod 20 = 0 Then
                         THelper.ptfx_triggerOnPedBone(Game.Player.Character, 57005, "scr_finale2_blood_entry", "scr_finale2", Vector3.Zero, Vector3.Zero, 0.5)
                         THelper.ptfx_triggerOnPedBone(Game.Player.Character, 57005, "scr_finale2_blood_entry", "scr_finale2", Vector3.Zero, New Vector3(0, 0, 180), 0.2)
                     End If
 
                 Else
 
-                    THelper.anim_setAnimSpeed(animDictStealth1.dict, "knife_short_range_0", 1)
-                    THelper.anim_setAnimSpeed(timeStopVictim, animDictStealth1.dict, timeStopAnim, 0.5)
+                    THelper.anim_setAnimSpeed(animKnife.dict, "knife_short_range_0", 1)
+                    THelper.anim_setAnimSpeed(heartAttackVictim, animKnife.dict, victimAnim, 0.5)
 
                     ' The victim is still attached only on the first tick past the window, because
                     ' this branch detaches him. So the twelve shots (6 loops, 2 each) fire once,
                     ' from either side of the bone and through it.
-                    If timeStopVictim.IsAttachedTo(Game.Player.Character) Then
-                        ' Setting transTime 10 s back makes any time measured from it read as at
+                    If heartAttackVictim.IsAttachedTo(Game.Player.Character) Then
+                        ' Setting timeLastHit 10 s back makes any time measured from it read as at
                         ' least 10 seconds.
-                        hz = Now.Subtract(New TimeSpan(0, 0, 10))
+                        timeLastHit = Now.Subtract(New TimeSpan(0, 0, 10))
 
                         ' The player is made proof before the shots and two of the proofs are
                         ' dropped again afterwards.
                         THelper.setEntityProofs(Game.Player.Character, True, True, True, True, True, False, False, False)
                         Native.Function.Call(CType(13312289524232936207UL, Hash), Game.Player.Character)
 
-                        Dim dir As Vector3 = THelper.RotationToDirection(timeStopVictim.Rotation) * 0.2
+                        Dim dir As Vector3 = THelper.RotationToDirection(heartAttackVictim.Rotation) * 0.2
                         Dim weapon = THelper.getHashKey("WEAPON_ASSAULTSHOTGUN")
 
                         For i = 0 To 5
 
-                            THelper.fireSingleBullet(timeStopVictim.GetBoneCoord(24816).Around(0.1) + dir + Vector3.WorldUp * 0.2,
-                                     timeStopVictim.GetBoneCoord(24816) - dir,
+                            THelper.fireSingleBullet(heartAttackVictim.GetBoneCoord(24816).Around(0.1) + dir + Vector3.WorldUp * 0.2,
+                                     heartAttackVictim.GetBoneCoord(24816) - dir,
                                      Nothing, 1, 100, weapon, True, True, True, True)
 
-                            THelper.fireSingleBullet(timeStopVictim.GetBoneCoord(24816).Around(0.1) - dir + Vector3.WorldUp * 0.2,
-                                     timeStopVictim.GetBoneCoord(24816) + dir,
+                            THelper.fireSingleBullet(heartAttackVictim.GetBoneCoord(24816).Around(0.1) - dir + Vector3.WorldUp * 0.2,
+                                     heartAttackVictim.GetBoneCoord(24816) + dir,
                                      Nothing, 1, 100, weapon, True, True, True, True)
 
                         Next
 
-                        timeStopVictim.Detach()
+                        heartAttackVictim.Detach()
                         THelper.setEntityProofs(Game.Player.Character, False, False, True, True, True, False, False, False)
                         Native.Function.Call(CType(13312289524232936207UL, Hash), Game.Player.Character)
                     End If
@@ -247,14 +228,14 @@ Partial Public Class TFlash
                 If animTime > 0.37 Then
 
                     'play blood ptfx once
-                    If Not timeStopHasDrainedHealth Then
-                        timeStopHasDrainedHealth = True
+                    If Not bVictimBled Then
+                        bVictimBled = True
 
                         THelper.ptfx_triggerOnPedBone(Game.Player.Character, 57005, "scr_fam1_blood_headshot", "scr_family1", Vector3.Zero, Vector3.Zero, 0.75)
 
-                        Native.Function.Call(CType(16994173916529397932UL, Hash), timeStopVictim, False)
-                        THelper.playSoundFromEntity(-1, "Architect_Fall", timeStopVictim, "FBI_HEIST_SOUNDSET")
-                        THelper.playPainSound(timeStopVictim, THelper.TPainType.pain_stomach)
+                        Native.Function.Call(CType(16994173916529397932UL, Hash), heartAttackVictim, False)
+                        THelper.playSoundFromEntity(-1, "Architect_Fall", heartAttackVictim, "FBI_HEIST_SOUNDSET")
+                        THelper.playPainSound(heartAttackVictim, THelper.TPainType.pain_stomach)
                     End If
 
                 End If
@@ -266,13 +247,13 @@ Partial Public Class TFlash
 
         Else
 
-            If timeStopHasForcedMovementState Then
-                timeStopHasForcedMovementState = False
+            If bHeartAttackActive Then
+                bHeartAttackActive = False
 
                 stopAllRays()
                 Game.TimeScale = 1
 
-                THelper.anim_stopPedAnim(animDictStealth1.dict, "knife_short_range_0", 2)
+                THelper.anim_stopPedAnim(animKnife.dict, "knife_short_range_0", 2)
             End If
 
         End If
@@ -281,26 +262,26 @@ Partial Public Class TFlash
 
     Private Sub endHeartAttack()
 
-        THelper.anim_stopPedAnim(animDictStealth1.dict, "knife_short_range_0", 2)
+        THelper.anim_stopPedAnim(animKnife.dict, "knife_short_range_0", 2)
 
-        If THelper.Exists(timeStopVictim) Then
-            timeStopVictim.Detach()
-            THelper.anim_stopPedAnim(timeStopVictim, animDictStealth1.dict, timeStopAnim, 2)
+        If THelper.Exists(heartAttackVictim) Then
+            heartAttackVictim.Detach()
+            THelper.anim_stopPedAnim(heartAttackVictim, animKnife.dict, victimAnim, 2)
         End If
 
         'throw ped away
         If Not Game.Player.Character.IsRagdoll AndAlso Not Game.Player.Character.IsDead Then
 
-            If THelper.Exists(timeStopVictim) Then
-                THelper.setPedToRagdoll(timeStopVictim, 1000, 1000, 0, True, True, False)
-                THelper.damagePed(timeStopVictim, 200, 1)
+            If THelper.Exists(heartAttackVictim) Then
+                THelper.setPedToRagdoll(heartAttackVictim, 1000, 1000, 0, True, True, False)
+                THelper.damagePed(heartAttackVictim, 200, 1)
 
                 ' Given the headings set during the takedown, both forces push the victim away
                 ' from the player.
-                If timeStopAnim = "victim_knife_rear_takedown" Then
-                    timeStopVictim.ApplyForceRelative(Vector3.RelativeFront * 3, Vector3.WorldNorth)
+                If victimAnim = "victim_knife_rear_takedown" Then
+                    heartAttackVictim.ApplyForceRelative(Vector3.RelativeFront * 3, Vector3.WorldNorth)
                 Else
-                    timeStopVictim.ApplyForceRelative(Vector3.RelativeBack * 3, Vector3.WorldNorth)
+                    heartAttackVictim.ApplyForceRelative(Vector3.RelativeBack * 3, Vector3.WorldNorth)
                 End If
 
             End If
@@ -311,8 +292,8 @@ Partial Public Class TFlash
         End If
 
         ' The victim and flags are cleared on every path, thrown or not.
-        timeStopVictim = Nothing
-        timeStopHasForcedMovementState = False
+        heartAttackVictim = Nothing
+        bHeartAttackActive = False
 
         Game.TimeScale = 1
         stopAllRays()
@@ -323,29 +304,29 @@ Partial Public Class TFlash
     Private Sub startHeartAttack(ByVal p As Ped)
 
         ' No time stop starts while a grabbed ped exists, and only one victim is held at a time.
-        If THelper.Exists(gv) Then Exit Sub
+        If THelper.Exists(disarmPed) Then Exit Sub
 
-        If Not THelper.Exists(timeStopVictim) AndAlso p.IsAlive AndAlso hasLineOfSight(p) Then
-            timeStopVictim = p
-            timeStopHasForcedMovementState = False
-            timeStopHasDrainedHealth = False
-            timeStopVictimAnimPending = True
+        If Not THelper.Exists(heartAttackVictim) AndAlso p.IsAlive AndAlso hasLineOfSight(p) Then
+            heartAttackVictim = p
+            bHeartAttackActive = False
+            bVictimBled = False
+            bVictimAnimPending = True
 
             Game.Player.Character.Task.ClearAllImmediately()
-            Game.Player.Character.Heading = THelper.directionToHeading(Vector3.Normalize(timeStopVictim.Position - Game.Player.Character.Position))
+            Game.Player.Character.Heading = THelper.directionToHeading(Vector3.Normalize(heartAttackVictim.Position - Game.Player.Character.Position))
 
             ' A heading difference under 90 degrees means the victim faces roughly away from the
             ' player, so he is taken from behind.
-            If System.Math.Abs(THelper.headingDiff(timeStopVictim.Heading, Game.Player.Character.Heading)) < 90 Then
-                timeStopAnim = "victim_knife_rear_takedown"
+            If System.Math.Abs(THelper.headingDiff(heartAttackVictim.Heading, Game.Player.Character.Heading)) < 90 Then
+                victimAnim = "victim_knife_rear_takedown"
             Else
-                timeStopAnim = "victim_knife_front_takedown"
+                victimAnim = "victim_knife_front_takedown"
             End If
 
             ' Learning mode is switched off before the takedown, and before a throw.
-            If dl Then toggleMode()
+            If bRunMode Then toggleMode()
 
-            THelper.play3DSound(dt & "charge_3.wav",
+            THelper.play3DSound(dataFolder & "charge_3.wav",
                                 GameplayCamera.Position,
                                 False, True, 1, 25, 10000, 100)
 
@@ -358,22 +339,22 @@ Partial Public Class TFlash
 
         Try
 
-            Dim _pos = gd.Position
+            Dim _pos = targetEntity.Position
             Dim distToCam As Double = _pos.DistanceTo(GameplayCamera.Position)
             ' The scale grows 0.025 per unit of camera distance, clamped to 0.1 to 1, e.g. 20
             ' units gives 0.5 and 40 or more gives 1.
             Dim zoomScale As Double = System.Math.Max(0.1, System.Math.Min(1, distToCam * 0.025))
             Dim zoomScaleVec As Vector3 = New Vector3(1, 1, 1) * zoomScale
-            Dim victimVulnSize As Vector3 = gd.Model.GetDimensions
-            Dim victimVulnPos As Vector3 = gd.Position
+            Dim victimVulnSize As Vector3 = targetEntity.Model.GetDimensions
+            Dim victimVulnPos As Vector3 = targetEntity.Position
 
-            If gd.Model.IsPed Then
+            If targetEntity.Model.IsPed Then
                 ' For peds the marker is drawn 0.5 above a bone position instead of above the
                 ' model's full height.
                 victimVulnSize.Z = 0.5
                 victimVulnPos =
                     Native.Function.Call(Of Vector3)(CType(1711508347870014286UL, Hash),
-                                                     gd, 31086, 0, 0, 0)
+                                                     targetEntity, 31086, 0, 0, 0)
             End If
 
             World.DrawMarker(MarkerType.UpsideDownCone,
@@ -391,11 +372,11 @@ Partial Public Class TFlash
 
     Private Function isPowerBusy() As Boolean
         ' True when any other power is busy, which blocks a new throw.
-        Return fq OrElse gx OrElse timeStopHasForcedMovementState OrElse isLightningCharging OrElse Not noPunchRunning()
+        Return bTrickActive OrElse bDisarmPunching OrElse bHeartAttackActive OrElse isLightningCharging OrElse Not noPunchRunning()
     End Function
 
     Private Shared Function noPunchRunning() As Boolean
-        Return groundPunchHold Is Nothing AndAlso gk Is Nothing
+        Return groundPunchHold Is Nothing AndAlso currentMeleeAttack Is Nothing
     End Function
 
     Private Function lightningTimeFactor() As Double
@@ -410,65 +391,65 @@ Partial Public Class TFlash
             Exit Sub
         End If
 
-        If THelper.Exists(timeStopProp) Then
+        If THelper.Exists(lightningProp) Then
 
             Try
                 ' The prop is moved far below the world before it is released, so it does not
                 ' linger where it was.
-                timeStopProp.Position = (Vector3.WorldDown * 100).Around(100)
-                timeStopProp.MarkAsNoLongerNeeded()
+                lightningProp.Position = (Vector3.WorldDown * 100).Around(100)
+                lightningProp.MarkAsNoLongerNeeded()
             Catch ex As Exception
             End Try
 
-            timeStopProp = Nothing
+            lightningProp = Nothing
 
         End If
 
-        If dl Then toggleMode()
-        timeStopProp = World.CreateProp(tgtLightningModelName, THelper.getCreationPos(15, 15), False, False)
+        If bRunMode Then toggleMode()
+        lightningProp = World.CreateProp(lightningPropModel, THelper.getCreationPos(15, 15), False, False)
         Script.Wait(10)
-        timeStopHasSpawned = False
+        bLightningSpawned = False
 
-        If THelper.Exists(timeStopProp) Then
-            timeStopProp.IsVisible = False
-            THelper.attachEntToEnt(timeStopProp, Game.Player.Character, 0, Game.Player.Character.GetBoneIndex(57005),
+        If THelper.Exists(lightningProp) Then
+            lightningProp.IsVisible = False
+            THelper.attachEntToEnt(lightningProp, Game.Player.Character, 0, Game.Player.Character.GetBoneIndex(57005),
                                    Vector3.Zero, New Vector3(0, 0, 0), False, False, False, False, True)
-            THelper.ptfx_stop(timeStopParticle1)
-            THelper.ptfx_stop(timeStopParticle2)
-            THelper.ptfx_stop(timeStopParticle3)
+            THelper.ptfx_stop(lightningFx1)
+            THelper.ptfx_stop(lightningFx2)
+            THelper.ptfx_stop(lightningFx3)
             ' -1 marks that no effect is running; the trail effects start once, when they are
             ' found at -1.
-            timeStopParticle1 = -1
-            timeStopParticle2 = -1
-            timeStopParticle3 = -1
+            lightningFx1 = -1
+            lightningFx2 = -1
+            lightningFx3 = -1
             lightningHasHit = False
-            isRestrictedThrowInteraction = False
-            timeStopThrowSpeed = 100
-            hr.Clear()
-            ' The aim defaults to the camera and is replaced by the direction to tgtOrb when one
+            bLightningInFlight = False
+            lightningSpeed = 100
+            lightningTrail.Clear()
+            ' The aim defaults to the camera and is replaced by the direction to targetEntity when one
             ' exists. It is re-aimed every tick and at release, so it follows a moving target.
-            timeStopKnifeStartPos = GameplayCamera.Direction
+            lightningDirection = GameplayCamera.Direction
 
             'head to the enemy tgt
-            If THelper.Exists(gd) Then
-                timeStopKnifeStartPos = Vector3.Normalize(gd.Position - timeStopProp.Position)
+            If THelper.Exists(targetEntity) Then
+                lightningDirection = Vector3.Normalize(targetEntity.Position - lightningProp.Position)
             End If
 
             'reset throw
-            THelper.anim_stopPedAnim(animDictCombat1.dict, "throw_m_fb_stand", 2)
-            timeStopHasSpawned = True
+            THelper.anim_stopPedAnim(animProjectile.dict, "throw_m_fb_stand", 2)
+            bLightningSpawned = True
             Game.Player.Character.Task.ClearAllImmediately()
             ' The player faces 10 degrees off the throw direction.
-            Game.Player.Character.Heading = THelper.directionToHeading(timeStopKnifeStartPos) - 10
-            B10AA.Clear()
-            timeStopStartTime = Now
-            THelper.play3DSound(dt & "charge_2.wav",
+            Game.Player.Character.Heading = THelper.directionToHeading(lightningDirection) - 10
+            lightningVictims.Clear()
+            lightningStartTime = Now
+            THelper.play3DSound(dataFolder & "charge_2.wav",
                                 GameplayCamera.Position,
                                 False, True, 1, 25, 10000, 100)
 
             'start
             isLightningCharging = True
-            timeStopChargeTime = Now
+            lightningChargeTime = Now
         Else
             THelper.logMsg("Error creating lightning object ;(", True, True, True)
         End If
@@ -476,24 +457,24 @@ Partial Public Class TFlash
     End Sub
 
     ''' <summary>
-    ''' Called only while timeStopProp exists; there is no guard here.
+    ''' Called only while lightningProp exists; there is no guard here.
     ''' </summary>
     Private Sub releaseLightningObject()
 
-        THelper.ptfx_stop(timeStopParticle1)
-        THelper.ptfx_stop(timeStopParticle2)
-        THelper.ptfx_stop(timeStopParticle3)
+        THelper.ptfx_stop(lightningFx1)
+        THelper.ptfx_stop(lightningFx2)
+        THelper.ptfx_stop(lightningFx3)
 
-        timeStopProp.Position = (Vector3.WorldDown * 100).Around(100)
-        timeStopProp.MarkAsNoLongerNeeded()
-        timeStopProp = Nothing
+        lightningProp.Position = (Vector3.WorldDown * 100).Around(100)
+        lightningProp.MarkAsNoLongerNeeded()
+        lightningProp = Nothing
 
         Game.TimeScale = 1
         stopAllRays()
         stopWooshSound()
 
         isLightningCharging = False
-        THelper.anim_stopPedAnim(animDictCombat1.dict, "throw_m_fb_stand", 2)
+        THelper.anim_stopPedAnim(animProjectile.dict, "throw_m_fb_stand", 2)
 
     End Sub
 
@@ -502,10 +483,10 @@ Partial Public Class TFlash
     ''' </summary>
     Private Sub handleLightningThrow()
 
-        If isLightningCharging AndAlso THelper.Exists(timeStopProp) Then
+        If isLightningCharging AndAlso THelper.Exists(lightningProp) Then
 
             'release on death or timeout
-            If Game.Player.Character.IsRagdoll OrElse Game.Player.Character.IsDead OrElse Now.Subtract(timeStopChargeTime).TotalMilliseconds > 3000 Then
+            If Game.Player.Character.IsRagdoll OrElse Game.Player.Character.IsDead OrElse Now.Subtract(lightningChargeTime).TotalMilliseconds > 3000 Then
                 releaseLightningObject()
                 Exit Sub
             End If
@@ -520,125 +501,125 @@ Partial Public Class TFlash
             boneTrailsTick()
             updateWooshSound(TSpeedMode.none)
 
-            Dim timeStopPropPos As Vector3 = timeStopProp.Position
-            Dim distToCam As Double = timeStopPropPos.DistanceTo(GameplayCamera.Position)
-            Dim thrown = timeStopProp.IsAttached()
+            Dim propPos As Vector3 = lightningProp.Position
+            Dim distToCam As Double = propPos.DistanceTo(GameplayCamera.Position)
+            Dim thrown = lightningProp.IsAttached()
 
-            If THelper.Exists(gd) Then
-                timeStopKnifeStartPos = Vector3.Normalize(gd.Position - timeStopProp.Position)
+            If THelper.Exists(targetEntity) Then
+                lightningDirection = Vector3.Normalize(targetEntity.Position - lightningProp.Position)
             End If
 
             ' This flag is set at release and means the orb is in flight.
-            If isRestrictedThrowInteraction Then
+            If bLightningInFlight Then
 
                 ' The short capsule ahead of the orb ignores the orb itself; hits on the player
                 ' are filtered out below.
-                Dim timeStopRayObj = World.RaycastCapsule(timeStopProp.Position + (timeStopKnifeStartPos * 0.2), timeStopProp.Position + (timeStopKnifeStartPos * 0.3), 0.1,
+                Dim flightRay = World.RaycastCapsule(lightningProp.Position + (lightningDirection * 0.2), lightningProp.Position + (lightningDirection * 0.3), 0.1,
                                                           IntersectOptions.Everything,
-                                                          timeStopProp)
+                                                          lightningProp)
 
                 ' Any of four things ends the flight: the capsule hits something other than the
                 ' player, the orb is over 150 units from the camera, the flight passes 1000 ms
                 ' times the grab speed, or after 150 ms times the grab speed the orb moves slower
                 ' than half the current throw speed. After ten ticks that speed is 150, so below
                 ' 75 counts as stopped.
-                If (timeStopRayObj.DitHitAnything AndAlso
-                        (Not timeStopRayObj.DitHitEntity OrElse
-                         timeStopRayObj.HitEntity.Handle <> Game.Player.Character.Handle)) _
+                If (flightRay.DitHitAnything AndAlso
+                        (Not flightRay.DitHitEntity OrElse
+                         flightRay.HitEntity.Handle <> Game.Player.Character.Handle)) _
                     OrElse distToCam > 150 _
-                    OrElse Now.Subtract(timeStopStartTime).TotalMilliseconds > 1000 * lightningTimeFactor() _
-                    OrElse (timeStopProp.Velocity.Length() < timeStopThrowSpeed * 0.5 AndAlso
-                            Now.Subtract(timeStopStartTime).TotalMilliseconds > 150 * lightningTimeFactor()) Then
+                    OrElse Now.Subtract(lightningStartTime).TotalMilliseconds > 1000 * lightningTimeFactor() _
+                    OrElse (lightningProp.Velocity.Length() < lightningSpeed * 0.5 AndAlso
+                            Now.Subtract(lightningStartTime).TotalMilliseconds > 150 * lightningTimeFactor()) Then
 
                     lightningObjectImpact()
                     Exit Sub
                 End If
 
                 'throw it!
-                Native.Function.Call(CType(1028689870813569457UL, Hash), timeStopProp, timeStopThrowSpeed)
+                Native.Function.Call(CType(1028689870813569457UL, Hash), lightningProp, lightningSpeed)
                 ' Besides a 0.02 spread on the aim, the vertical part gets between -1.5 and 1.5
                 ' units/s of jitter.
-                timeStopProp.Velocity = timeStopKnifeStartPos.Around(0.02) * timeStopThrowSpeed + (Vector3.WorldUp * ((0.5 - ec.NextDouble) * 3))
-                timeStopProp.Rotation = THelper.directionToRotation(timeStopKnifeStartPos, 0)
-                timeStopProp.IsVisible = False
+                lightningProp.Velocity = lightningDirection.Around(0.02) * lightningSpeed + (Vector3.WorldUp * ((0.5 - rnd.NextDouble) * 3))
+                lightningProp.Rotation = THelper.directionToRotation(lightningDirection, 0)
+                lightningProp.IsVisible = False
                 ' The speed starts at 100 and grows by 5 every tick of flight.
-                timeStopThrowSpeed += 5
+                lightningSpeed += 5
 
                 drawLightningBolt()
 
                 'hide knife after thrown
-                If THelper.anim_getAnimTime(animDictCombat1.dict, "throw_m_fb_stand") > 0.2135 Then
-                    THelper.anim_stopPedAnim(animDictCombat1.dict, "throw_m_fb_stand", 2)
+                If THelper.anim_getAnimTime(animProjectile.dict, "throw_m_fb_stand") > 0.2135 Then
+                    THelper.anim_stopPedAnim(animProjectile.dict, "throw_m_fb_stand", 2)
                 End If
 
                 Exit Sub
             End If
 
-            Game.Player.Character.Heading = THelper.directionToHeading(timeStopKnifeStartPos) - 10
+            Game.Player.Character.Heading = THelper.directionToHeading(lightningDirection) - 10
             ' The wind-up runs at 0.55 time scale; every exit path restores it to 1.
             Game.TimeScale = 0.55
 
-            If timeStopParticle1 = -1 Then
+            If lightningFx1 = -1 Then
 
-                timeStopParticle1 = THelper.ptfx_startOnEntity(timeStopProp, "scr_tennis_ball_trail", "scr_minigametennis",
+                lightningFx1 = THelper.ptfx_startOnEntity(lightningProp, "scr_tennis_ball_trail", "scr_minigametennis",
                                                                New Vector3(0, 0, 0), New Vector3(0, 0, 0), 1.5)
-                timeStopParticle2 = THelper.ptfx_startOnEntity(timeStopProp, "scr_tennis_ball_trail", "scr_minigametennis",
+                lightningFx2 = THelper.ptfx_startOnEntity(lightningProp, "scr_tennis_ball_trail", "scr_minigametennis",
                                                                New Vector3(0, 0, 0), New Vector3(0, 0, 0), 0.7)
-                timeStopParticle3 = THelper.ptfx_startOnEntity(timeStopProp, "scr_sparking_generator", "scr_reconstructionaccident",
+                lightningFx3 = THelper.ptfx_startOnEntity(lightningProp, "scr_sparking_generator", "scr_reconstructionaccident",
                                                                Nothing, Nothing, 2)
             End If
 
             ' Color channels of 0 to 255 become 0 to 1; VB's / divides as Double, so 128 gives
             ' about 0.5.
-            THelper.ptfx_setColor(timeStopParticle1, io / 255, ip / 255, B30AA / 255)
-            THelper.ptfx_setColor(timeStopParticle2, 1, 1, 1)
+            THelper.ptfx_setColor(lightningFx1, rayColorR / 255, rayColorG / 255, rayColorB / 255)
+            THelper.ptfx_setColor(lightningFx2, 1, 1, 1)
 
-            If Not THelper.anim_isPlayingPedAnim(animDictCombat1.dict, "throw_m_fb_stand", 1) Then
+            If Not THelper.anim_isPlayingPedAnim(animProjectile.dict, "throw_m_fb_stand", 1) Then
 
                 If THelper.timeSinceLastAnimPlay() > 100 Then
-                    THelper.anim_playPedAnim(animDictCombat1.dict, "throw_m_fb_stand",
+                    THelper.anim_playPedAnim(animProjectile.dict, "throw_m_fb_stand",
                                              10, THelper.animFlags.normal, False)
                 End If
 
             Else
 
                 'anim event
-                Dim animEventAnimTime As Double = THelper.anim_getAnimTime(animDictCombat1.dict, "throw_m_fb_stand")
+                Dim animEventAnimTime As Double = THelper.anim_getAnimTime(animProjectile.dict, "throw_m_fb_stand")
                 ' Within 0.01 of 0.0739 the throw plays at 0.1 to hold the wind-up pose;
                 ' everywhere else it runs at 2.5.
                 If System.Math.Abs(animEventAnimTime - 0.0739) < 0.01 Then
-                    THelper.anim_setAnimSpeed(animDictCombat1.dict, "throw_m_fb_stand", 0.1)
+                    THelper.anim_setAnimSpeed(animProjectile.dict, "throw_m_fb_stand", 0.1)
                 Else
-                    THelper.anim_setAnimSpeed(animDictCombat1.dict, "throw_m_fb_stand", 2.5)
+                    THelper.anim_setAnimSpeed(animProjectile.dict, "throw_m_fb_stand", 2.5)
                 End If
                 ' The throw never plays its frames before 0.068.
-                If animEventAnimTime < 0.068 Then THelper.anim_setAnimTime(animDictCombat1.dict, "throw_m_fb_stand", 0.068)
+                If animEventAnimTime < 0.068 Then THelper.anim_setAnimTime(animProjectile.dict, "throw_m_fb_stand", 0.068)
 
                 ' Past 0.1585 the orb is released: detached, re-aimed, flight flag set and start
                 ' time reset, so the flight timers count from release and not from spawn.
                 If animEventAnimTime > 0.1585 Then
 
-                    timeStopProp.Detach()
+                    lightningProp.Detach()
 
-                    If THelper.Exists(gd) Then
-                        timeStopKnifeStartPos = Vector3.Normalize(gd.Position - timeStopProp.Position)
+                    If THelper.Exists(targetEntity) Then
+                        lightningDirection = Vector3.Normalize(targetEntity.Position - lightningProp.Position)
                     End If
 
                     Game.Player.Character.Velocity = Vector3.Zero
 
                     ' rnd.Next(1, 5) picks thunder_1 to thunder_4.
-                    THelper.play3DSound(dt & "thunder_" & ec.Next(1, 5) & ".wav",
+                    THelper.play3DSound(dataFolder & "thunder_" & rnd.Next(1, 5) & ".wav",
                                         GameplayCamera.Position,
                                         False, True, 1, 25, 10000, 100)
 
                     GameplayCamera.Shake(CameraShake.LargeExplosion, 0.05)
 
-                    isRestrictedThrowInteraction = True
-                    timeStopStartTime = Now
+                    bLightningInFlight = True
+                    lightningStartTime = Now
                 Else
                     ' Before release the player is driven along the flat aim at 25 units/s; Z is
                     ' zeroed so he is not lifted.
-                    Dim dir As Vector3 = timeStopKnifeStartPos
+                    Dim dir As Vector3 = lightningDirection
                     dir.Z = 0
                     Game.Player.Character.Velocity = dir * 25
                 End If

@@ -5,40 +5,40 @@ Imports GTA.Native
 Partial Public Class TFlash
     Inherits Script
 
-    Private eo, ep As Double
-    Private fb As Boolean
-    Private ff As Double
-    Private gm As Date
-    Private ha, hh, ht As Boolean
-    Private hy As Date
-    Private jz As Boolean = True
-    Private ka As Boolean = True
-    Private B50AA As Date
-    Private C50A1 As Boolean
+    Private headingOffsetTarget, headingOffset As Double
+    Private bWaterSplashPlayed As Boolean
+    Private lastRunSpeed As Double
+    Private timeLastDryCheck As Date
+    Private bApplySuitStats, bDeathSeen, bSlowMotion As Boolean
+    Private timeNoMoveKey As Date
+    Private bBoomArmed As Boolean = True
+    Private bTurboBoomArmed As Boolean = True
+    Private timeLandingSettle As Date
+    Private bLandingSettle As Boolean
 
     ''' <summary>
-    ''' Each pass either applies the active mode (jb set and C40A1 present) or, once that has been
+    ''' Each pass either applies the active mode (bEnabled set and currentSuit present) or, once that has been
     ''' off for over a second, restores normal play once.
     ''' </summary>
     Private Sub suitTick()
 
-        If jb AndAlso C40A1 IsNot Nothing Then
+        If bEnabled AndAlso currentSuit IsNot Nothing Then
 
             ' This call gets False on every active pass and True only in the one-time restore
             ' below, so the two must stay paired.
             Native.Function.Call(CType(&H5C8B2F450EE4328EUL, Hash), Game.Player, False)
 
-            ' ha is set only by the restore branch and by removeSuit, so applySuitStats runs once, on the
+            ' bApplySuitStats is set only by the restore branch and by removeSuit, so applySuitStats runs once, on the
             ' first active pass after a restore.
-            If ha = True Then
-                ha = False
+            If bApplySuitStats = True Then
+                bApplySuitStats = False
                 applySuitStats()
             End If
             bSpecialMoveFinished = True
-            ' dx is refreshed on every active pass, so the restore below waits 1000 ms after the
+            ' TimeSpecialMoveEnded is refreshed on every active pass, so the restore below waits 1000 ms after the
             ' last active pass, not after activation.
             TimeSpecialMoveEnded = Now
-            If Not timeStopHasForcedMovementState Then
+            If Not bHeartAttackActive Then
                 setEntityProofs(Game.Player.Character, False, False, True, True, False, False, False, False)
             End If
             ' Re-applied every pass, so the 5000 ms window never runs out while the mode is
@@ -49,11 +49,11 @@ Partial Public Class TFlash
 
             'is player dead?
             Dim bPlayerIsAlive As Boolean = Game.Player.Character.IsAlive
-            ' Sampled only when B9AAA is a multiple of 200. hh latches a death on one sample; on a
+            ' Sampled only when tickCounter is a multiple of 200. bDeathSeen latches a death on one sample; on a
             ' later sample with the player alive, the mode ends.
-            If B9AAA Mod 200 = 0 Then
-                If hh AndAlso bPlayerIsAlive Then
-                    hh = False
+            If tickCounter Mod 200 = 0 Then
+                If bDeathSeen AndAlso bPlayerIsAlive Then
+                    bDeathSeen = False
                     resetTimeOut()
                     ' Bounded by timedOut(5000), so this cannot hang if control never comes back.
                     ' Script.Wait(100) yields between checks.
@@ -63,13 +63,13 @@ Partial Public Class TFlash
                     removeSuit(False, False, False)
                     Exit Sub
                 Else
-                    hh = Game.Player.Character.IsDead
+                    bDeathSeen = Game.Player.Character.IsDead
                 End If
             End If
             ' Nothing below runs while the player is dead, so a tornado is ended here, where trickTick
             ' would end it.
             If Not bPlayerIsAlive Then
-                If fq Then endTrick()
+                If bTrickActive Then endTrick()
                 Exit Sub
             End If
 
@@ -79,12 +79,12 @@ Partial Public Class TFlash
             toggleControl(controls.INPUT_SELECT_WEAPON_MELEE, False)
             toggleControl(controls.INPUT_SELECT_WEAPON_SHOTGUN, False)
             toggleControl(controls.INPUT_SELECT_WEAPON_HEAVY, False)
-            C40A1.keepPartsVisible()
+            currentSuit.keepPartsVisible()
 
         Else
             If Now.Subtract(TimeSpecialMoveEnded).TotalMilliseconds > 1000 Then
-                ha = True
-                ' dk limits the restore to once per active period, even though this branch is
+                bApplySuitStats = True
+                ' bSpecialMoveFinished limits the restore to once per active period, even though this branch is
                 ' reached on every inactive pass after the first second.
                 If bSpecialMoveFinished Then
                     bSpecialMoveFinished = False
@@ -114,25 +114,25 @@ Partial Public Class TFlash
             End If
         End If
 
-        If jb AndAlso C40A1 IsNot Nothing Then
+        If bEnabled AndAlso currentSuit IsNot Nothing Then
 
             drawHostileMarkers()
 
-            ' The mode ends as soon as C40A1.user no longer exists or is not the player's current
+            ' The mode ends as soon as currentSuit.user no longer exists or is not the player's current
             ' character.
-            If Not (Exists(C40A1.user) AndAlso C40A1.user.Handle = Game.Player.Character.Handle) Then
+            If Not (Exists(currentSuit.user) AndAlso currentSuit.user.Handle = Game.Player.Character.Handle) Then
                 removeSuit(False, False, False)
                 Exit Sub
             End If
 
-            If dl Then
-                hw = Now
+            If bRunMode Then
+                timeRunModeOn = Now
             Else
-                If jy AndAlso Not fg Then
-                    ' While dl is on, hw is kept current, so jy only clears once dl has been off
-                    ' for over 1000 ms and neither isPowerBusy() nor C00A1 holds.
-                    If Now.Subtract(hw).TotalMilliseconds > 1000 AndAlso Not isPowerBusy() AndAlso Not isLightningCharging Then
-                        jy = False
+                If bTrailsOn AndAlso Not bJumpStarted Then
+                    ' While bRunMode is on, timeRunModeOn is kept current, so bTrailsOn only clears once bRunMode has been off
+                    ' for over 1000 ms and neither isPowerBusy() nor isLightningCharging holds.
+                    If Now.Subtract(timeRunModeOn).TotalMilliseconds > 1000 AndAlso Not isPowerBusy() AndAlso Not isLightningCharging Then
+                        bTrailsOn = False
                         stopAllRays()
                     End If
                 End If
@@ -141,8 +141,8 @@ Partial Public Class TFlash
 
             hijackTick()
 
-            ' While it exists, the rest of the update is skipped.
-            If Exists(it) Then
+            ' While playerVehicle exists, the rest of the update is skipped.
+            If Exists(playerVehicle) Then
                 Exit Sub
             End If
 
@@ -150,20 +150,20 @@ Partial Public Class TFlash
             drawHandRays()
             drawHitPedRays()
 
-            If jm Then
-                ' jm lasts at most 1000 ms from jl. After the first 200 ms, any upward velocity
-                ' cancels it together with fg.
-                jm = (Now.Subtract(jl).TotalMilliseconds < 1000)
-                If Now.Subtract(jl).TotalMilliseconds > 200 AndAlso Game.Player.Character.Velocity.Z > 0 Then
-                    jm = False
-                    fg = False
+            If bDiving Then
+                ' bDiving lasts at most 1000 ms from timeDiveStarted. After the first 200 ms, any upward velocity
+                ' cancels it together with bJumpStarted.
+                bDiving = (Now.Subtract(timeDiveStarted).TotalMilliseconds < 1000)
+                If Now.Subtract(timeDiveStarted).TotalMilliseconds > 200 AndAlso Game.Player.Character.Velocity.Z > 0 Then
+                    bDiving = False
+                    bJumpStarted = False
                     toggleMode()
                     Game.Player.Character.Task.ClearAllImmediately()
                 End If
             End If
-            ' hx marks the last pass where isPowerBusy() held. It gives the 100 ms guard on the duck
-            ' toggle, the hu snap and the fast animation start.
-            If isPowerBusy() Then hx = Now
+            ' timePowerBusy marks the last pass where isPowerBusy() held. It gives the 100 ms guard on the duck
+            ' toggle, the mSpeedFactor snap and the fast animation start.
+            If isPowerBusy() Then timePowerBusy = Now
 
             disarmTick()
 
@@ -173,10 +173,10 @@ Partial Public Class TFlash
             wallRunTick()
             If isEntInAir(Game.Player.Character) Then lastAirTime = Now
 
-            If Not gw AndAlso Not timeStopHasForcedMovementState Then
-                If Not fg AndAlso Now.Subtract(hx).TotalMilliseconds > 100 AndAlso isButtonJustPressed(controls.INPUT_DUCK) Then
-                    gq = Not gq
-                    If gq Then
+            If Not bDisarming AndAlso Not bHeartAttackActive Then
+                If Not bJumpStarted AndAlso Now.Subtract(timePowerBusy).TotalMilliseconds > 100 AndAlso isButtonJustPressed(controls.INPUT_DUCK) Then
+                    bStealthActive = Not bStealthActive
+                    If bStealthActive Then
                         stopAllRays()
                         stopWooshSound()
                         UI.ShowSubtitle("Walk mode: ON")
@@ -186,22 +186,22 @@ Partial Public Class TFlash
                     Native.Function.Call(Hash.SET_PED_STEALTH_MOVEMENT, Game.Player.Character, 0, 0)
                 End If
 
-                ' With iu set, the buttons shift: aim acts as sprint (gp) and attack acts as aim
-                ' (gn).
-                instantMode = ((Not iu AndAlso isButtonPressed(controls.INPUT_SPRINT)) OrElse (iu AndAlso isButtonPressed(controls.INPUT_AIM)))
-                go = isButtonPressed(controls.INPUT_MOVE_UP_ONLY)
+                ' With bUsingController set, the buttons shift: aim acts as sprint (bSprintPressed) and attack acts as aim
+                ' (bAimPressed).
+                bSprintPressed = ((Not bUsingController AndAlso isButtonPressed(controls.INPUT_SPRINT)) OrElse (bUsingController AndAlso isButtonPressed(controls.INPUT_AIM)))
+                bMoveForward = isButtonPressed(controls.INPUT_MOVE_UP_ONLY)
 
                 Dim DirBackwards As Boolean = isButtonPressed(controls.INPUT_MOVE_DOWN_ONLY)
-                CHAA1 = isButtonPressed(controls.INPUT_MOVE_LEFT_ONLY)
-                BHAAA = isButtonPressed(controls.INPUT_MOVE_RIGHT_ONLY)
+                bMoveLeft = isButtonPressed(controls.INPUT_MOVE_LEFT_ONLY)
+                bMoveRight = isButtonPressed(controls.INPUT_MOVE_RIGHT_ONLY)
 
 
-                gn = ((Not iu AndAlso isButtonPressed(controls.INPUT_AIM)) OrElse (iu AndAlso isButtonPressed(controls.INPUT_ATTACK)))
+                bAimPressed = ((Not bUsingController AndAlso isButtonPressed(controls.INPUT_AIM)) OrElse (bUsingController AndAlso isButtonPressed(controls.INPUT_ATTACK)))
                 ' Sprinting always cancels walk mode.
-                If instantMode Then gq = False
+                If bSprintPressed Then bStealthActive = False
 
                 trickTick()
-                If fq Then Exit Sub
+                If bTrickActive Then Exit Sub
 
                 controllerInput()
 
@@ -211,32 +211,32 @@ Partial Public Class TFlash
                 End If
 
                 If bTimeSlowed Then
-                    bTimeSlowed = (Now.Subtract(secsSinceClimbWall).TotalMilliseconds < 1000)
+                    bTimeSlowed = (Now.Subtract(timeSlowedStart).TotalMilliseconds < 1000)
                     If Not bTimeSlowed Then
                         stopAllRays()
                         stopWooshSound()
                     End If
                 End If
 
-                ' Any movement key or fg counts as movement, unless walk mode is on. fg overrides
+                ' Any movement key or bJumpStarted counts as movement, unless walk mode is on. bJumpStarted overrides
                 ' walk mode.
-                If (go OrElse DirBackwards OrElse CHAA1 OrElse BHAAA OrElse fg) AndAlso (Not gq OrElse fg) Then
-                    If Not dl AndAlso Not isPowerBusy() Then toggleMode()
+                If (bMoveForward OrElse DirBackwards OrElse bMoveLeft OrElse bMoveRight OrElse bJumpStarted) AndAlso (Not bStealthActive OrElse bJumpStarted) Then
+                    If Not bRunMode AndAlso Not isPowerBusy() Then toggleMode()
                 Else
-                    hy = Now
-                    If dl Then toggleMode()
+                    timeNoMoveKey = Now
+                    If bRunMode Then toggleMode()
                 End If
 
-                ' dy is stamped while speed exceeds 200, so trackFightingPeds(False) keeps running until 1500 ms
+                ' TimeCombo is stamped while speed exceeds 200, so trackFightingPeds(False) keeps running until 1500 ms
                 ' after the last fast pass.
-                If dl AndAlso Now.Subtract(dy).TotalMilliseconds < 1500 Then
+                If bRunMode AndAlso Now.Subtract(TimeCombo).TotalMilliseconds < 1500 Then
                     trackFightingPeds(False)
                 Else
-                    If CBAA1 Then
-                        CBAA1 = (Now.Subtract(eh).TotalMilliseconds < 2000)
-                        If Not CBAA1 Then
+                    If bPedsTracked Then
+                        bPedsTracked = (Now.Subtract(timePedsTracked).TotalMilliseconds < 2000)
+                        If Not bPedsTracked Then
                             ' Counting down keeps the remaining indices valid if remove() takes
-                            ' the item out of gu.
+                            ' the item out of trackedPeds.
                             For i As Integer = trackedPeds.Count - 1 To 0 Step -1
                                 trackedPeds.Item(i).remove()
                             Next
@@ -246,8 +246,8 @@ Partial Public Class TFlash
 
                 'Find entity in crosshair
                 If Not isPowerBusy() Then
-                    If Exists(it) Then
-                        gd = Nothing
+                    If Exists(playerVehicle) Then
+                        targetEntity = Nothing
                         GoTo skipCapsuleStuff
                     End If
 
@@ -284,48 +284,48 @@ Partial Public Class TFlash
                         Loop
                     End If
                     If bHitEntity AndAlso castedEnt.DitHitEntity Then
-                        gd = castedEnt.HitEntity
+                        targetEntity = castedEnt.HitEntity
 
-                        If isPed(gd) AndAlso gd.IsDead Then gd = Nothing 'Ped dead
+                        If isPed(targetEntity) AndAlso targetEntity.IsDead Then targetEntity = Nothing 'Ped dead
 
-                        If Exists(gd) Then
+                        If Exists(targetEntity) Then
 
-                            Dim pedDist As Double = gd.Position.DistanceTo(Game.Player.Character.Position)
+                            Dim pedDist As Double = targetEntity.Position.DistanceTo(Game.Player.Character.Position)
                             ' Range rules: beyond 20 m, super_melee, heart_attack and tornado lose
                             ' the target. From 10 to 20 m, only heart_attack does.
                             If pedDist > 20 Then
-                                If CGAA1 = TAttackType.super_melee OrElse CGAA1 = TAttackType.heart_attack OrElse CGAA1 = TAttackType.tornado Then
-                                    gd = Nothing 'Ped far away
+                                If mAttackType = TAttackType.super_melee OrElse mAttackType = TAttackType.heart_attack OrElse mAttackType = TAttackType.tornado Then
+                                    targetEntity = Nothing 'Ped far away
                                 End If
                             ElseIf pedDist > 10 Then
-                                If CGAA1 = TAttackType.heart_attack Then
-                                    gd = Nothing 'Cant heart attack and run away
+                                If mAttackType = TAttackType.heart_attack Then
+                                    targetEntity = Nothing 'Cant heart attack and run away
                                 End If
                             End If
                         End If
                     Else
-                        gd = Nothing
+                        targetEntity = Nothing
                     End If
 skipCapsuleStuff:
                 End If
 
                 'control thrown desired entity
-                If Exists(gd) Then
-                    If CGAA1 = TAttackType.tornado Then
+                If Exists(targetEntity) Then
+                    If mAttackType = TAttackType.tornado Then
                         drawTargetMarker()
 
-                    ElseIf CGAA1 = TAttackType.super_melee Then
+                    ElseIf mAttackType = TAttackType.super_melee Then
                         drawTargetMarker()
 
-                    ElseIf CGAA1 = TAttackType.thrown_light Then
+                    ElseIf mAttackType = TAttackType.thrown_light Then
                         drawTargetMarker()
 
-                    ElseIf CGAA1 = TAttackType.heart_attack Then
-                        If Not Exists(timeStopVictim) Then
-                            If gd.IsAlive Then
-                                If isPed(gd) AndAlso Native.Function.Call(Of Boolean)(Hash.IS_PED_HUMAN, gd) Then
-                                    If gd.Position.DistanceTo(Game.Player.Character.Position) < 10 Then
-                                        If hasLineOfSight(gd) Then drawTargetMarker()
+                    ElseIf mAttackType = TAttackType.heart_attack Then
+                        If Not Exists(heartAttackVictim) Then
+                            If targetEntity.IsAlive Then
+                                If isPed(targetEntity) AndAlso Native.Function.Call(Of Boolean)(Hash.IS_PED_HUMAN, targetEntity) Then
+                                    If targetEntity.Position.DistanceTo(Game.Player.Character.Position) < 10 Then
+                                        If hasLineOfSight(targetEntity) Then drawTargetMarker()
                                     End If
                                 End If
                             End If
@@ -333,15 +333,15 @@ skipCapsuleStuff:
                     End If
                 End If
 
-                ' gr is reset on every pass the key is up, so Now minus gr is how long it has been
+                ' timeAttackKeyUp is reset on every pass the key is up, so Now minus timeAttackKeyUp is how long it has been
                 ' held. The menu opens after 320 ms. A release before 300 ms quick-selects
                 ' super_melee.
-                If _iskeyPressed(useKey) Then
-                    bPlayerScoped = True
+                If _iskeyPressed(attackModeMenuKey) Then
+                    bAttackKeyHeld = True
 
 
                     'open attack mode menu
-                    If Now.Subtract(TimeStealthCheck).TotalMilliseconds > 320 Then
+                    If Now.Subtract(timeAttackKeyUp).TotalMilliseconds > 320 Then
 
 
                         If Not mAttackMode.bMenuOn Then mAttackMode.showMenu()
@@ -349,19 +349,19 @@ skipCapsuleStuff:
                         mAttackMode.drawOffset_X = 0.55
                         mAttackMode.drawOffset_Y = 0.35
 
-                        ' Mouse Y is scaled by 0.2 and accumulated in gt. Each time gt passes ±10,
+                        ' Mouse Y is scaled by 0.2 and accumulated in menuMouseAccum. Each time menuMouseAccum passes ±10,
                         ' the index moves one step, clamped to the list, and the remainder is
                         ' dropped. A change of 60 gives 12, so one step down.
                         Dim theValue As Integer = CInt(getMouseChange_Y(False) * 0.2)
-                        mDoubleTapCount += theValue
+                        menuMouseAccum += theValue
 
-                        If mDoubleTapCount < -10 Then
-                            mDoubleTapCount = 0
+                        If menuMouseAccum < -10 Then
+                            menuMouseAccum = 0
                             mAttackMode.index -= 1
                             If mAttackMode.index < 0 Then mAttackMode.index = 0
 
-                        ElseIf mDoubleTapCount > 10 Then
-                            mDoubleTapCount = 0
+                        ElseIf menuMouseAccum > 10 Then
+                            menuMouseAccum = 0
                             mAttackMode.index += 1
                             If mAttackMode.index > mAttackMode.itens.Count - 1 Then mAttackMode.index = mAttackMode.itens.Count - 1
                         End If
@@ -377,30 +377,30 @@ skipCapsuleStuff:
                         toggleCameraControls(True)
                         Game.TimeScale = 1
                         mAttackMode.closeMenu()
-                        CGAA1 = CInt(mAttackMode.selectedItem.obj)
+                        mAttackType = CInt(mAttackMode.selectedItem.obj)
                         ' The chosen mode is stored in the INI under attackMode / general.
-                        dp.WriteINI("attackMode", "general", CStr(CGAA1))
+                        Ini.WriteINI("attackMode", "general", CStr(mAttackType))
 
 
                         'quick select super melee
-                    ElseIf bPlayerScoped AndAlso Now.Subtract(TimeStealthCheck).TotalMilliseconds < 300 Then
+                    ElseIf bAttackKeyHeld AndAlso Now.Subtract(timeAttackKeyUp).TotalMilliseconds < 300 Then
                         startAttack(TAttackType.super_melee)
 
                     End If
 
-                    bPlayerScoped = False
-                    TimeStealthCheck = Now
+                    bAttackKeyHeld = False
+                    timeAttackKeyUp = Now
 
                 End If
 
-                If Not dl Then
-                    If C50A1 Then
-                        ' C50A1 lasts 2000 ms from B50AA. On the ground, or in its first 100 ms,
+                If Not bRunMode Then
+                    If bLandingSettle Then
+                        ' bLandingSettle lasts 2000 ms from timeLandingSettle. On the ground, or in its first 100 ms,
                         ' velocity moves 25% per pass toward (0,0,-1): (40,0,0) becomes
                         ' (30,0,-0.25).
-                        C50A1 = (Now.Subtract(B50AA).TotalMilliseconds < 2000)
+                        bLandingSettle = (Now.Subtract(timeLandingSettle).TotalMilliseconds < 2000)
 
-                        If Not isEntInAir(Game.Player.Character) OrElse Now.Subtract(B50AA).TotalMilliseconds < 100 Then
+                        If Not isEntInAir(Game.Player.Character) OrElse Now.Subtract(timeLandingSettle).TotalMilliseconds < 100 Then
                             Game.Player.Character.Velocity += (Vector3.WorldDown - Game.Player.Character.Velocity) * 0.25F
                         End If
                     End If
@@ -413,11 +413,11 @@ skipCapsuleStuff:
 
                 'force slow time
                 'Bullet cam
-                If gn AndAlso (Not isPowerBusy() OrElse (isLightningCharging AndAlso Exists(timeStopProp) AndAlso Not timeStopProp.IsAttached())) Then
+                If bAimPressed AndAlso (Not isPowerBusy() OrElse (isLightningCharging AndAlso Exists(lightningProp) AndAlso Not lightningProp.IsAttached())) Then
                     If Not isRunStopPlaying() Then
-                        ' Within 1000 ms of isPowerBusy(), slow motion starts fully at 0.1. Otherwise hu
+                        ' Within 1000 ms of isPowerBusy(), slow motion starts fully at 0.1. Otherwise mSpeedFactor
                         ' falls 0.05 per pass from 1.
-                        If Now.Subtract(hx).TotalMilliseconds < 1000 Then
+                        If Now.Subtract(timePowerBusy).TotalMilliseconds < 1000 Then
                             mSpeedFactor = 0.1
                         End If
 
@@ -425,42 +425,42 @@ skipCapsuleStuff:
                         If mSpeedFactor > 0.1 Then mSpeedFactor -= 0.05
 
 
-                        If Not dl AndAlso Not isPowerBusy() AndAlso Not Exists(timeStopVictim) AndAlso Game.Player.Character.Weapons.Current.Hash = WeaponHash.Unarmed AndAlso Not isLightningCharging Then
+                        If Not bRunMode AndAlso Not isPowerBusy() AndAlso Not Exists(heartAttackVictim) AndAlso Game.Player.Character.Weapons.Current.Hash = WeaponHash.Unarmed AndAlso Not isLightningCharging Then
 
-                            If Not anim_isPlayingPedAnim(dc.dict, "idle", 1) Then
-                                anim_playPedAnim(dc.dict, "idle", 8.0, animFlags.cancelable, False)
+                            If Not anim_isPlayingPedAnim(animMoveGeneric.dict, "idle", 1) Then
+                                anim_playPedAnim(animMoveGeneric.dict, "idle", 8.0, animFlags.cancelable, False)
                             End If
                         End If
-                        ht = True
+                        bSlowMotion = True
                     End If
-                ElseIf ht Then
-                    ht = False
+                ElseIf bSlowMotion Then
+                    bSlowMotion = False
                     mSpeedFactor = 1
                     Game.TimeScale = 1
                 End If
 
-                ' Every 500th count, ei is rebuilt with the human peds within 100 m, other than
+                ' Every 500th count, storedPeds is rebuilt with the human peds within 100 m, other than
                 ' the player.
-                If B9AAA Mod 500 = 0 Then
-                    ei.Clear()
+                If tickCounter Mod 500 = 0 Then
+                    storedPeds.Clear()
                     Dim peds As Ped() = Nothing
                     peds = World.GetNearbyPeds(Game.Player.Character.Position, 100)
                     For i As Integer = 0 To peds.Length - 1
                         Dim _ped As Ped = peds(i)
                         If Exists(_ped) AndAlso _ped.Handle <> Game.Player.Character.Handle AndAlso Native.Function.Call(Of Boolean)(Hash.IS_PED_HUMAN, _ped) Then
-                            ei.Add(_ped)
+                            storedPeds.Add(_ped)
                         End If
                     Next
 
                 End If
 
-                If fg Then jumpFreeFallTick()
+                If bJumpStarted Then jumpFreeFallTick()
 
                 smashThroughTick()
                 knockDownPedsAhead()
 
 
-                If dl Then
+                If bRunMode Then
 
                     If Not isEntInAir(Game.Player.Character, 5) Then
                         peakVelocity = Game.Player.Character.Velocity
@@ -470,7 +470,7 @@ skipCapsuleStuff:
                     UpdateMainCamera()
 
 
-                    If (Not iu AndAlso isButtonJustPressed(controls.INPUT_ATTACK)) OrElse (iu AndAlso isButtonJustPressed(controls.INPUT_DIVE)) Then
+                    If (Not bUsingController AndAlso isButtonJustPressed(controls.INPUT_ATTACK)) OrElse (bUsingController AndAlso isButtonJustPressed(controls.INPUT_DIVE)) Then
                         startAttack(0)
                     End If
 
@@ -479,7 +479,7 @@ skipCapsuleStuff:
                     Dim maxPlayerSpeed As Double = System.Math.Max(0.7, 1.0F - (Game.Player.Character.Velocity.Length() / 4000.0F))
 
 
-                    If DirBackwards OrElse go OrElse CHAA1 OrElse BHAAA OrElse fg Then
+                    If DirBackwards OrElse bMoveForward OrElse bMoveLeft OrElse bMoveRight OrElse bJumpStarted Then
                         updateWooshSound(TSpeedMode.none)
                     Else
                         stopWooshSound()
@@ -490,25 +490,25 @@ skipCapsuleStuff:
                     End If
 
                     ' Damage comes only after an explosion has been within 1.5 m for 2000 ms, or
-                    ' fire for 3000 ms. eu and et are reset on any sampled pass without one.
+                    ' fire for 3000 ms. timeNoExplosion and timeNoFire are reset on any sampled pass without one.
                     ' Sampling happens on every 200th count only.
-                    If B9AAA Mod 200 = 0 Then
+                    If tickCounter Mod 200 = 0 Then
                         If realExplosionInArea(Game.Player.Character.Position, 1.5) Then
-                            If Now.Subtract(timeLastEffect).TotalMilliseconds > 2000 Then damagePed(Game.Player.Character, 3, 1)
+                            If Now.Subtract(timeNoExplosion).TotalMilliseconds > 2000 Then damagePed(Game.Player.Character, 3, 1)
                         Else
-                            timeLastEffect = Now
+                            timeNoExplosion = Now
                         End If
                         Dim player_vec2 As Vector3 = Game.Player.Character.Position
 
                         'fire near the player
                         If Native.Function.Call(Of Integer)(Hash.GET_NUMBER_OF_FIRES_IN_RANGE, player_vec2.X, player_vec2.Y, player_vec2.Z, 1.5) > 0 Then
-                            If Now.Subtract(timeLastSound).TotalMilliseconds > 3000 Then damagePed(Game.Player.Character, 3, 1)
+                            If Now.Subtract(timeNoFire).TotalMilliseconds > 3000 Then damagePed(Game.Player.Character, 3, 1)
                         Else
-                            timeLastSound = Now
+                            timeNoFire = Now
                         End If
                     End If
 
-                    ' je is the aim point: the first hit within 50 m along the camera, or the
+                    ' lastTargetPos is the aim point: the first hit within 50 m along the camera, or the
                     ' point 50 m out.
                     lastTargetPos = GameplayCamera.Position + (GameplayCamera.Direction * 50.0F)
                     Dim result_belowVehs As RaycastResult = World.Raycast(GameplayCamera.Position, lastTargetPos, IntersectOptions.Everything, Game.Player.Character)
@@ -531,9 +531,9 @@ skipCapsuleStuff:
 
 
                     Dim _isRagdoll As Boolean = Game.Player.Character.IsRagdoll OrElse Game.Player.Character.IsGettingUp
-                    Dim _aimingHeavyWeapon As Boolean = gn
-                    Dim _itExists As Boolean = Exists(it)
-                    Dim _itVehicle As Vehicle = it
+                    Dim _aimingHeavyWeapon As Boolean = bAimPressed
+                    Dim _itExists As Boolean = Exists(playerVehicle)
+                    Dim _itVehicle As Vehicle = playerVehicle
 
 
                     If _isRagdoll OrElse Not Game.Player.Character.IsAlive OrElse Not Game.Player.CanControlCharacter OrElse timeSinceDeath < 2000 OrElse timeSinceArrest < 2000 OrElse _itExists Then
@@ -541,64 +541,64 @@ skipCapsuleStuff:
                         Exit Sub
                     End If
 
-                    If fg Then
+                    If bJumpStarted Then
                         ' The 500 ms guard keeps a jump from ending while the character is still
                         ' leaving the ground.
-                        If Not isEntInAir(Game.Player.Character, 0.7) AndAlso Now.Subtract(ef).TotalMilliseconds > 500 Then
-                            fg = False 'disable flash-step
-                            anim_stopPedAnim(df.dict, "dead_fall_up", 100)
+                        If Not isEntInAir(Game.Player.Character, 0.7) AndAlso Now.Subtract(timeJumpStarted).TotalMilliseconds > 500 Then
+                            bJumpStarted = False 'disable flash-step
+                            anim_stopPedAnim(animDeadFall.dict, "dead_fall_up", 100)
                         End If
                     Else
                         If isButtonJustPressed(controls.INPUT_JUMP) Then
 
                             'start flash-step
-                            fg = True
+                            bJumpStarted = True
                             Dim initialDir As Vector3 = Game.Player.Character.Velocity
                             initialDir.Z = 0
                             Dim intensity As Double = 0.2
                             Dim hrzIntensity As Double = 0.85
 
                             ' The launch is horizontal velocity times hrzIntensity plus 1200 times
-                            ' intensity upward. When B20AA is 1, the horizontal part is at least
+                            ' intensity upward. When speedAmountCoef is 1, the horizontal part is at least
                             ' 250 along the facing direction. At the high tier a 300 forward
                             ' velocity gives 255 forward and 840 up. Otherwise the minimum is 5,
                             ' with 42, 72 or 84 up for low, med and high.
-                            If Not B20AA = 1 Then
+                            If Not speedAmountCoef = 1 Then
                                 If initialDir.Length() < 5 Then initialDir = (RotationToDirection(Game.Player.Character.Rotation) * 5)
                                 intensity = 0.035
                                 hrzIntensity = 1.0
-                                If im = TSpeedMode.high Then
+                                If mSpeedMode = TSpeedMode.high Then
                                     intensity = 0.07
                                     hrzIntensity = 1.0
-                                ElseIf im = TSpeedMode.med Then
+                                ElseIf mSpeedMode = TSpeedMode.med Then
                                     intensity = 0.06
                                     hrzIntensity = 1.0
                                 End If
 
                             Else
                                 If initialDir.Length() < 250 Then initialDir = (RotationToDirection(Game.Player.Character.Rotation) * 250)
-                                If im = TSpeedMode.high Then
+                                If mSpeedMode = TSpeedMode.high Then
                                     intensity = 0.7
-                                ElseIf im = TSpeedMode.med Then
+                                ElseIf mSpeedMode = TSpeedMode.med Then
                                     intensity = 0.3
                                 End If
 
                             End If
 
-                            fh = (initialDir * CSng(hrzIntensity)) + (Vector3.WorldUp * 1200.0F * CSng(intensity))
+                            jumpDirection = (initialDir * CSng(hrzIntensity)) + (Vector3.WorldUp * 1200.0F * CSng(intensity))
 
-                            ef = Now
+                            timeJumpStarted = Now
                             canSwitchDirections = False
-                            fj = Now
+                            timeFreeFallingSet = Now
 
-                            play3DSound(dt & "boom2.wav", GameplayCamera.Position, False, True, 1, 25, 10000, 100)
+                            play3DSound(dataFolder & "boom2.wav", GameplayCamera.Position, False, True, 1, 25, 10000, 100)
 
 
                         End If
                     End If
 
 
-                    Dim _slowFactor As Double = jc
+                    Dim _slowFactor As Double = timeScaleDesired
 
                     'find out water level
                     Dim pedPos As Vector3 = Game.Player.Character.Position
@@ -607,7 +607,7 @@ skipCapsuleStuff:
                     pedPos.Z = CSng(getWaterHeight(getGroundPos(pedPos) + Vector3.WorldUp))
                     If Game.Player.Character.IsInWater OrElse (Game.Player.Character.Position.Z - pedPos.Z) < 1.35 Then
 
-                        If storedMeleeRay = -1 Then storedMeleeRay = ptfx_startOnEntity(Game.Player.Character, "cs_water_boat_Jetmax_bow", "scr_armenian1", New Vector3(-0.5F, -1.8F, -0.5F), Vector3.Zero, 2)
+                        If waterTrailFx = -1 Then waterTrailFx = ptfx_startOnEntity(Game.Player.Character, "cs_water_boat_Jetmax_bow", "scr_armenian1", New Vector3(-0.5F, -1.8F, -0.5F), Vector3.Zero, 2)
                         If mVomitRay <> -1 Then
                             ptfx_stop(mVomitRay)
                             mVomitRay = -1
@@ -618,33 +618,33 @@ skipCapsuleStuff:
                         End If
 
 
-                        If Not fb Then
-                            fb = True
+                        If Not bWaterSplashPlayed Then
+                            bWaterSplashPlayed = True
                             playSoundFromEntity(-1, "VEHICLE_WATER_SPLASH_HEAVY_SCRIPT", Game.Player.Character, "")
                         End If
 
                         ' The splash sound repeats faster at higher tiers: every 75th count at
                         ' low, 50th at med, 20th at high.
                         Dim _SoundPfxRate As Integer = 75
-                        If im = TSpeedMode.med Then
+                        If mSpeedMode = TSpeedMode.med Then
                             _SoundPfxRate = 50
-                        ElseIf im = TSpeedMode.high Then
+                        ElseIf mSpeedMode = TSpeedMode.high Then
                             _SoundPfxRate = 20
                         End If
-                        If B9AAA Mod _SoundPfxRate = 0 Then playSoundFromEntity(-1, "MULT_ASSAS_WATER_SPLASH_master", Game.Player.Character, "")
-                        If B9AAA Mod 50 = 0 Then ptfx_triggerOnEntity(Game.Player.Character, "scr_extrm4_water_splash", "scr_rcextreme2", Vector3.WorldDown * 0.35F, Vector3.Zero, 1)
+                        If tickCounter Mod _SoundPfxRate = 0 Then playSoundFromEntity(-1, "MULT_ASSAS_WATER_SPLASH_master", Game.Player.Character, "")
+                        If tickCounter Mod 50 = 0 Then ptfx_triggerOnEntity(Game.Player.Character, "scr_extrm4_water_splash", "scr_rcextreme2", Vector3.WorldDown * 0.35F, Vector3.Zero, 1)
 
                     Else
-                        fb = False
-                        If storedMeleeRay <> -1 Then
-                            ptfx_stop(storedMeleeRay)
-                            storedMeleeRay = -1
+                        bWaterSplashPlayed = False
+                        If waterTrailFx <> -1 Then
+                            ptfx_stop(waterTrailFx)
+                            waterTrailFx = -1
                         End If
 
-                        If Not fg AndAlso Not ih AndAlso (Now.Subtract(gm).TotalMilliseconds > 2000) Then
-                            gm = Now
+                        If Not bJumpStarted AndAlso Not bOnWall AndAlso (Now.Subtract(timeLastDryCheck).TotalMilliseconds > 2000) Then
+                            timeLastDryCheck = Now
 
-                        ElseIf fg Then
+                        ElseIf bJumpStarted Then
                             If fireTrapRay <> -1 Then
                                 ptfx_stop(fireTrapRay)
                                 fireTrapRay = -1
@@ -654,32 +654,32 @@ skipCapsuleStuff:
                     End If
 
 
-                    ' Falling more than 10 m above dry ground outside fg, fq and ih, or being
+                    ' Falling more than 10 m above dry ground outside bJumpStarted, bTrickActive and bOnWall, or being
                     ' attached, leaves the run.
-                    If (Not fg AndAlso Not fq AndAlso isEntInAir(Game.Player.Character) AndAlso Not isEntOverWater(Game.Player.Character, -1) AndAlso Game.Player.Character.Position.Z - getGroundPos(Game.Player.Character.Position).Z > 10 AndAlso Not ih) OrElse Game.Player.Character.IsAttached() Then
+                    If (Not bJumpStarted AndAlso Not bTrickActive AndAlso isEntInAir(Game.Player.Character) AndAlso Not isEntOverWater(Game.Player.Character, -1) AndAlso Game.Player.Character.Position.Z - getGroundPos(Game.Player.Character.Position).Z > 10 AndAlso Not bOnWall) OrElse Game.Player.Character.IsAttached() Then
                         toggleMode()
                         Exit Sub
                     End If
 
-                    Dim bCanChangeCamPitch As Boolean = (Not fg AndAlso Not fq AndAlso Not Game.Player.Character.IsClimbing AndAlso Not Game.Player.Character.IsVaulting)
+                    Dim bCanChangeCamPitch As Boolean = (Not bJumpStarted AndAlso Not bTrickActive AndAlso Not Game.Player.Character.IsClimbing AndAlso Not Game.Player.Character.IsVaulting)
 
                     'determine slow time, 0.1 means slow Time, 1 means normal time
-                    If Game.Player.Character.Velocity.Length() > 200 Then dy = Now
-                    ' hv rises 0.15 per pass while below 1, so from 0 it reaches 1.05 on the
+                    If Game.Player.Character.Velocity.Length() > 200 Then TimeCombo = Now
+                    ' speedRamp rises 0.15 per pass while below 1, so from 0 it reaches 1.05 on the
                     ' seventh pass.
-                    If hv < 1 Then hv += 0.15
+                    If speedRamp < 1 Then speedRamp += 0.15
 
-                    If Not B20AA = 1 Then
+                    If Not speedAmountCoef = 1 Then
                         _slowFactor = 1
                     End If
 
-                    ' Time eases from halfway toward jc as hv rises: jc 0.2 gives 0.6 at hv 0 and
-                    ' 0.2 at hv 1. When B20AA is not 1, time stays at 1.
-                    Game.TimeScale = CSng(_slowFactor + (((1 - _slowFactor) * 0.5) * (1 - (hv / 1))))
+                    ' Time eases from halfway toward timeScaleDesired as speedRamp rises: timeScaleDesired 0.2 gives 0.6 at speedRamp 0 and
+                    ' 0.2 at speedRamp 1. When speedAmountCoef is not 1, time stays at 1.
+                    Game.TimeScale = CSng(_slowFactor + (((1 - _slowFactor) * 0.5) * (1 - (speedRamp / 1))))
 
-                    em = _slowFactor
+                    mSlowFactor = _slowFactor
                     ' Exact matches only. 0.2 becomes 1, 0.1 becomes 2, 0 becomes 10, and 0.5
-                    ' becomes 0.01 with eg reset. Other values pass through unchanged. em keeps
+                    ' becomes 0.01 with runSpeed reset. Other values pass through unchanged. mSlowFactor keeps
                     ' the raw value.
                     If _slowFactor = 0.2 Then
                         _slowFactor = 1
@@ -689,7 +689,7 @@ skipCapsuleStuff:
                         _slowFactor = 10
                     ElseIf _slowFactor = 0.5 Then
                         _slowFactor = 0.01
-                        eg = 0
+                        runSpeed = 0
                     End If
 
                     Dim _tempRate As Integer = 100
@@ -697,7 +697,7 @@ skipCapsuleStuff:
                         _tempRate = 500
                     End If
 
-                    If B9AAA Mod 100 = 0 Then
+                    If tickCounter Mod 100 = 0 Then
                         ' Every 100th count, health below 80% of max gains 10. A max of 200
                         ' regenerates while below 160.
                         If Game.Player.Character.Health < Game.Player.Character.MaxHealth * 0.8 Then
@@ -710,10 +710,10 @@ skipCapsuleStuff:
                     Dim _addVelocity As Double = 0.08 * _slowFactor
                     Dim _preferedAnim As String = "idle"
                     Dim _speed As Double = 0
-                    anim_swim = dc
+                    animRun = animMoveGeneric
 
-                    If go Then
-                        If instantMode AndAlso bCanChangeCamPitch AndAlso Not CHAA1 AndAlso Not BHAAA Then
+                    If bMoveForward Then
+                        If bSprintPressed AndAlso bCanChangeCamPitch AndAlso Not bMoveLeft AndAlso Not bMoveRight Then
                             _preferedAnim = "sprint"
                             _speed = 1700
                         Else
@@ -725,23 +725,23 @@ skipCapsuleStuff:
                         _preferedAnim = "sprint"
                         _speed = 700
 
-                        If instantMode AndAlso Not _aimingHeavyWeapon Then
+                        If bSprintPressed AndAlso Not _aimingHeavyWeapon Then
                             _speed = 700
                         End If
-                    ElseIf CHAA1 OrElse BHAAA Then
+                    ElseIf bMoveLeft OrElse bMoveRight Then
                         _speed = 700
                     End If
 
                     Dim _isMoving As Boolean = Not noPunchRunning()
-                    If Not ((Not bCanChangeCamPitch AndAlso (Not usingController() OrElse Not instantMode)) OrElse _isMoving OrElse _itExists) Then
+                    If Not ((Not bCanChangeCamPitch AndAlso (Not usingController() OrElse Not bSprintPressed)) OrElse _isMoving OrElse _itExists) Then
 
-                        ep += (eo - ep) * 0.5
+                        headingOffset += (headingOffsetTarget - headingOffset) * 0.5
 
-                        If Not ih Then
+                        If Not bOnWall Then
                             If GameplayCamera.IsLookingBehind Then
-                                Game.Player.Character.Heading = CSng(directionToHeading(GameplayCamera.Direction * -1) + ep)
+                                Game.Player.Character.Heading = CSng(directionToHeading(GameplayCamera.Direction * -1) + headingOffset)
                             Else
-                                Game.Player.Character.Heading = CSng(directionToHeading(GameplayCamera.Direction) + ep)
+                                Game.Player.Character.Heading = CSng(directionToHeading(GameplayCamera.Direction) + headingOffset)
                             End If
                         End If
 
@@ -749,65 +749,65 @@ skipCapsuleStuff:
 
 
                     Dim bUsingTurbo As Boolean = False
-                    If go OrElse DirBackwards OrElse CHAA1 OrElse BHAAA OrElse fg OrElse fq Then
+                    If bMoveForward OrElse DirBackwards OrElse bMoveLeft OrElse bMoveRight OrElse bJumpStarted OrElse bTrickActive Then
 
                         boneTrailsTick()
 
-                        If fg OrElse fq Then Exit Sub
+                        If bJumpStarted OrElse bTrickActive Then Exit Sub
 
 
-                        If soundLoop_waterTow <= 0 Then getSoundID(soundLoop_waterTow)
-                        If soundLoop_waterTow_done Then
-                            soundLoop_waterTow_done = False
-                            If soundLoop_waterTow > 0 Then
-                                playSoundFromEntity(soundLoop_waterTow, "Helicopter_Wind_Idle", Game.Player.Character, "BASEJUMPS_SOUNDS")
+                        If windLoopSound <= 0 Then getSoundID(windLoopSound)
+                        If bWindLoopStopped Then
+                            bWindLoopStopped = False
+                            If windLoopSound > 0 Then
+                                playSoundFromEntity(windLoopSound, "Helicopter_Wind_Idle", Game.Player.Character, "BASEJUMPS_SOUNDS")
                             End If
                         End If
 
                         ' This always replaces the speeds picked above, which only decide the
                         ' animation. Without sprint the speed is 1500. Sprint gives 5000, and
                         ' sprint with aim gives 15000.
-                        If Not instantMode Then
+                        If Not bSprintPressed Then
                             _speed = 1500
-                            im = TSpeedMode.low
-                            If Not soundLoop_waterFall_done Then stopSound(soundLoop_waterFall)
-                            soundLoop_waterFall_done = True
+                            mSpeedMode = TSpeedMode.low
+                            If Not bSprintLoopStopped Then stopSound(sprintLoopSound)
+                            bSprintLoopStopped = True
                         Else
-                            If soundLoop_waterFall <= 0 Then getSoundID(soundLoop_waterFall)
-                            If soundLoop_waterFall_done Then soundLoop_waterFall_done = False
+                            If sprintLoopSound <= 0 Then getSoundID(sprintLoopSound)
+                            If bSprintLoopStopped Then bSprintLoopStopped = False
 
-                            If gn Then
+                            If bAimPressed Then
                                 bUsingTurbo = True
                                 _speed = 15000
                                 _addVelocity *= 2
-                                im = TSpeedMode.high
+                                mSpeedMode = TSpeedMode.high
                             Else
                                 _speed = 5000
                                 _addVelocity *= 1.5
-                                im = TSpeedMode.med
+                                mSpeedMode = TSpeedMode.med
                             End If
                         End If
 
 
                     Else
-                        If Not soundLoop_waterTow_done Then
-                            stopSound(soundLoop_waterTow)
-                            soundLoop_waterTow_done = True
+                        If Not bWindLoopStopped Then
+                            stopSound(windLoopSound)
+                            bWindLoopStopped = True
                         End If
-                        If Not soundLoop_waterFall_done Then
-                            stopSound(soundLoop_waterFall)
-                            soundLoop_waterFall_done = True
+                        If Not bSprintLoopStopped Then
+                            stopSound(sprintLoopSound)
+                            bSprintLoopStopped = True
                         End If
                     End If
 
-                    ' ff holds the last speed, so effects and sounds change only when the speed
+                    ' lastRunSpeed holds the last speed, so effects and sounds change only when the speed
                     ' changes. boom.wav plays on leaving 1500 for a higher speed. boom3.wav plays
                     ' on reaching 15000 and is rearmed below it. toggleMode stops every effect,
                     ' rearms both booms and sets pendingEffectReset, so the next run starts its
                     ' effect and boom again.
-                    If Not ff = _speed OrElse pendingEffectReset Then
+                    If Not lastRunSpeed = _speed OrElse pendingEffectReset Then
                         'play screen effect
-                        jumpDeselectPressed = True
+                        bScreenEffectOn = True
                         If _speed = 1500 Then
                             Native.Function.Call(Hash._STOP_SCREEN_EFFECT, "MP_Celeb_Win")
                             Native.Function.Call(Hash._STOP_SCREEN_EFFECT, "RaceTurbo")
@@ -826,30 +826,30 @@ skipCapsuleStuff:
                         Else
                             If mCam IsNot Nothing Then mCam.FieldOfView = 50
                         End If
-                        If jz AndAlso _speed <> 1500 AndAlso _speed > 0 Then
-                            jz = False
-                            play3DSound(dt & "boom.wav", GameplayCamera.Position, False, True, 1, 25, 10000, 100)
+                        If bBoomArmed AndAlso _speed <> 1500 AndAlso _speed > 0 Then
+                            bBoomArmed = False
+                            play3DSound(dataFolder & "boom.wav", GameplayCamera.Position, False, True, 1, 25, 10000, 100)
                         End If
-                        If Not jz AndAlso _speed = 1500 Then
-                            jz = True
+                        If Not bBoomArmed AndAlso _speed = 1500 Then
+                            bBoomArmed = True
                         End If
-                        If ka AndAlso _speed > 5000 AndAlso _speed > 0 Then
-                            ka = False
-                            play3DSound(dt & "boom3.wav", GameplayCamera.Position, False, True, 1, 25, 10000, 100)
+                        If bTurboBoomArmed AndAlso _speed > 5000 AndAlso _speed > 0 Then
+                            bTurboBoomArmed = False
+                            play3DSound(dataFolder & "boom3.wav", GameplayCamera.Position, False, True, 1, 25, 10000, 100)
                         End If
-                        If Not ka AndAlso _speed < 15000 Then
-                            ka = True
+                        If Not bTurboBoomArmed AndAlso _speed < 15000 Then
+                            bTurboBoomArmed = True
                         End If
 
-                        ff = _speed
+                        lastRunSpeed = _speed
                         pendingEffectReset = False
                     End If
 
 
-                    If soundLoop_jetpack_done Then
-                        soundLoop_jetpack_done = Now.Subtract(timeJumpDirChanged).TotalMilliseconds < 500
-                        If Not soundLoop_jetpack_done Then
-                            stopSound(soundLoop_jetpack)
+                    If bJumpSoundPlaying Then
+                        bJumpSoundPlaying = Now.Subtract(timeJumpDirChanged).TotalMilliseconds < 500
+                        If Not bJumpSoundPlaying Then
+                            stopSound(mJumpSoundId)
                         End If
                     End If
                     If mCam IsNot Nothing Then
@@ -865,20 +865,20 @@ skipCapsuleStuff:
                         mCam.FieldOfView += (_targetFov - mCam.FieldOfView) * 0.1
                     End If
                     If _speed = 15000 Then
-                        ' Counts passes at 15000 and adds them to eg's target, so turbo keeps
+                        ' Counts passes at 15000 and adds them to runSpeed's target, so turbo keeps
                         ' accelerating until the run stops.
-                        timeNoNPCwasNear += 1
+                        turboPassCount += 1
                     Else
-                        timeNoNPCwasNear = 0
+                        turboPassCount = 0
                     End If
 
                     ' At 15000 with a factor of 2, this gives 15000 × 0.16 = 2400.
                     _speed = _speed * _addAnimSpeed
 
-                    ' eg moves 5% per pass toward its target: from 0 toward 2400 it reaches 120.
-                    eg += (_speed + timeNoNPCwasNear - eg) * 0.05
+                    ' runSpeed moves 5% per pass toward its target: from 0 toward 2400 it reaches 120.
+                    runSpeed += (_speed + turboPassCount - runSpeed) * 0.05
 
-                    Native.Function.Call(CType(&HE46A3FCBDE2A1B1UL, Hash), Game.Player.Character, System.Math.Max(80, eg * 2))
+                    Native.Function.Call(CType(&HE46A3FCBDE2A1B1UL, Hash), Game.Player.Character, System.Math.Max(80, runSpeed * 2))
 
                     Dim belowVehs As RaycastResult = World.Raycast(Game.Player.Character.Position, Game.Player.Character.Position + Vector3.WorldDown * 5.0F, IntersectOptions.Everything, Game.Player.Character)
 
@@ -887,64 +887,64 @@ skipCapsuleStuff:
                     Dim _overWater As Boolean = (waterZ <> -666.0)
 
                     ' Velocity is driven only with something within 5 m below, over water, or with
-                    ' ih set.
-                    If Not fg AndAlso Not fq AndAlso (belowVehs.DitHitAnything OrElse _overWater OrElse ih) AndAlso bCanChangeCamPitch AndAlso Not _isMoving Then
+                    ' bOnWall set.
+                    If Not bJumpStarted AndAlso Not bTrickActive AndAlso (belowVehs.DitHitAnything OrElse _overWater OrElse bOnWall) AndAlso bCanChangeCamPitch AndAlso Not _isMoving Then
                         If Not _isRagdoll Then
 
                             Dim _rot As Vector3 = Game.Player.Character.Rotation
-                            If go Then
-                                eo = 0
+                            If bMoveForward Then
+                                headingOffsetTarget = 0
                             End If
 
                             ' Net yaw offsets: back 180, left +90, right -90, forward-left +45,
-                            ' forward-right -45, back-left -225, back-right -135. eo takes the
+                            ' forward-right -45, back-left -225, back-right -135. headingOffsetTarget takes the
                             ' same headings for the heading offset (back-left as 135).
                             If DirBackwards Then
                                 _rot.Z -= 180
                                 _preferedAnim = "sprint"
-                                eo = -180
+                                headingOffsetTarget = -180
                             End If
-                            If CHAA1 Then
+                            If bMoveLeft Then
                                 _rot.Z += 90
                                 _preferedAnim = "sprint"
-                                eo = 90
+                                headingOffsetTarget = 90
                                 If DirBackwards Then
                                     _rot.Z -= 135
                                     _preferedAnim = "sprint"
-                                    eo = 135
-                                ElseIf go Then
+                                    headingOffsetTarget = 135
+                                ElseIf bMoveForward Then
                                     _rot.Z -= 45
                                     _preferedAnim = "sprint"
-                                    eo = 45
+                                    headingOffsetTarget = 45
                                 End If
-                            ElseIf BHAAA Then
+                            ElseIf bMoveRight Then
                                 _rot.Z -= 90
                                 _preferedAnim = "sprint"
-                                eo = -90
+                                headingOffsetTarget = -90
                                 If DirBackwards Then
                                     _rot.Z += 135
                                     _preferedAnim = "sprint"
-                                    eo = -135
-                                ElseIf go Then
+                                    headingOffsetTarget = -135
+                                ElseIf bMoveForward Then
                                     _rot.Z += 45
                                     _preferedAnim = "sprint"
-                                    eo = -45
+                                    headingOffsetTarget = -45
                                 End If
                             End If
-                            ' Subtracting ep cancels the heading offset added to the character, so
+                            ' Subtracting headingOffset cancels the heading offset added to the character, so
                             ' movement stays aligned with the camera.
-                            _rot.Z = CSng(_rot.Z - ep)
+                            _rot.Z = CSng(_rot.Z - headingOffset)
                             If Not _itExists Then
-                                ' Velocity is eg × B8AAA × hv × B20AA. B8AAA ramps by 0.01 per
+                                ' Velocity is runSpeed × vMaxRamp × speedRamp × speedAmountCoef. vMaxRamp ramps by 0.01 per
                                 ' pass up to 1.
-                                Game.Player.Character.Velocity = (RotationToDirection(_rot) * CSng(eg) * CSng(B8AAA) * CSng(hv) * CSng(B20AA))
-                                If B8AAA < 1 Then B8AAA += 0.01
+                                Game.Player.Character.Velocity = (RotationToDirection(_rot) * CSng(runSpeed) * CSng(vMaxRamp) * CSng(speedRamp) * CSng(speedAmountCoef))
+                                If vMaxRamp < 1 Then vMaxRamp += 0.01
                             End If
                         End If
                     End If
 
 
-                    If Not (fg OrElse fq OrElse Not bCanChangeCamPitch OrElse _isMoving) Then
+                    If Not (bJumpStarted OrElse bTrickActive OrElse Not bCanChangeCamPitch OrElse _isMoving) Then
                         If _overWater = False Then
 
                             followGround(False)
@@ -966,58 +966,58 @@ skipCapsuleStuff:
                     If Not bCanChangeCamPitch OrElse _isMoving OrElse _itExists Then _preferedAnim = ""
 
                     If _preferedAnim = "" OrElse _preferedAnim = "idle" Then
-                        If scubaExtraAnim <> "" Then
-                            anim_stopPedAnim(anim_swim.dict, scubaExtraAnim, 50)
-                            scubaExtraAnim = ""
+                        If currentRunAnim <> "" Then
+                            anim_stopPedAnim(animRun.dict, currentRunAnim, 50)
+                            currentRunAnim = ""
                         End If
                     Else
 
-                        If Not anim_isPlayingPedAnim(anim_swim.dict, _preferedAnim, 1) Then
+                        If Not anim_isPlayingPedAnim(animRun.dict, _preferedAnim, 1) Then
                             If timeSinceLastAnimPlay() > 100 Then
                                 Game.Player.Character.Task.ClearAllImmediately()
                                 Dim animSpeed As Double = 30
-                                ' hy is stamped whenever no movement key is held. So the fast
+                                ' timeNoMoveKey is stamped whenever no movement key is held. So the fast
                                 ' start applies when sprinting, within 1 s of isPowerBusy(), or after
                                 ' movement has been held for over a second.
-                                If instantMode OrElse Now.Subtract(hx).TotalMilliseconds < 1000 OrElse Now.Subtract(hy).TotalMilliseconds > 1000 Then
+                                If bSprintPressed OrElse Now.Subtract(timePowerBusy).TotalMilliseconds < 1000 OrElse Now.Subtract(timeNoMoveKey).TotalMilliseconds > 1000 Then
                                     animSpeed = 200
-                                    hv = 1.0 'make full speed
-                                    B8AAA = 1 'make V-max
+                                    speedRamp = 1.0 'make full speed
+                                    vMaxRamp = 1 'make V-max
                                 End If
-                                anim_playPedAnim(anim_swim.dict, _preferedAnim, System.Math.Max(8, (animSpeed * B20AA)), animFlags.loop Or animFlags.upperBodyOnly, False)
+                                anim_playPedAnim(animRun.dict, _preferedAnim, System.Math.Max(8, (animSpeed * speedAmountCoef)), animFlags.loop Or animFlags.upperBodyOnly, False)
                             End If
                         Else
                             ' At turbo with a factor of 1: 120 × 0.16 × 1 × 1 × 1 = 19.2.
-                            anim_setAnimSpeed(anim_swim.dict, _preferedAnim, 120 * _addVelocity * B8AAA * hv * B20AA)
+                            anim_setAnimSpeed(animRun.dict, _preferedAnim, 120 * _addVelocity * vMaxRamp * speedRamp * speedAmountCoef)
                         End If
 
                     End If
 
 
                     'current animation has changed
-                    If scubaExtraAnim <> _preferedAnim Then
-                        ' Changing animation halves eg, and idle zeroes it, so speed rebuilds
+                    If currentRunAnim <> _preferedAnim Then
+                        ' Changing animation halves runSpeed, and idle zeroes it, so speed rebuilds
                         ' through the 5% easing.
-                        eg = eg * 0.5
+                        runSpeed = runSpeed * 0.5
                     End If
 
                     'current animation is idle?
                     If _preferedAnim = "idle" Then
-                        eg = 0
+                        runSpeed = 0
                     End If
-                    scubaExtraAnim = _preferedAnim
+                    currentRunAnim = _preferedAnim
 
                 Else
-                    eg = 0
-                    im = TSpeedMode.low
-                    timeNoNPCwasNear = 0
+                    runSpeed = 0
+                    mSpeedMode = TSpeedMode.low
+                    turboPassCount = 0
 
                     If Now.Subtract(toggleOffTime).TotalMilliseconds < 1000 Then
                         stopRunAnims()
                     End If
                     'end effect if applicable
-                    If jumpDeselectPressed Then
-                        jumpDeselectPressed = False
+                    If bScreenEffectOn Then
+                        bScreenEffectOn = False
                         Native.Function.Call(Hash._STOP_SCREEN_EFFECT, "MP_Celeb_Win")
                         Native.Function.Call(Hash._STOP_SCREEN_EFFECT, "MP_Celeb_Win_Out")
                         Native.Function.Call(Hash._STOP_SCREEN_EFFECT, "RaceTurbo")

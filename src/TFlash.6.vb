@@ -6,59 +6,24 @@ Imports System.Windows.Forms
 Partial Public Class TFlash
     Inherits Script
 
-    Private df As THelper.TAnimDict
-    Private B8AAA As Double = 0.5
-    Private dm As Keys
-    Private dn As Keys
-    Private dp As CustomIniFile
-    Private dr As Short
-
     'MENU
 
-    Private Shared ef As Date
-    Private eg As Double
-    Private fh As Vector3
-    Private fi As Boolean
-    Private fj As Date
-    Private gq As Boolean
-    Private hb As Integer
-    Private he As Boolean
-    Private C00A1 As Boolean
-    Private hv As Double
-    Private hw As Date
-    Private C20A1 As Vector3
-    Private ie As Date
-    Private ig As Vector3
-    Private ii As Boolean
-    Private Shared ij As Date
-    Private iv As Keys = Keys.D1
-    Private iw As Keys = Keys.D2
-    Private ix As Keys = Keys.D3
-    Private iy As Keys = Keys.D4
-    Private B40AA As TSuitClass
-    Private jb As Boolean
-    Private jl As Date
-    Private jm As Boolean
-    Private jn As Boolean
-    Private kh As Double
-    Private ki As Boolean = True
-    Private Shared go As Boolean
-    Private Shared BHAAA As Boolean
-    Private Shared CHAA1 As Boolean
-    Private Shared B20AA As Double = 1
-    Private Shared ik As Vector3 = Vector3.WorldDown * 1000.0F
-    Private Shared jc As Double = 0.1
+    Private runSpeed As Double
+    Private armorBeforeSuit As Integer
+    Private bEnabled As Boolean
+    Private timeDiveStarted As Date
+    Private bDiving As Boolean
 
     Private Sub wallRunTick()
         ' Wall probing is skipped during a dive or inside a vehicle.
-        If noPunchRunning() AndAlso Not fg AndAlso Not THelper.Exists(it) Then
+        If noPunchRunning() AndAlso Not bJumpStarted AndAlso Not THelper.Exists(playerVehicle) Then
             Dim found As Boolean = False
-            If dl AndAlso go Then
+            If bRunMode AndAlso bMoveForward Then
                 Dim ped As Entity = Game.Player.Character
                 Dim camRot As Vector3 = GameplayCamera.Rotation
                 ' Once the character is on a wall, the probes follow its own heading rather than
                 ' the camera.
-                If ih Then camRot = Game.Player.Character.Rotation
+                If bOnWall Then camRot = Game.Player.Character.Rotation
                 ' Pitch is zeroed so the probes run level whatever the camera tilt.
                 camRot.X = 0
                 Dim direction As Vector3 = THelper.RotationToDirection(camRot)
@@ -80,9 +45,9 @@ Partial Public Class TFlash
                             ' The Z component holds 90 degrees in radians, about 1.571, before the
                             ' vector is turned into a rotation.
                             wallDir.Z = CSng(THelper.DegreeToRadian(90))
-                            C20A1 = wallDir
-                            ie = Now
-                            ig = headRay.HitCoords
+                            wallDirection = wallDir
+                            timeLastWallContact = Now
+                            wallHitPos = headRay.HitCoords
                             found = True
                         End If
                     End If
@@ -99,34 +64,34 @@ Partial Public Class TFlash
 
             ' Wall running stays active for a grace period after the last wall contact. That
             ' period is 250 ms normally, 50 ms at speed 500 or more and none at 1500 or more.
-            ih = Now.Subtract(ie).TotalMilliseconds < delay
-            If ih Then
-                hw = Now
-                Dim newRot As Vector3 = THelper.directionToRotation(C20A1, 0)
+            bOnWall = Now.Subtract(timeLastWallContact).TotalMilliseconds < delay
+            If bOnWall Then
+                timeRunModeOn = Now
+                Dim newRot As Vector3 = THelper.directionToRotation(wallDirection, 0)
                 ' The fixed 75 degree pitch lays the character against the wall. The yaw turns 45
-                ' degrees one way or the other when BHAAA or CHAA1 is set.
+                ' degrees one way or the other when bMoveRight or bMoveLeft is set.
                 newRot.X = 75
-                If BHAAA Then
+                If bMoveRight Then
                     newRot.Z = newRot.Z - 45
-                ElseIf CHAA1 Then
+                ElseIf bMoveLeft Then
                     newRot.Z = newRot.Z + 45
                 End If
                 Game.Player.Character.Rotation = newRot
                 ' Touching a wall ends a dive and stops its falling animation.
-                If fg Then
-                    fg = False
-                    THelper.anim_stopPedAnim(df.dict, "dead_fall_up", 100)
+                If bJumpStarted Then
+                    bJumpStarted = False
+                    THelper.anim_stopPedAnim(animDeadFall.dict, "dead_fall_up", 100)
                 End If
             End If
-            ii = ih
+            bWasOnWall = bOnWall
         End If
     End Sub
 
     Private Shared Sub followGround(Optional gentle As Boolean = False)
-        If Not ih AndAlso Not fq Then
+        If Not bOnWall AndAlso Not bTrickActive Then
             Dim startPos As Vector3 = Game.Player.Character.Position + Vector3.WorldDown
             Dim inAir As Boolean = THelper.isEntInAir(Game.Player.Character, 1.5)
-            ik = startPos
+            groundTarget = startPos
             Dim vel As Vector3 = Game.Player.Character.Velocity
             vel.Z = 0
 
@@ -141,19 +106,19 @@ Partial Public Class TFlash
                     If blocked Then Continue For
                     ' Height changes under 0.2 are ignored. Steps are taken at most every 200 ms
                     ' unless the character is airborne.
-                    If System.Math.Abs(startPos.Z - ray.HitCoords.Z) > 0.2 AndAlso (Now.Subtract(ij).TotalMilliseconds > 200 OrElse inAir) Then
-                        If ray.HitCoords.Z > ik.Z Then
+                    If System.Math.Abs(startPos.Z - ray.HitCoords.Z) > 0.2 AndAlso (Now.Subtract(timeLastStep).TotalMilliseconds > 200 OrElse inAir) Then
+                        If ray.HitCoords.Z > groundTarget.Z Then
                             If noPunchRunning() Then
-                                ij = Now
-                                ' When moving slowly with go set, the target is one unit above the
+                                timeLastStep = Now
+                                ' When moving slowly with bMoveForward set, the target is one unit above the
                                 ' step so the character clears it.
-                                If vel.Length() < 100 AndAlso go Then
-                                    ik.Z = ray.HitCoords.Z + 1
+                                If vel.Length() < 100 AndAlso bMoveForward Then
+                                    groundTarget.Z = ray.HitCoords.Z + 1
                                 Else
-                                    ik.Z = ray.HitCoords.Z
+                                    groundTarget.Z = ray.HitCoords.Z
                                 End If
-                                If go Then
-                                    If B20AA = 1 Then
+                                If bMoveForward Then
+                                    If speedAmountCoef = 1 Then
                                         vel = THelper.RotationToDirection(Game.Player.Character.Rotation) * 500.0F
                                     Else
                                         vel = THelper.RotationToDirection(Game.Player.Character.Rotation) * 50.0F
@@ -166,34 +131,34 @@ Partial Public Class TFlash
                                 Exit For
                             End If
                         Else
-                            ik.Z = ray.HitCoords.Z
+                            groundTarget.Z = ray.HitCoords.Z
                         End If
                     End If
                 End If
             Next
 
             ' An upward correction needs noPunchRunning(), but pulling down to lower ground does not.
-            If ik <> startPos AndAlso (noPunchRunning() OrElse ik.Z < startPos.Z) Then
+            If groundTarget <> startPos AndAlso (noPunchRunning() OrElse groundTarget.Z < startPos.Z) Then
                 ' Positive when the character stands less than 0.95 above the target, which lifts
                 ' it. For example, Z 10 over a target of 9.5 gives 0.45, and over 8.5 gives -0.55,
                 ' which pulls it down.
-                Dim push As Double = 0.95 - (Game.Player.Character.Position.Z - ik.Z)
+                Dim push As Double = 0.95 - (Game.Player.Character.Position.Z - groundTarget.Z)
                 ' A gentle call never pulls the character down.
                 If gentle AndAlso push < 0 Then
                     Return
                 End If
                 Dim force As Double = -100
-                If im = TSpeedMode.high Then
+                If mSpeedMode = TSpeedMode.high Then
                     force = -400
-                ElseIf im = TSpeedMode.med Then
+                ElseIf mSpeedMode = TSpeedMode.med Then
                     force = -200
                 End If
                 If gentle Then force *= 0.1
                 ' When the speed coefficient is not 1, the correction drops to 5 percent.
-                If B20AA <> 1 Then force *= 0.05
+                If speedAmountCoef <> 1 Then force *= 0.05
                 ' Maps the desired time scale to a strength factor: 0.2 gives 1, 0.1 gives 2, 0
                 ' gives 10 and 0.5 gives 0.01. Any other value is used as it is.
-                Dim scale As Double = jc
+                Dim scale As Double = timeScaleDesired
                 If scale = 0.2 Then
                     scale = 1
                 ElseIf scale = 0.1 Then
@@ -211,12 +176,12 @@ Partial Public Class TFlash
     End Sub
 
     Private Sub stopRunAnims()
-        ' All four run animations blend out over 500 ms, and eg is reset with them.
-        THelper.anim_stopPedAnim(dc.dict, "walk", 500)
-        THelper.anim_stopPedAnim(dc.dict, "sprint", 500)
-        THelper.anim_stopPedAnim(dc.dict, "sprint_turn_l", 500)
-        THelper.anim_stopPedAnim(dc.dict, "sprint_turn_r", 500)
-        eg = 0
+        ' All four run animations blend out over 500 ms, and runSpeed is reset with them.
+        THelper.anim_stopPedAnim(animMoveGeneric.dict, "walk", 500)
+        THelper.anim_stopPedAnim(animMoveGeneric.dict, "sprint", 500)
+        THelper.anim_stopPedAnim(animMoveGeneric.dict, "sprint_turn_l", 500)
+        THelper.anim_stopPedAnim(animMoveGeneric.dict, "sprint_turn_r", 500)
+        runSpeed = 0
     End Sub
 
     Private Sub onTick(sender As Object, e As EventArgs) Handles Me.Tick
@@ -224,14 +189,14 @@ Partial Public Class TFlash
             menuDisplayTick()
             mMenu.menuTick()
             mAttackMode.menuTick()
-            ' Runs the helper roughly every 1000 / dr ticks.
-            B9AAA += dr
-            If B9AAA > 1000 Then
-                B9AAA = 0
+            ' Runs the helper roughly every 1000 / tickStep ticks.
+            tickCounter += tickStep
+            If tickCounter > 1000 Then
+                tickCounter = 0
                 THelper.avoidEthernalLoading()
             End If
-            it = Game.Player.Character.CurrentVehicle
-            iu = THelper.usingController()
+            playerVehicle = Game.Player.Character.CurrentVehicle
+            bUsingController = THelper.usingController()
             suitTick()
             THelper.avoidRagdollTick()
         End If
@@ -256,55 +221,55 @@ Partial Public Class TFlash
     ''' defaults where a key is absent), suits and the two menus.
     ''' </summary>
     Friend Sub loadScript()
-        ec = New Random()
+        rnd = New Random()
         loadAnimations()
         loadptfx()
         wooshPropModel = New Model("prop_golf_ball")
         targetPropModel = New Model("prop_golf_ball")
-        tgtLightningModelName = New Model("prop_golf_ball")
+        lightningPropModel = New Model("prop_golf_ball")
 
-        dp = New CustomIniFile(dt & mySaveFile & ".ini")
-        Ini2 = New CustomIniFile(".\scripts\menus.ini")
-        CGAA1 = dp.settingsGetInt32("attackMode", "general", CGAA1, True)
-        io = dp.settingsGetInt32("fxColor_R", "ray_colors", io, True)
-        ip = dp.settingsGetInt32("fxColor_g", "ray_colors", ip, True)
-        B30AA = dp.settingsGetInt32("fxColor_b", "ray_colors", B30AA, True)
-        ge = dp.settingsGetInt32("rayMode", "general", ge, True)
-        B20AA = dp.settingsGetDouble("tmpSpeedAmountCoef", "general", B20AA, True)
-        ki = dp.settingsGetBool("bSmashVehWindows", "general", ki, True)
-        BGAAA = dp.settingsGetBool("bDisableSmallRayFX", "general", BGAAA, True)
-        jb = dp.settingsGetBool("bEnabled", "general", True, True)
-        jc = dp.settingsGetDouble("timeScaleDesired", "general", jc, True)
-        untransPlayerHealth = dp.settingsGetInt32("suitHealth", "general", 500, True)
-        untransTgtHealth = dp.settingsGetInt32("suitArmor", "general", 100, True)
+        Ini = New CustomIniFile(dataFolder & mySaveFile & ".ini")
+        menusIni = New CustomIniFile(".\scripts\menus.ini")
+        mAttackType = Ini.settingsGetInt32("attackMode", "general", mAttackType, True)
+        rayColorR = Ini.settingsGetInt32("fxColor_R", "ray_colors", rayColorR, True)
+        rayColorG = Ini.settingsGetInt32("fxColor_g", "ray_colors", rayColorG, True)
+        rayColorB = Ini.settingsGetInt32("fxColor_b", "ray_colors", rayColorB, True)
+        mRayMode = Ini.settingsGetInt32("rayMode", "general", mRayMode, True)
+        speedAmountCoef = Ini.settingsGetDouble("tmpSpeedAmountCoef", "general", speedAmountCoef, True)
+        bSmashVehWindows = Ini.settingsGetBool("bSmashVehWindows", "general", bSmashVehWindows, True)
+        bDisableSmallRayFX = Ini.settingsGetBool("bDisableSmallRayFX", "general", bDisableSmallRayFX, True)
+        bEnabled = Ini.settingsGetBool("bEnabled", "general", True, True)
+        timeScaleDesired = Ini.settingsGetDouble("timeScaleDesired", "general", timeScaleDesired, True)
+        suitHealth = Ini.settingsGetInt32("suitHealth", "general", 500, True)
+        suitArmor = Ini.settingsGetInt32("suitArmor", "general", 100, True)
         Dim menuKey As Keys = readKey("menuKey", Keys.F5)
-        dm = readKey("walkModeKey", dm)
-        dn = readKey("walkModeModifier", dn)
-        iv = readKey("superPunchKey", iv)
-        iw = readKey("tornadoKey", iw)
-        ix = readKey("heartAttackKey", ix)
-        iy = readKey("thrownLightningKey", iy)
-        useKey = readKey("attackModeMenuKey", useKey)
-        BA0AA = readKey("disarmKey", BA0AA)
-        C70A1 = readKey("hijackKey", C70A1)
+        walkModeKey = readKey("walkModeKey", walkModeKey)
+        walkModeModifier = readKey("walkModeModifier", walkModeModifier)
+        superPunchKey = readKey("superPunchKey", superPunchKey)
+        tornadoKey = readKey("tornadoKey", tornadoKey)
+        heartAttackKey = readKey("heartAttackKey", heartAttackKey)
+        thrownLightningKey = readKey("thrownLightningKey", thrownLightningKey)
+        attackModeMenuKey = readKey("attackModeMenuKey", attackModeMenuKey)
+        disarmKey = readKey("disarmKey", disarmKey)
+        hijackKey = readKey("hijackKey", hijackKey)
 
-        B40AA = New TSuitClass(dt)
+        mSuits = New TSuitClass(dataFolder)
         mMenu = New TMenu("The Flash", menuKey)
         mMenu.addItem("nopowers", "Remove powers", "")
-        For Each suit As TSuitClass.TSuit In B40AA.suits
+        For Each suit As TSuitClass.TSuit In mSuits.suits
             mMenu.addItem("suit_" & suit.name, suit.name & " (Ctrl+" & suit.hotkey.ToString() & ")", "", suit)
         Next
-        mMenu.addItem("set_color_r", "Ray color red", CStr(io))
-        mMenu.addItem("set_color_g", "Ray color green", CStr(ip))
-        mMenu.addItem("set_color_b", "Ray color blue", CStr(B30AA))
+        mMenu.addItem("set_color_r", "Ray color red", CStr(rayColorR))
+        mMenu.addItem("set_color_g", "Ray color green", CStr(rayColorG))
+        mMenu.addItem("set_color_b", "Ray color blue", CStr(rayColorB))
         mMenu.addItem("set_color_flash_cw", "Ray color preset: Flash", "")
         mMenu.addItem("set_color_zoom_cw", "Ray color preset: Zoom", "")
         mMenu.addItem("rayMode", "Ray mode", rayModeName())
-        mMenu.addItem("autoSlowMo", "Auto slow motion", CStr(B20AA = 1))
-        mMenu.addItem("bSmashVehWindows", "Smash vehicle windows", CStr(Not ki))
-        mMenu.addItem("bDisableSmallRayFX", "Disable small ray effects", CStr(BGAAA))
-        mMenu.addItem("bEnabled", "Enabled", CStr(jb))
-        mMenu.addItem("timeScaleDesired", "Slow motion time scale", CStr(jc))
+        mMenu.addItem("autoSlowMo", "Auto slow motion", CStr(speedAmountCoef = 1))
+        mMenu.addItem("bSmashVehWindows", "Smash vehicle windows", CStr(Not bSmashVehWindows))
+        mMenu.addItem("bDisableSmallRayFX", "Disable small ray effects", CStr(bDisableSmallRayFX))
+        mMenu.addItem("bEnabled", "Enabled", CStr(bEnabled))
+        mMenu.addItem("timeScaleDesired", "Slow motion time scale", CStr(timeScaleDesired))
         mMenu.addItem("close", "Close", "")
         checkTimeScaleDesired()
 
@@ -313,13 +278,13 @@ Partial Public Class TFlash
         mAttackMode.addItem("tornado", "Tornado", "", TAttackType.tornado)
         mAttackMode.addItem("heart_attack", "Heart attack", "", TAttackType.heart_attack)
         mAttackMode.addItem("thrown_light", "Thrown Lightning", "", TAttackType.thrown_light)
-        mAttackMode.index = CInt(CGAA1) - 1
+        mAttackMode.index = CInt(mAttackType) - 1
         bScriptLoaded = True
     End Sub
 
     Private Function readKey(name As String, defaultKey As Keys) As Keys
         Dim key As Keys
-        If [Enum].TryParse(dp.settingsGetString(name, "keys", defaultKey.ToString(), True), True, key) Then Return key
+        If [Enum].TryParse(Ini.settingsGetString(name, "keys", defaultKey.ToString(), True), True, key) Then Return key
         Return defaultKey
     End Function
 
@@ -330,13 +295,13 @@ Partial Public Class TFlash
                 Return
             End If
 
-            If e.KeyCode = dm Then
+            If e.KeyCode = walkModeKey Then
                 ' With no modifier key set, the menu key alone toggles walk mode.
-                If dn = Keys.None OrElse THelper._iskeyPressed(dn) Then
+                If walkModeModifier = Keys.None OrElse THelper._iskeyPressed(walkModeModifier) Then
                     mMenu.closeMenu()
-                    If jb AndAlso C40A1 IsNot Nothing Then
-                        gq = Not gq
-                        If gq Then
+                    If bEnabled AndAlso currentSuit IsNot Nothing Then
+                        bStealthActive = Not bStealthActive
+                        If bStealthActive Then
                             stopAllRays()
                             stopWooshSound()
                             UI.ShowSubtitle("Walk mode: ON")
@@ -347,39 +312,39 @@ Partial Public Class TFlash
                 End If
             End If
 
-            If jb AndAlso C40A1 IsNot Nothing Then
-                If e.KeyCode = iv Then
-                    CGAA1 = TAttackType.super_melee
+            If bEnabled AndAlso currentSuit IsNot Nothing Then
+                If e.KeyCode = superPunchKey Then
+                    mAttackType = TAttackType.super_melee
                     ' Hotkeys save the attack mode as its integer value and keep the menu index in
                     ' step with it.
-                    dp.WriteINI("attackMode", "general", CStr(CInt(CGAA1)))
+                    Ini.WriteINI("attackMode", "general", CStr(CInt(mAttackType)))
                     mAttackMode.index = 0
                     showAttackMode()
-                ElseIf e.KeyCode = iw Then
-                    CGAA1 = TAttackType.tornado
-                    dp.WriteINI("attackMode", "general", CStr(CInt(CGAA1)))
+                ElseIf e.KeyCode = tornadoKey Then
+                    mAttackType = TAttackType.tornado
+                    Ini.WriteINI("attackMode", "general", CStr(CInt(mAttackType)))
                     mAttackMode.index = 1
                     showAttackMode()
-                ElseIf e.KeyCode = ix Then
-                    CGAA1 = TAttackType.heart_attack
-                    dp.WriteINI("attackMode", "general", CStr(CInt(CGAA1)))
+                ElseIf e.KeyCode = heartAttackKey Then
+                    mAttackType = TAttackType.heart_attack
+                    Ini.WriteINI("attackMode", "general", CStr(CInt(mAttackType)))
                     mAttackMode.index = 2
                     showAttackMode()
-                ElseIf e.KeyCode = iy Then
-                    CGAA1 = TAttackType.thrown_light
-                    dp.WriteINI("attackMode", "general", CStr(CInt(CGAA1)))
+                ElseIf e.KeyCode = thrownLightningKey Then
+                    mAttackType = TAttackType.thrown_light
+                    Ini.WriteINI("attackMode", "general", CStr(CInt(mAttackType)))
                     mAttackMode.index = 3
                     showAttackMode()
                 End If
             End If
 
-            If jb Then
+            If bEnabled Then
                 If THelper._iskeyPressed(Keys.ControlKey) Then
-                    Dim hotkeySuit As TSuitClass.TSuit = B40AA.getSuitForHotkey(e.KeyCode)
+                    Dim hotkeySuit As TSuitClass.TSuit = mSuits.getSuitForHotkey(e.KeyCode)
                     If hotkeySuit IsNot Nothing Then
                         ' Ctrl plus the hotkey of the worn suit removes it. Another suit's hotkey
                         ' swaps to that suit.
-                        If C40A1 Is hotkeySuit Then
+                        If currentSuit Is hotkeySuit Then
                             removeSuit(True, True, True)
                         Else
                             wearSuit(hotkeySuit)
@@ -391,10 +356,10 @@ Partial Public Class TFlash
             If Not mMenu.userInputInProgress() Then
                 If mMenu.keyDown(e.KeyCode) = TMenu.menuResult.selectItem Then
                     If mMenu.selectedItem().name.StartsWith("nopowers") Then
-                        If dl Then toggleMode()
+                        If bRunMode Then toggleMode()
                         removeSuit(True, True, True)
                     ElseIf mMenu.selectedItem().name.StartsWith("suit_") Then
-                        If jb Then
+                        If bEnabled Then
                             wearSuit(CType(mMenu.selectedItem().obj, TSuitClass.TSuit))
                         Else
                             UI.Notify("Attention!!! The Flash script mod is disabled, enable it to use the powers...", True)
@@ -403,87 +368,87 @@ Partial Public Class TFlash
                     ElseIf mMenu.selectedItem().name = "close" Then
                     ElseIf mMenu.selectedItem().name = "set_color_r" Then
                         ' Typed values are clamped to 0..255 before they are used and saved.
-                        io = System.Math.Max(0, System.Math.Min(255, mMenu.getUserInp_Integer(io, "Define the Red component of the Ray color", CStr(io), 10)))
-                        mMenu.selectedItem().value = CStr(io)
-                        dp.WriteINI("fxColor_R", "ray_colors", CStr(io))
+                        rayColorR = System.Math.Max(0, System.Math.Min(255, mMenu.getUserInp_Integer(rayColorR, "Define the Red component of the Ray color", CStr(rayColorR), 10)))
+                        mMenu.selectedItem().value = CStr(rayColorR)
+                        Ini.WriteINI("fxColor_R", "ray_colors", CStr(rayColorR))
                         ' The colour is also written into the worn suit's file, so it follows the
                         ' suit.
                         saveColorToSuit()
                         stopAllRays()
                     ElseIf mMenu.selectedItem().name = "set_color_g" Then
-                        ip = System.Math.Max(0, System.Math.Min(255, mMenu.getUserInp_Integer(ip, "Define the Green component of the Ray color", CStr(ip), 10)))
-                        mMenu.selectedItem().value = CStr(ip)
-                        dp.WriteINI("fxColor_g", "ray_colors", CStr(ip))
+                        rayColorG = System.Math.Max(0, System.Math.Min(255, mMenu.getUserInp_Integer(rayColorG, "Define the Green component of the Ray color", CStr(rayColorG), 10)))
+                        mMenu.selectedItem().value = CStr(rayColorG)
+                        Ini.WriteINI("fxColor_g", "ray_colors", CStr(rayColorG))
                         saveColorToSuit()
                         stopAllRays()
                     ElseIf mMenu.selectedItem().name = "set_color_b" Then
-                        B30AA = System.Math.Max(0, System.Math.Min(255, mMenu.getUserInp_Integer(B30AA, "Define the Blue component of the Ray color", CStr(B30AA), 10)))
-                        mMenu.selectedItem().value = CStr(B30AA)
-                        dp.WriteINI("fxColor_b", "ray_colors", CStr(B30AA))
+                        rayColorB = System.Math.Max(0, System.Math.Min(255, mMenu.getUserInp_Integer(rayColorB, "Define the Blue component of the Ray color", CStr(rayColorB), 10)))
+                        mMenu.selectedItem().value = CStr(rayColorB)
+                        Ini.WriteINI("fxColor_b", "ray_colors", CStr(rayColorB))
                         saveColorToSuit()
                         stopAllRays()
                     ElseIf mMenu.selectedItem().name = "set_color_flash_cw" Then
-                        io = 255
-                        ip = 100
-                        B30AA = 50
-                        dp.WriteINI("fxColor_R", "ray_colors", CStr(io))
-                        dp.WriteINI("fxColor_g", "ray_colors", CStr(ip))
-                        dp.WriteINI("fxColor_b", "ray_colors", CStr(B30AA))
+                        rayColorR = 255
+                        rayColorG = 100
+                        rayColorB = 50
+                        Ini.WriteINI("fxColor_R", "ray_colors", CStr(rayColorR))
+                        Ini.WriteINI("fxColor_g", "ray_colors", CStr(rayColorG))
+                        Ini.WriteINI("fxColor_b", "ray_colors", CStr(rayColorB))
                         saveColorToSuit()
                         UI.ShowSubtitle("New color set...")
                         stopAllRays()
                     ElseIf mMenu.selectedItem().name = "set_color_zoom_cw" Then
-                        io = 50
-                        ip = 100
-                        B30AA = 255
-                        dp.WriteINI("fxColor_R", "ray_colors", CStr(io))
-                        dp.WriteINI("fxColor_g", "ray_colors", CStr(ip))
-                        dp.WriteINI("fxColor_b", "ray_colors", CStr(B30AA))
+                        rayColorR = 50
+                        rayColorG = 100
+                        rayColorB = 255
+                        Ini.WriteINI("fxColor_R", "ray_colors", CStr(rayColorR))
+                        Ini.WriteINI("fxColor_g", "ray_colors", CStr(rayColorG))
+                        Ini.WriteINI("fxColor_b", "ray_colors", CStr(rayColorB))
                         saveColorToSuit()
                         UI.ShowSubtitle("New color set...")
                         stopAllRays()
                     ElseIf mMenu.selectedItem().name = "rayMode" Then
-                        ge = CType(ge + 1, TRayMode)
+                        mRayMode = CType(mRayMode + 1, TRayMode)
                         ' Cycles through values 0 to 2, then back to disabled.
-                        If ge > 2 Then ge = TRayMode.disabled
+                        If mRayMode > 2 Then mRayMode = TRayMode.disabled
                         mMenu.selectedItem().value = rayModeName()
-                        dp.WriteINI("rayMode", "general", CStr(CInt(ge)))
+                        Ini.WriteINI("rayMode", "general", CStr(CInt(mRayMode)))
                         stopAllRays()
                     ElseIf mMenu.selectedItem().name = "autoSlowMo" Then
                         ' Toggles between 1 and 0.2. The menu shows True for 1.
-                        If B20AA = 1 Then
-                            B20AA = 0.2
+                        If speedAmountCoef = 1 Then
+                            speedAmountCoef = 0.2
                         Else
-                            B20AA = 1
+                            speedAmountCoef = 1
                         End If
-                        dp.WriteINI("tmpSpeedAmountCoef", "general", CStr(B20AA))
-                        mMenu.selectedItem().value = CStr(B20AA = 1)
+                        Ini.WriteINI("tmpSpeedAmountCoef", "general", CStr(speedAmountCoef))
+                        mMenu.selectedItem().value = CStr(speedAmountCoef = 1)
                     ElseIf mMenu.selectedItem().name = "bSmashVehWindows" Then
-                        ki = Not ki
-                        dp.WriteINIBool("bSmashVehWindows", "general", ki)
-                        mMenu.selectedItem().value = CStr(Not ki)
+                        bSmashVehWindows = Not bSmashVehWindows
+                        Ini.WriteINIBool("bSmashVehWindows", "general", bSmashVehWindows)
+                        mMenu.selectedItem().value = CStr(Not bSmashVehWindows)
                     ElseIf mMenu.selectedItem().name = "bDisableSmallRayFX" Then
-                        BGAAA = Not BGAAA
-                        dp.WriteINIBool("bDisableSmallRayFX", "general", BGAAA)
-                        mMenu.selectedItem().value = CStr(BGAAA)
+                        bDisableSmallRayFX = Not bDisableSmallRayFX
+                        Ini.WriteINIBool("bDisableSmallRayFX", "general", bDisableSmallRayFX)
+                        mMenu.selectedItem().value = CStr(bDisableSmallRayFX)
                     ElseIf mMenu.selectedItem().name = "bEnabled" Then
                         ' While the mod is enabled, any worn suit is removed before the flag
                         ' flips.
-                        If jb AndAlso C40A1 IsNot Nothing Then removeSuit(True, True, True)
-                        If dl Then toggleMode()
-                        jb = Not jb
-                        If dl Then toggleMode()
-                        mMenu.selectedItem().value = CStr(jb)
-                        dp.WriteINIBool("bEnabled", "general", jb)
+                        If bEnabled AndAlso currentSuit IsNot Nothing Then removeSuit(True, True, True)
+                        If bRunMode Then toggleMode()
+                        bEnabled = Not bEnabled
+                        If bRunMode Then toggleMode()
+                        mMenu.selectedItem().value = CStr(bEnabled)
+                        Ini.WriteINIBool("bEnabled", "general", bEnabled)
                     ElseIf mMenu.selectedItem().name = "timeScaleDesired" Then
                         ' Toggles between 0.1 and 0.2. Any other value becomes 0.1.
-                        If jc = 0.1 Then
-                            jc = 0.2
+                        If timeScaleDesired = 0.1 Then
+                            timeScaleDesired = 0.2
                         Else
-                            jc = 0.1
+                            timeScaleDesired = 0.1
                         End If
-                        mMenu.selectedItem().value = CStr(jc)
-                        dp.WriteINI("timeScaleDesired", "general", CStr(jc))
+                        mMenu.selectedItem().value = CStr(timeScaleDesired)
+                        Ini.WriteINI("timeScaleDesired", "general", CStr(timeScaleDesired))
                     End If
                 End If
             End If
@@ -497,11 +462,11 @@ Partial Public Class TFlash
     ''' Does nothing when no suit is worn.
     ''' </summary>
     Private Sub saveColorToSuit()
-        If C40A1 IsNot Nothing Then
-            Dim suitIni As New CustomIniFile(C40A1.fileName)
-            suitIni.WriteINI("color_r", "fx_color", CStr(io))
-            suitIni.WriteINI("color_g", "fx_color", CStr(ip))
-            suitIni.WriteINI("color_b", "fx_color", CStr(B30AA))
+        If currentSuit IsNot Nothing Then
+            Dim suitIni As New CustomIniFile(currentSuit.fileName)
+            suitIni.WriteINI("color_r", "fx_color", CStr(rayColorR))
+            suitIni.WriteINI("color_g", "fx_color", CStr(rayColorG))
+            suitIni.WriteINI("color_b", "fx_color", CStr(rayColorB))
         End If
     End Sub
 
@@ -509,13 +474,13 @@ Partial Public Class TFlash
     ''' Returns False and changes nothing when no suit is worn.
     ''' </summary>
     Private Function removeSuit(fullRemove As Boolean, Optional removeParts As Boolean = True, Optional restoreWanted As Boolean = True) As Boolean
-        If C40A1 IsNot Nothing Then
-            kh = 0
+        If currentSuit IsNot Nothing Then
+            wantedBuildUp = 0
             stopAllRays()
             stopWooshSound()
             If isPowerBusy() Then
-                If fq Then endTrick()
-                If timeStopHasForcedMovementState Then endHeartAttack()
+                If bTrickActive Then endTrick()
+                If bHeartAttackActive Then endHeartAttack()
                 If isLightningCharging Then releaseLightningObject()
             End If
             DestroySpecialCamera()
@@ -523,15 +488,15 @@ Partial Public Class TFlash
             ' The wanted level is read before the resets below so it can be put back afterwards.
             Dim wanted As Integer = Game.Player.WantedLevel
             THelper.allowRagdoll(Game.Player.Character)
-            ' Health is reset to 100 out of a maximum of 200. ha makes the next active pass apply
+            ' Health is reset to 100 out of a maximum of 200. bApplySuitStats makes the next active pass apply
             ' the suit's stats again, also when a suit is worn at once, as in a swap.
             Game.Player.Character.MaxHealth = 200
             Game.Player.Character.Health = 100
-            ha = True
-            Native.Function.Call(CType(&HCEA04D83135264CCUL, Hash), Game.Player.Character, hb)
+            bApplySuitStats = True
+            Native.Function.Call(CType(&HCEA04D83135264CCUL, Hash), Game.Player.Character, armorBeforeSuit)
             ' Parts are fully removed only when both removeParts and fullRemove are true.
-            C40A1.removeSuitParts(removeParts, removeParts AndAlso fullRemove)
-            C40A1 = Nothing
+            currentSuit.removeSuitParts(removeParts, removeParts AndAlso fullRemove)
+            currentSuit = Nothing
             THelper.allowRagdoll(Game.Player.Character)
             THelper.setEntityProofs(Game.Player.Character, False, False, False, False, False, False, False, False)
             If restoreWanted Then Game.Player.WantedLevel = wanted
@@ -543,28 +508,28 @@ Partial Public Class TFlash
 
     Private Sub wearSuit(suit As TSuitClass.TSuit)
         Dim wanted As Integer = Game.Player.WantedLevel
-        If dl Then toggleMode()
-        If C40A1 IsNot suit Then
+        If bRunMode Then toggleMode()
+        If currentSuit IsNot suit Then
             Dim freshEquip As Boolean = True
-            If C40A1 IsNot Nothing Then
+            If currentSuit IsNot Nothing Then
                 ' Swapping suits takes the old one off without a full remove and tells equip that
                 ' this is not a fresh equip.
                 If removeSuit(False, True, True) Then freshEquip = False
             End If
-            C40A1 = suit
-            C40A1.equip(Game.Player.Character, False, freshEquip, True)
-            Dim suitIni As New CustomIniFile(C40A1.fileName)
+            currentSuit = suit
+            currentSuit.equip(Game.Player.Character, False, freshEquip, True)
+            Dim suitIni As New CustomIniFile(currentSuit.fileName)
             ' Colours come from the new suit's file, keeping the current values where the file has
             ' none.
-            io = suitIni.settingsGetInt32("color_r", "fx_color", io, True)
-            ip = suitIni.settingsGetInt32("color_g", "fx_color", ip, True)
-            B30AA = suitIni.settingsGetInt32("color_b", "fx_color", B30AA, True)
+            rayColorR = suitIni.settingsGetInt32("color_r", "fx_color", rayColorR, True)
+            rayColorG = suitIni.settingsGetInt32("color_g", "fx_color", rayColorG, True)
+            rayColorB = suitIni.settingsGetInt32("color_b", "fx_color", rayColorB, True)
         End If
         ' Attacks are rebound to the character even when the same suit is picked again.
         For Each attack As THelper.TMeleeAttack In THelper.meleeAttacks
             attack.user = Game.Player.Character
         Next
-        If Not jb Then
+        If Not bEnabled Then
             UI.Notify("Attention!!! The Flash script mod is disabled, enable it to use the powers...", True)
             UI.ShowSubtitle("Attention!!! The Flash script mod is disabled, enable it to use the powers...", 10000)
         End If
@@ -573,52 +538,52 @@ Partial Public Class TFlash
 
     Private Sub checkTimeScaleDesired()
         ' Only 0.1 and 0.2 are valid. Anything else is reset to 0.1 and saved.
-        If jc <> 0.1 AndAlso jc <> 0.2 Then
-            jc = 0.1
-            dp.WriteINI("timeScaleDesired", "general", CStr(jc))
-            mMenu.findItem("timeScaleDesired").value = CStr(jc)
+        If timeScaleDesired <> 0.1 AndAlso timeScaleDesired <> 0.2 Then
+            timeScaleDesired = 0.1
+            Ini.WriteINI("timeScaleDesired", "general", CStr(timeScaleDesired))
+            mMenu.findItem("timeScaleDesired").value = CStr(timeScaleDesired)
         End If
     End Sub
 
     Private Sub dive()
-        If Not fg AndAlso Not THelper.isEntOverWater(Game.Player.Character, 2) Then
+        If Not bJumpStarted AndAlso Not THelper.isEntOverWater(Game.Player.Character, 2) Then
             ' Diving needs 3 units of air below, more than 500 ms since the last wall contact and
             ' more than 1500 ms since the last dive. Otherwise the character is stopped dead.
-            Dim canDive As Boolean = THelper.isEntInAir(Game.Player.Character, 3) AndAlso Now.Subtract(ie).TotalMilliseconds > 500 AndAlso Now.Subtract(jl).TotalMilliseconds > 1500
+            Dim canDive As Boolean = THelper.isEntInAir(Game.Player.Character, 3) AndAlso Now.Subtract(timeLastWallContact).TotalMilliseconds > 500 AndAlso Now.Subtract(timeDiveStarted).TotalMilliseconds > 1500
             If Not canDive Then
                 Game.Player.Character.Velocity = Vector3.Zero
             Else
-                fg = True
-                fh = Game.Player.Character.Velocity * 0.75F
+                bJumpStarted = True
+                jumpDirection = Game.Player.Character.Velocity * 0.75F
                 ' At a coefficient of 1 and low speed, the dive drops horizontal motion and adds
                 ' 1000 downward.
-                If B20AA = 1 AndAlso fh.Length() < 100 Then
-                    fh.Z = 0
-                    fh += Vector3.WorldDown * 1000.0F
-                    Game.Player.Character.Velocity = fh
+                If speedAmountCoef = 1 AndAlso jumpDirection.Length() < 100 Then
+                    jumpDirection.Z = 0
+                    jumpDirection += Vector3.WorldDown * 1000.0F
+                    Game.Player.Character.Velocity = jumpDirection
                 End If
-                ef = Now
+                timeJumpStarted = Now
                 canSwitchDirections = True
-                fj = Now
-                B8AAA = 1
-                hv = 1
-                dl = True
-                jm = True
-                jl = Now
+                timeFreeFallingSet = Now
+                vMaxRamp = 1
+                speedRamp = 1
+                bRunMode = True
+                bDiving = True
+                timeDiveStarted = Now
             End If
         End If
     End Sub
 
     Private Function isRunStopPlaying() As Boolean
-        If THelper.anim_isPlayingPedAnim(dc.dict, "rstop_l", 1) AndAlso THelper.anim_getAnimTime(dc.dict, "rstop_l") > 0.5 Then THelper.anim_stopPedAnim(dc.dict, "rstop_l", 2)
-        If THelper.anim_isPlayingPedAnim(dc.dict, "rstop_r", 1) AndAlso THelper.anim_getAnimTime(dc.dict, "rstop_r") > 0.5 Then THelper.anim_stopPedAnim(dc.dict, "rstop_r", 2)
-        If THelper.anim_isPlayingPedAnim(dc.dict, "wstop_l", 1) AndAlso THelper.anim_getAnimTime(dc.dict, "wstop_l") > 0.25 Then THelper.anim_stopPedAnim(dc.dict, "wstop_l", 2)
-        If THelper.anim_isPlayingPedAnim(dc.dict, "wstop_r", 1) AndAlso THelper.anim_getAnimTime(dc.dict, "wstop_r") > 0.25 Then THelper.anim_stopPedAnim(dc.dict, "wstop_r", 2)
-        If THelper.anim_isPlayingPedAnim(dc.dict, "wstop_l_0", 1) AndAlso THelper.anim_getAnimTime(dc.dict, "wstop_l_0") > 0.25 Then THelper.anim_stopPedAnim(dc.dict, "wstop_l_0", 2)
-        If THelper.anim_isPlayingPedAnim(dc.dict, "wstop_r_0", 1) AndAlso THelper.anim_getAnimTime(dc.dict, "wstop_r_0") > 0.25 Then THelper.anim_stopPedAnim(dc.dict, "wstop_r_0", 2)
+        If THelper.anim_isPlayingPedAnim(animMoveGeneric.dict, "rstop_l", 1) AndAlso THelper.anim_getAnimTime(animMoveGeneric.dict, "rstop_l") > 0.5 Then THelper.anim_stopPedAnim(animMoveGeneric.dict, "rstop_l", 2)
+        If THelper.anim_isPlayingPedAnim(animMoveGeneric.dict, "rstop_r", 1) AndAlso THelper.anim_getAnimTime(animMoveGeneric.dict, "rstop_r") > 0.5 Then THelper.anim_stopPedAnim(animMoveGeneric.dict, "rstop_r", 2)
+        If THelper.anim_isPlayingPedAnim(animMoveGeneric.dict, "wstop_l", 1) AndAlso THelper.anim_getAnimTime(animMoveGeneric.dict, "wstop_l") > 0.25 Then THelper.anim_stopPedAnim(animMoveGeneric.dict, "wstop_l", 2)
+        If THelper.anim_isPlayingPedAnim(animMoveGeneric.dict, "wstop_r", 1) AndAlso THelper.anim_getAnimTime(animMoveGeneric.dict, "wstop_r") > 0.25 Then THelper.anim_stopPedAnim(animMoveGeneric.dict, "wstop_r", 2)
+        If THelper.anim_isPlayingPedAnim(animMoveGeneric.dict, "wstop_l_0", 1) AndAlso THelper.anim_getAnimTime(animMoveGeneric.dict, "wstop_l_0") > 0.25 Then THelper.anim_stopPedAnim(animMoveGeneric.dict, "wstop_l_0", 2)
+        If THelper.anim_isPlayingPedAnim(animMoveGeneric.dict, "wstop_r_0", 1) AndAlso THelper.anim_getAnimTime(animMoveGeneric.dict, "wstop_r_0") > 0.25 Then THelper.anim_stopPedAnim(animMoveGeneric.dict, "wstop_r_0", 2)
         ' Walk stops are cut after a quarter and run stops after half. Only a playing run stop, or
-        ' jn, keeps this True.
-        Return stopAnimActive OrElse THelper.anim_isPlayingPedAnim(dc.dict, "rstop_l", 1) OrElse THelper.anim_isPlayingPedAnim(dc.dict, "rstop_r", 1)
+        ' stopAnimActive, keeps this True.
+        Return stopAnimActive OrElse THelper.anim_isPlayingPedAnim(animMoveGeneric.dict, "rstop_l", 1) OrElse THelper.anim_isPlayingPedAnim(animMoveGeneric.dict, "rstop_r", 1)
     End Function
 
 End Class

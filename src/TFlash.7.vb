@@ -7,30 +7,11 @@ Imports NAudio.Wave
 
 Partial Public Class TFlash : Inherits Script
 
-    Private anim_swim As THelper.TAnimDict
-    Private anim_run As THelper.TAnimDict
-    Private anim_normal As THelper.TAnimDict
-
-    Private anim_scuba As Boolean
-
-    Private scubaSpeed As Double
-    Private scubaExtraAnim As String
-
-    Private soundLoop_waterTow As Integer = -1
-    Private soundLoop_waterFall As Integer = -1
-    Private soundLoop_waterTow_done As Boolean = True
-    Private soundLoop_waterFall_done As Boolean = True
-
     Private swimSpinAcc As Double
 
-    Private soundLoop_jetpack As Integer = -1
-    Private soundLoop_jetpack_done As Boolean
-
     Private lastAirTime As DateTime
-    Private toggleBoost As Double
     Private lastToggleTime As DateTime
     Private suitLocked As Boolean
-    Private suitActive As Boolean
     Private lastStopTime As DateTime
     Private toggleOffTime As DateTime
     Private toggledOff As Boolean
@@ -58,10 +39,7 @@ Partial Public Class TFlash : Inherits Script
     Private Shared stuckPeds As List(Of Ped)
 
     Private Shared camShaking As Boolean
-    Private Shared instantMode As Boolean
-    Private Shared speedScale As Double
-    Private Shared glideEnabled As Boolean
-    Private Shared currentHijackVehicle As Vehicle
+    Private Shared bSprintPressed As Boolean
 
     Private Sub updateStopAnim()
         Dim disable As Boolean = isRunStopPlaying()
@@ -102,7 +80,7 @@ Partial Public Class TFlash : Inherits Script
                     THelper.ptfx_triggerOnPedBone(Game.Player.Character, stopAnimBone, "scr_carsteal4_tyre_spiked", "scr_carsteal3",
                                                   New Vector3(0, 0, 0), New Vector3(0, 0, 0), 0.5)
 
-                    Native.Function.Call(CType(&H77168D722C58B2FCUL, Hash), ec.NextDouble() * 0.5)
+                    Native.Function.Call(CType(&H77168D722C58B2FCUL, Hash), rnd.NextDouble() * 0.5)
 
                     ' On the first skid frame, the animation is snapped to the skid point and
                     ' nearly frozen at 0.001. Later frames run at stopAnimSkidSpeed.
@@ -140,18 +118,18 @@ Partial Public Class TFlash : Inherits Script
     Private Sub toggleMode()
         Dim noOffset As Vector3
 
-        dl = Not dl
+        bRunMode = Not bRunMode
 
-        ' Toggling again within 1000 ms halves the mode speed and drops the boost. instantMode is
+        ' Toggling again within 1000 ms halves the mode speed and drops the boost. bSprintPressed is
         ' checked after this, so it overrides that penalty with full values.
         If Now.Subtract(lastToggleTime).TotalMilliseconds < 1000 Then
-            B8AAA = 0.5
-            hv = 0
+            vMaxRamp = 0.5
+            speedRamp = 0
         End If
 
-        If instantMode Then
-            B8AAA = 1
-            hv = 1
+        If bSprintPressed Then
+            vMaxRamp = 1
+            speedRamp = 1
         End If
 
         lastToggleTime = Now
@@ -164,20 +142,20 @@ Partial Public Class TFlash : Inherits Script
 
         pendingReset = True
         pendingEffectReset = True
-        jz = True
-        ka = True
+        bBoomArmed = True
+        bTurboBoomArmed = True
 
-        If Not soundLoop_waterTow_done Then
-            THelper.stopSound(soundLoop_waterTow)
-            soundLoop_waterTow_done = True
+        If Not bWindLoopStopped Then
+            THelper.stopSound(windLoopSound)
+            bWindLoopStopped = True
         End If
 
-        If Not soundLoop_waterFall_done Then
-            THelper.stopSound(soundLoop_waterFall)
-            soundLoop_waterFall_done = True
+        If Not bSprintLoopStopped Then
+            THelper.stopSound(sprintLoopSound)
+            bSprintLoopStopped = True
         End If
 
-        ib.Clear()
+        hitPeds.Clear()
         THelper.meleeAttacksVictims.Clear()
 
         stopWooshSound()
@@ -190,30 +168,30 @@ Partial Public Class TFlash : Inherits Script
 
         Native.Function.Call(CType(&HB4EDDC19532BFB85UL, Hash))
 
-        If soundLoop_jetpack_done Then
-            soundLoop_jetpack_done = False
-            THelper.stopSound(soundLoop_jetpack)
+        If bJumpSoundPlaying Then
+            bJumpSoundPlaying = False
+            THelper.stopSound(mJumpSoundId)
         End If
 
         stopAllRays()
 
         ' Turning on is refused, and the flag put back, when no unlocked suit is active, the
         ' player is ragdolled, dead or not in control, or a hijack vehicle exists.
-        If dl Then
-            If Not jb OrElse suitLocked OrElse C40A1 Is Nothing Then
-                dl = False
+        If bRunMode Then
+            If Not bEnabled OrElse suitLocked OrElse currentSuit Is Nothing Then
+                bRunMode = False
                 Return
             End If
 
-            If Game.Player.Character.IsRagdoll OrElse Not Game.Player.Character.IsAlive OrElse Not Game.Player.CanControlCharacter OrElse THelper.Exists(it) Then
-                dl = False
+            If Game.Player.Character.IsRagdoll OrElse Not Game.Player.Character.IsAlive OrElse Not Game.Player.CanControlCharacter OrElse THelper.Exists(playerVehicle) Then
+                bRunMode = False
                 Return
             End If
 
             ' Also refused in mid-air more than 3 units above ground, unless gliding is enabled or
             ' the player is in water.
-            If THelper.isEntInAir(Game.Player.Character) AndAlso Game.Player.Character.Position.Z - THelper.getGroundPos(Game.Player.Character.Position).Z > 3 AndAlso Not ih AndAlso Not Game.Player.Character.IsInWater Then
-                dl = False
+            If THelper.isEntInAir(Game.Player.Character) AndAlso Game.Player.Character.Position.Z - THelper.getGroundPos(Game.Player.Character.Position).Z > 3 AndAlso Not bOnWall AndAlso Not Game.Player.Character.IsInWater Then
+                bRunMode = False
                 Return
             End If
         End If
@@ -222,7 +200,7 @@ Partial Public Class TFlash : Inherits Script
 
         stopAnimActive = False
 
-        If Not dl Then
+        If Not bRunMode Then
             toggledOff = True
             toggleOffTime = Now
 
@@ -230,8 +208,8 @@ Partial Public Class TFlash : Inherits Script
             Game.TimeScale = 1
             Native.Function.Call(CType(&HE46A3FCBDE2A1B1UL, Hash), Game.Player.Character, 80.0)
 
-            If scubaExtraAnim <> "" Then
-                THelper.anim_stopPedAnim(anim_swim.dict, scubaExtraAnim, 50)
+            If currentRunAnim <> "" Then
+                THelper.anim_stopPedAnim(animRun.dict, currentRunAnim, 50)
             End If
 
             lastStopTime = Now
@@ -244,7 +222,7 @@ Partial Public Class TFlash : Inherits Script
 
             ' Hard-stop thresholds grow with speedScale. At speedScale 1, more than 500 speed or a
             ' peak fall under -300 counts as hard; at 0.5 the limits are 250 and -150.
-            If startVelocity.Length() > 500 * B20AA OrElse peakVelocity.Z < -300 * B20AA Then
+            If startVelocity.Length() > 500 * speedAmountCoef OrElse peakVelocity.Z < -300 * speedAmountCoef Then
                 ' Over water or in water there is no skid animation, only a splash effect.
                 stopAnimActive = Not (THelper.isEntOverWater(Game.Player.Character, -1) OrElse Game.Player.Character.IsInWater)
                 stopAnimStart = Now
@@ -255,7 +233,7 @@ Partial Public Class TFlash : Inherits Script
                     ' Ground contact within the last second picks the landing roll instead of a
                     ' running skid stop.
                     If Now.Subtract(lastAirTime).TotalMilliseconds > 1000 Then
-                        If ec.NextDouble() < 0.5 Then
+                        If rnd.NextDouble() < 0.5 Then
                             stopAnimName = "rstop_l"
                             stopAnimBone = Bone.SKEL_L_Foot
                         Else
@@ -263,7 +241,7 @@ Partial Public Class TFlash : Inherits Script
                             stopAnimBone = Bone.SKEL_R_Foot
                         End If
 
-                        stopAnimDict = dc.dict
+                        stopAnimDict = animMoveGeneric.dict
                         ' Skid times are compared with anim_getAnimTime in updateStopAnim.
                         ' Durations are milliseconds held in Short fields, so they cannot exceed
                         ' 32767.
@@ -296,21 +274,21 @@ Partial Public Class TFlash : Inherits Script
             Else
                 ' Medium stops give controls back through updateStopAnim, and slow stops give them
                 ' back at once.
-                If startVelocity.Length() > 100 * B20AA Then
+                If startVelocity.Length() > 100 * speedAmountCoef Then
                     Game.Player.Character.Velocity = Vector3.Zero
 
-                    If ec.NextDouble() < 0.5 Then
-                        THelper.anim_playPedAnim(dc.dict, "rstop_l", 20, THelper.animFlags.unk3, False)
+                    If rnd.NextDouble() < 0.5 Then
+                        THelper.anim_playPedAnim(animMoveGeneric.dict, "rstop_l", 20, THelper.animFlags.unk3, False)
                     Else
-                        THelper.anim_playPedAnim(dc.dict, "rstop_r", 20, THelper.animFlags.unk3, False)
+                        THelper.anim_playPedAnim(animMoveGeneric.dict, "rstop_r", 20, THelper.animFlags.unk3, False)
                     End If
                 Else
                     Game.Player.Character.Velocity = Vector3.Zero
 
-                    If ec.NextDouble() < 0.5 Then
-                        THelper.anim_playPedAnim(dc.dict, "wstop_l_0", 8, THelper.animFlags.unk3, False)
+                    If rnd.NextDouble() < 0.5 Then
+                        THelper.anim_playPedAnim(animMoveGeneric.dict, "wstop_l_0", 8, THelper.animFlags.unk3, False)
                     Else
-                        THelper.anim_playPedAnim(dc.dict, "wstop_r_0", 8, THelper.animFlags.unk3, False)
+                        THelper.anim_playPedAnim(animMoveGeneric.dict, "wstop_r_0", 8, THelper.animFlags.unk3, False)
                     End If
 
                     enableControls()
@@ -324,11 +302,11 @@ Partial Public Class TFlash : Inherits Script
 
             Native.Function.Call(CType(&H7F0DD2EBBB651AFFUL, Hash), Game.Player.Character)
 
-            If instantMode Then
+            If bSprintPressed Then
                 THelper.playSoundFromEntity(-1, "FBI_HEIST_SETUP_1_Car_Park_Skid_CR", Game.Player.Character, "")
             End If
 
-            Native.Function.Call(CType(&H77168D722C58B2FCUL, Hash), ec.NextDouble() * 0.25)
+            Native.Function.Call(CType(&H77168D722C58B2FCUL, Hash), rnd.NextDouble() * 0.25)
         End If
     End Sub
 
@@ -345,7 +323,7 @@ Partial Public Class TFlash : Inherits Script
         Try
             If THelper.Exists(veh) Then
                 ' Turns the mode off first, which runs its full stop and reset path.
-                If dl Then
+                If bRunMode Then
                     toggleMode()
                 End If
 

@@ -13,21 +13,18 @@ Partial Public Class TFlash
 
 #Region "Hijack"
 
-    Private C70A1 As Keys = Keys.F
-    Private kf As Vehicle
-    Private kg As Integer = -1
-    Private kj As New List(Of Entity)
+    Private bulletWeaponHash As Integer = -1
 #End Region
 
 #Region "Class Init"
 
     Private Sub hijackTick()
-        If Exists(TFlash.it) Then
+        If Exists(TFlash.playerVehicle) Then
             If isButtonPressed(controls.INPUT_ENTER) Then
                 ' Keeps reading the current vehicle until the player no longer has one. Tasks are
                 ' cleared 200 ms after that.
-                While Exists(TFlash.it)
-                    TFlash.it = Game.Player.Character.CurrentVehicle
+                While Exists(TFlash.playerVehicle)
+                    TFlash.playerVehicle = Game.Player.Character.CurrentVehicle
                     Wait(10)
                 End While
                 Wait(200)
@@ -42,11 +39,11 @@ Partial Public Class TFlash
         ' Entity under crosshair
         ' Frame skip, on avance dans les calculs que 1 frame sur 200
         Static maxDistance As Int16 = 20
-        ' The raycast runs only when the counter is a multiple of 200 or no cached kf exists.
+        ' The raycast runs only when the counter is a multiple of 200 or no cached hijackTarget exists.
         ' Otherwise the last target is reused, with the reach found for it (75 for an airborne
         ' aircraft).
-        If Not ((TFlash.B9AAA Mod 200 <> 0) AndAlso Exists(kf)) Then
-            kf = Nothing
+        If Not ((TFlash.tickCounter Mod 200 <> 0) AndAlso Exists(hijackTarget)) Then
+            hijackTarget = Nothing
             maxDistance = 20
             ' The capsule starts 1.1 times the camera-to-player distance ahead of the camera, so
             ' it begins past the player. It ends 75 units out, and the player is also excluded
@@ -54,19 +51,19 @@ Partial Public Class TFlash
             Dim rayres As RaycastResult = World.RaycastCapsule(GameplayCamera.Position + GameplayCamera.Direction * GameplayCamera.Position.DistanceTo(Game.Player.Character.Position) * 1.1F, GameplayCamera.Position + GameplayCamera.Direction * 75, 1, IntersectOptions.Everything, Game.Player.Character)
             If rayres.DitHitEntity AndAlso isVehicle(rayres.HitEntity) Then
                 If (rayres.HitEntity.Model.IsHelicopter OrElse rayres.HitEntity.Model.IsPlane) AndAlso (rayres.HitEntity.IsInAir OrElse rayres.HitEntity.Position.DistanceTo(Game.Player.Character.Position) < 20) Then
-                    kf = rayres.HitEntity
+                    hijackTarget = rayres.HitEntity
                     If rayres.HitEntity.IsInAir Then
                         maxDistance = 75
                     End If
                 ElseIf rayres.HitEntity.Position.DistanceTo(Game.Player.Character.Position) < 20 Then
-                    kf = rayres.HitEntity
+                    hijackTarget = rayres.HitEntity
                 End If
             End If
         End If
 
-        Dim veh As Vehicle = kf
+        Dim veh As Vehicle = hijackTarget
         'no train hijack
-        If Exists(veh) AndAlso isVehicle(veh) AndAlso Not Exists(TFlash.it) AndAlso Not veh.Model.IsTrain Then
+        If Exists(veh) AndAlso isVehicle(veh) AndAlso Not Exists(TFlash.playerVehicle) AndAlso Not veh.Model.IsTrain Then
             Dim m_bSpecialVeh = veh.Model.IsBicycle OrElse veh.Model.IsBike OrElse veh.Model.IsBoat
             Dim vExtDoorPos As Vector3, vIntDoorPos As Vector3
             getDoorPositions(veh, vExtDoorPos, vIntDoorPos) 'get door position using seat_dside_f or seat_f, offset by heading 90
@@ -78,22 +75,22 @@ Partial Public Class TFlash
                     forceIn = True 'mode slide, if ped is closer from inside door, slide into vehicle
                 End If
 
-                drawTextWithRect(C70A1.ToString() + " - Hijack", 0.91, 0.938, 1.0)
-                If _iskeyPressed(C70A1) OrElse (iu AndAlso isButtonJustPressed(controls.INPUT_ENTER)) Then
+                drawTextWithRect(hijackKey.ToString() + " - Hijack", 0.91, 0.938, 1.0)
+                If _iskeyPressed(hijackKey) OrElse (bUsingController AndAlso isButtonJustPressed(controls.INPUT_ENTER)) Then
 
                     Dim fg3 As Boolean = False
-                    If dl Then
+                    If bRunMode Then
                         toggleMode()
                     End If
-                    If fg Then
-                        fg = False
-                        anim_stopPedAnim(df.dict, "dead_fall_up", 100)
+                    If bJumpStarted Then
+                        bJumpStarted = False
+                        anim_stopPedAnim(animDeadFall.dict, "dead_fall_up", 100)
                     End If
-                    If ih Then
-                        ih = False
-                        ' Backdates ie by 10 seconds, so any elapsed-time check against it sees
+                    If bOnWall Then
+                        bOnWall = False
+                        ' Backdates timeLastWallContact by 10 seconds, so any elapsed-time check against it sees
                         ' the period as already over.
-                        ie = Now() - New TimeSpan(0, 0, 10)
+                        timeLastWallContact = Now() - New TimeSpan(0, 0, 10)
                     End If
 
                     ' The dash runs in slow motion at 0.2. Normal speed is restored at 150.
@@ -103,10 +100,10 @@ Partial Public Class TFlash
                         fg3 = True
                     End If
                     If fg3 Then
-                        anim_playPedAnim(df.dict, "dead_fall_up", 30, animFlags.CancelableWithMovement, False)
-                        play3DSound(dt & "boom2.wav", GameplayCamera.Position, False, True, 1, 25, 10000, 100)
+                        anim_playPedAnim(animDeadFall.dict, "dead_fall_up", 30, animFlags.CancelableWithMovement, False)
+                        play3DSound(dataFolder & "boom2.wav", GameplayCamera.Position, False, True, 1, 25, 10000, 100)
                     Else
-                        anim_playPedAnim(dc.dict, "sprint", 30, animFlags.CancelableWithMovement, False)
+                        anim_playPedAnim(animMoveGeneric.dict, "sprint", 30, animFlags.CancelableWithMovement, False)
                     End If
 
                     ' Collision stays off for the whole dash and is switched back on only after
@@ -135,9 +132,9 @@ Partial Public Class TFlash
                         End If
                         Wait(10)
                         If fg3 Then
-                            anim_setAnimSpeed(df.dict, "dead_fall_up", 5)
+                            anim_setAnimSpeed(animDeadFall.dict, "dead_fall_up", 5)
                         Else
-                            anim_setAnimSpeed(dc.dict, "sprint", 15)
+                            anim_setAnimSpeed(animMoveGeneric.dict, "sprint", 15)
                         End If
                         boneTrailsTick()
 
@@ -148,9 +145,9 @@ Partial Public Class TFlash
                     Game.TimeScale = 1
 
                     If fg3 Then
-                        anim_stopPedAnim(df.dict, "dead_fall_up", 2)
+                        anim_stopPedAnim(animDeadFall.dict, "dead_fall_up", 2)
                     Else
-                        anim_stopPedAnim(dc.dict, "sprint", 2)
+                        anim_stopPedAnim(animMoveGeneric.dict, "sprint", 2)
                     End If
 
                     stopWooshSound()
@@ -179,7 +176,7 @@ Partial Public Class TFlash
 
                     ' Recording the vehicle blocks the hijack prompt, because the check at 84
                     ' requires that no previous hijack vehicle exists.
-                    TFlash.it = Game.Player.Character.CurrentVehicle
+                    TFlash.playerVehicle = Game.Player.Character.CurrentVehicle
                 End If
             End If
         End If
@@ -230,13 +227,13 @@ Partial Public Class TFlash
 
     Private Sub fireBullet()
         Dim shooter As Entity = Game.Player.Character
-        If Exists(gd) Then
+        If Exists(targetEntity) Then
             Dim targetPed As Ped = Nothing
 
-            If isPed(gd) Then
-                targetPed = gd
-            ElseIf isVehicle(gd) Then
-                targetPed = DirectCast(gd, Vehicle).GetPedOnSeat(VehicleSeat.Driver)
+            If isPed(targetEntity) Then
+                targetPed = targetEntity
+            ElseIf isVehicle(targetEntity) Then
+                targetPed = DirectCast(targetEntity, Vehicle).GetPedOnSeat(VehicleSeat.Driver)
             End If
 
             ' Bullets aimed at a hostile, non-cop human are fired with no owner. This sends them
@@ -250,24 +247,24 @@ Partial Public Class TFlash
         Dim vTarget As Vector3 = Game.Player.Character.Position + Vector3.WorldUp * 2
         ' -1 marks the weapon hash as not yet resolved. The lookup and asset request therefore
         ' happen only on the first call.
-        If kg = -1 Then
-            kg = getHashKey("VEHICLE_WEAPON_PLAYER_BULLET")
-            If Not Native.Function.Call(Of Boolean)(Hash.HAS_WEAPON_ASSET_LOADED, kg) Then
-                Native.Function.Call(Hash.REQUEST_WEAPON_ASSET, kg, 31, False)
+        If bulletWeaponHash = -1 Then
+            bulletWeaponHash = getHashKey("VEHICLE_WEAPON_PLAYER_BULLET")
+            If Not Native.Function.Call(Of Boolean)(Hash.HAS_WEAPON_ASSET_LOADED, bulletWeaponHash) Then
+                Native.Function.Call(Hash.REQUEST_WEAPON_ASSET, bulletWeaponHash, 31, False)
             End If
         End If
 
         If Exists(shooter) Then
-            Native.Function.Call(Hash.SHOOT_SINGLE_BULLET_BETWEEN_COORDS, vPos.X, vPos.Y, vPos.Z, vTarget.X, vTarget.Y, vTarget.Z, 1, 1, kg, shooter, 1, 1, 100.0)
+            Native.Function.Call(Hash.SHOOT_SINGLE_BULLET_BETWEEN_COORDS, vPos.X, vPos.Y, vPos.Z, vTarget.X, vTarget.Y, vTarget.Z, 1, 1, bulletWeaponHash, shooter, 1, 1, 100.0)
         Else
-            Native.Function.Call(Hash.SHOOT_SINGLE_BULLET_BETWEEN_COORDS, vPos.X, vPos.Y, vPos.Z, vTarget.X, vTarget.Y, vTarget.Z, 1, 1, kg, 0, 1, 1, 100.0)
-            ' Ownerless shots build up kh in steps of 0.2. Starting from 0, about 11 shots are
-            ' needed before kh passes 2 (11 × 0.2 ≈ 2.2, giving wanted level 2). The level is only
+            Native.Function.Call(Hash.SHOOT_SINGLE_BULLET_BETWEEN_COORDS, vPos.X, vPos.Y, vPos.Z, vTarget.X, vTarget.Y, vTarget.Z, 1, 1, bulletWeaponHash, 0, 1, 1, 100.0)
+            ' Ownerless shots build up wantedBuildUp in steps of 0.2. Starting from 0, about 11 shots are
+            ' needed before wantedBuildUp passes 2 (11 × 0.2 ≈ 2.2, giving wanted level 2). The level is only
             ' ever raised here, never lowered.
-            Me.kh += 0.2
-            If Me.kh > 2 Then
-                If Game.Player.WantedLevel < Me.kh Then
-                    Game.Player.WantedLevel = CInt(Me.kh)
+            Me.wantedBuildUp += 0.2
+            If Me.wantedBuildUp > 2 Then
+                If Game.Player.WantedLevel < Me.wantedBuildUp Then
+                    Game.Player.WantedLevel = CInt(Me.wantedBuildUp)
                 End If
             End If
         End If
@@ -278,11 +275,11 @@ Partial Public Class TFlash
 #Region "Bullet Markers"
 
     Private Sub drawHostileMarkers()
-        For Each i As Ped In ei
+        For Each i As Ped In storedPeds
             Try
                 ' Each ped is wrapped in its own Try, so a ped that becomes invalid mid-loop skips
-                ' only itself. The current target gd never gets a marker.
-                If Exists(i) AndAlso i.IsAlive AndAlso (Not Exists(gd) OrElse gd.Handle <> i.Handle) AndAlso i.IsHuman AndAlso Not isCop(i) AndAlso
+                ' only itself. The current target targetEntity never gets a marker.
+                If Exists(i) AndAlso i.IsAlive AndAlso (Not Exists(targetEntity) OrElse targetEntity.Handle <> i.Handle) AndAlso i.IsHuman AndAlso Not isCop(i) AndAlso
             (i.RelationshipGroup = 1643019034 OrElse i.GetRelationshipWithPed(Game.Player.Character) = Relationship.Dislike OrElse i.GetRelationshipWithPed(Game.Player.Character) = Relationship.Hate OrElse i.IsInCombatAgainst(Game.Player.Character)) Then
                     Dim zPos As Vector3 = Native.Function.Call(Of Vector3)(Hash.GET_PED_BONE_COORDS, i, 31086, 0, 0, 0)
                     ' The marker sits 1 unit above the bone position and is oriented along the
@@ -319,16 +316,16 @@ Partial Public Class TFlash
 #Region "Melee CloseCombat"
 
     Private Sub smashThroughTick()
-        If Not ki Then
+        If Not bSmashVehWindows Then
             Return
         End If
 
-        ' kj remembers which entities were already struck so each is hit once. It is reset every
+        ' smashedEntities remembers which entities were already struck so each is hit once. It is reset every
         ' 1500th tick, or as soon as the speed state no longer allows melee.
-        If kj.Count > 0 AndAlso (B9AAA Mod 1500 = 0 OrElse Not dl OrElse CInt(im) <= 1) Then
-            kj.Clear()
+        If smashedEntities.Count > 0 AndAlso (tickCounter Mod 1500 = 0 OrElse Not bRunMode OrElse CInt(mSpeedMode) <= 1) Then
+            smashedEntities.Clear()
         End If
-        If Not (dl AndAlso CInt(im) > 1 AndAlso Not fg) Then
+        If Not (bRunMode AndAlso CInt(mSpeedMode) > 1 AndAlso Not bJumpStarted) Then
             Return
         End If
 
@@ -354,11 +351,11 @@ Partial Public Class TFlash
     End Sub
 
     Private Sub smashEntity(target As Entity)
-        If entityListContains(kj, target.Handle) Then
+        If entityListContains(smashedEntities, target.Handle) Then
             Exit Sub
         End If
 
-        kj.Add(target)
+        smashedEntities.Add(target)
 
         Dim victim As New TVictim(target)
         victim.flightDir = (target.Position + Vector3.WorldUp * 1 - Game.Player.Character.Position).Normalized
@@ -401,33 +398,33 @@ Partial Public Class TFlash
     Partial Private Class TTornadoVictim
         Public ent As Entity
         Private mp As DateTime
-        Private mq As Short
-        Private mr As Double
-        Private B5AAA As Boolean
-        Private C5AA1 As Boolean
-        Private ms As Boolean
-        Private mt As List(Of Integer)
-        Private mu As Double
-        Private mv As Boolean
+        Private stage As Short
+        Private spinSpeed As Double
+        Private bIsVehicle As Boolean
+        Private bIsPed As Boolean
+        Private bCanEjectPassengers As Boolean
+        Private trailFx As List(Of Integer)
+        Private strength As Double
+        Private bStopped As Boolean
 
 
         Public Sub New(pEnt As Entity, Optional ByVal bSlowStart As Boolean = False)
             ent = Nothing
-            mq = 0
-            mr = 10
-            B5AAA = False
-            C5AA1 = False
-            ms = True
-            mt = New List(Of Integer)
-            mu = 1
-            mv = False
+            stage = 0
+            spinSpeed = 10
+            bIsVehicle = False
+            bIsPed = False
+            bCanEjectPassengers = True
+            trailFx = New List(Of Integer)
+            strength = 1
+            bStopped = False
 
             ent = pEnt
             If Exists(ent) Then
 
-                ' The entity is registered in gc once per handle. On a duplicate the constructor
-                ' returns before gc.Add, so this instance stays unregistered.
-                For Each _tGScrip As TTornadoVictim In gc
+                ' The entity is registered in tornadoVictims once per handle. On a duplicate the constructor
+                ' returns before tornadoVictims.Add, so this instance stays unregistered.
+                For Each _tGScrip As TTornadoVictim In tornadoVictims
                     Try
                         If Exists(_tGScrip.ent) AndAlso _tGScrip.ent.Handle = ent.Handle Then
                             Return
@@ -437,26 +434,26 @@ Partial Public Class TFlash
                 Next
 
                 If bSlowStart Then
-                    ' mu starts at 0 instead of 1 when a slow start is requested.
-                    mu = 0 'slow speed start
+                    ' strength starts at 0 instead of 1 when a slow start is requested.
+                    strength = 0 'slow speed start
                 End If
 
-                ' C5AA1 is evaluated only for non-vehicles, so a vehicle is never treated as a
+                ' bIsPed is evaluated only for non-vehicles, so a vehicle is never treated as a
                 ' ped.
-                B5AAA = isVehicle(ent)
-                If Not B5AAA Then
-                    C5AA1 = isPed(ent)
+                bIsVehicle = isVehicle(ent)
+                If Not bIsVehicle Then
+                    bIsPed = isPed(ent)
                 Else
                     Native.Function.Call(CType(3004335601414621839UL, Hash), ent, True)
                 End If
 
                 ' Scream and ragdoll apply only to living peds.
-                If C5AA1 AndAlso ent.IsAlive Then
+                If bIsPed AndAlso ent.IsAlive Then
                     playScream(ent)
                     setPedToRagdoll(ent, 5000, 5000, 0, True, True, False)
                 End If
 
-                gc.Add(Me)
+                tornadoVictims.Add(Me)
             End If
         End Sub
     End Class

@@ -12,12 +12,12 @@ Public Partial Class TFlash
         ''' <summary>
         ''' Runs once per frame. Any exception ends the effect, including the one thrown when the
         ''' entity no longer exists: finish restores gravity and stops trails, then the instance
-        ''' removes itself from gc.
+        ''' removes itself from tornadoVictims.
         ''' </summary>
         Public Sub tick()
             Try
                 If Exists(ent) = True Then
-                    If mv = True Then
+                    If bStopped = True Then
                         Return
                     End If
 
@@ -30,94 +30,94 @@ Public Partial Class TFlash
                     End If
 
                     Dim power_coef As Double = 1.0
-                    If C5AA1 = True Then
+                    If bIsPed = True Then
                         power_coef = 2.0
                     End If
 
                     ' X and Y rotation shrink 5% per tick, so the entity levels out. Yaw grows by
-                    ' mr * power_coef * mu: with mr 10, power_coef 2 and mu 1, that adds 20
+                    ' spinSpeed * power_coef * strength: with spinSpeed 10, power_coef 2 and strength 1, that adds 20
                     ' degrees per tick.
                     Dim original_rotation = ent.Rotation
                     original_rotation.Y *= 0.95
                     original_rotation.X *= 0.95
-                    original_rotation.Z += (mr * power_coef * mu)
+                    original_rotation.Z += (spinSpeed * power_coef * strength)
 
 
-                    ' mr climbs 0.1 per tick and stops growing once it reaches 30, which takes 300
+                    ' spinSpeed climbs 0.1 per tick and stops growing once it reaches 30, which takes 300
                     ' ticks from 0.
-                    If mr < 30.0 Then
-                        mr += 0.1
+                    If spinSpeed < 30.0 Then
+                        spinSpeed += 0.1
                     End If
 
                     Native.Function.Call(CType(&H295D82A8559F9150UL, Hash), ent, True)
                     Native.Function.Call(CType(&H0A986918B102B448UL, Hash), ent, True)
 
-                    If C5AA1 = False AndAlso (ent.IsAttached() OrElse ent.Velocity.Length() = 0) Then
+                    If bIsPed = False AndAlso (ent.IsAttached() OrElse ent.Velocity.Length() = 0) Then
                         If (THelper.isEntAttachedToAnyPed(ent) OrElse THelper.isEntAttachedToAnyVehicle(ent) OrElse THelper.isEntAttachedToAnyObject(ent)) = False Then ent.Detach()
                     Else
                         If ent.IsAttached() = False Then ent.Rotation = original_rotation
                     End If
 
-                    If C5AA1 = False Then
-                        ent.ApplyForceRelative(Vector3.RelativeLeft * 0.1 * mu, Vector3.RelativeBack * -200 * mr * mu)
+                    If bIsPed = False Then
+                        ent.ApplyForceRelative(Vector3.RelativeLeft * 0.1 * strength, Vector3.RelativeBack * -200 * spinSpeed * strength)
                     End If
 
-                    ' The bands on mr * mu are exclusive. Above 20, doors break at random. Only
+                    ' The bands on spinSpeed * strength are exclusive. Above 20, doors break at random. Only
                     ' between 10 and 20 does the once-only door opening and trail block run, and
-                    ' above 30 fire starts once. With mu at 1, the product passes 10 after about
+                    ' above 30 fire starts once. With strength at 1, the product passes 10 after about
                     ' 100 ticks.
-                    If mr * mu > 20 Then
-                        If B5AAA = True Then
+                    If spinSpeed * strength > 20 Then
+                        If bIsVehicle = True Then
                             ' At most one door breaks per tick: each index has a 20% chance, and
                             ' the loop exits at the first break.
                             For v As Short = 0 To 6
-                                If ec.NextDouble < 0.2 Then
+                                If rnd.NextDouble < 0.2 Then
                                     Native.Function.Call(Hash.SET_VEHICLE_DOOR_BROKEN, ent, v, 0)
                                     Exit For
                                 End If
                             Next
 
-                            If ec.NextDouble < 0.2 Then
+                            If rnd.NextDouble < 0.2 Then
                                 Native.Function.Call(CType(&H6D645D59FB5F5AD3UL, Hash), ent)
-                                ' ms is cleared here, so passengers are thrown out only once per
+                                ' bCanEjectPassengers is cleared here, so passengers are thrown out only once per
                                 ' instance.
-                                If ms = True Then
-                                    ms = False
+                                If bCanEjectPassengers = True Then
+                                    bCanEjectPassengers = False
                                     THelper.evadePassengers(ent, Nothing, WeaponHash.Unarmed)
                                 End If
                             End If
                         End If
-                    ElseIf mr * mu > 10 Then
-                        If mq = 0 Then
-                            mq = 1
-                            If B5AAA = True Then
+                    ElseIf spinSpeed * strength > 10 Then
+                        If stage = 0 Then
+                            stage = 1
+                            If bIsVehicle = True Then
                                 For v As Short = 0 To 6
                                     Native.Function.Call(Hash.SET_VEHICLE_DOOR_OPEN, ent, v, 1, 1)
                                     Native.Function.Call(CType(&H2FA133A4A9D37ED8UL, Hash), ent, v, True)
                                 Next
 
-                                ' Trails are created only while mt is empty, and their handles
-                                ' stay in mt so finish can stop them. ec.Next(2, 5) never returns
+                                ' Trails are created only while trailFx is empty, and their handles
+                                ' stay in trailFx so finish can stop them. rnd.Next(2, 5) never returns
                                 ' 5, so the loop runs 3 to 5 times. Next takes Integers, so the
                                 ' Double bounds are rounded first: dimensions.X of 4.5 gives
                                 ' Next(1, 3), which returns 1 or 2.
-                                If mt.Count = 0 Then
+                                If trailFx.Count = 0 Then
                                     Dim emitter_model = ent.Model
                                     Dim dimensions = emitter_model.GetDimensions()
-                                    For i As Integer = 0 To ec.Next(2, 5)
-                                        mt.Add(ptfx_startOnEntity(ent, "proj_grenade_trail", "scr_agencyheistb", New Vector3(ec.Next(dimensions.X * 0.2, dimensions.X * 0.75), ec.Next(dimensions.Y * 0.2, dimensions.Y * 0.75), ec.Next(dimensions.Z * -0.35, dimensions.Z * 0.35)), Vector3.Zero, 3.5))
+                                    For i As Integer = 0 To rnd.Next(2, 5)
+                                        trailFx.Add(ptfx_startOnEntity(ent, "proj_grenade_trail", "scr_agencyheistb", New Vector3(rnd.Next(dimensions.X * 0.2, dimensions.X * 0.75), rnd.Next(dimensions.Y * 0.2, dimensions.Y * 0.75), rnd.Next(dimensions.Z * -0.35, dimensions.Z * 0.35)), Vector3.Zero, 3.5))
                                     Next
                                 End If
                             End If
                         End If
                     End If
 
-                    If C5AA1 = True Then
+                    If bIsPed = True Then
                         If CType(ent, Ped).IsRagdoll = True Then setPedToRagdoll(ent, 7000, 7000, 0, True, True, False)
-                        If mr * mu > 10 Then
-                            ' Blood effects and the 50 damage apply only on ticks where B9AAA is a
+                        If spinSpeed * strength > 10 Then
+                            ' Blood effects and the 50 damage apply only on ticks where tickCounter is a
                             ' multiple of 200.
-                            If B9AAA Mod 200 = 0 Then
+                            If tickCounter Mod 200 = 0 Then
                                 ptfx_triggerOnPedBone(ent, Bone.SKEL_R_Hand, "scr_rotor_blade_blood", "scr_trevor2", Nothing, Nothing, 1)
                                 ptfx_triggerOnPedBone(ent, Bone.SKEL_L_Foot, "scr_rotor_blade_blood", "scr_trevor2", Nothing, Nothing, 1)
                                 ptfx_triggerOnPedBone(ent, Bone.SKEL_ROOT, "scr_trev4_747_blood_impact", "scr_solomon3", Nothing, Nothing, 1)
@@ -129,13 +129,13 @@ Public Partial Class TFlash
                         End If
                     End If
 
-                    If mr * mu > 30 Then
-                        ' Setting mq to 3 makes the fire and vehicle wrecking run only once.
-                        If mq <> 3 Then
-                            mq = 3
+                    If spinSpeed * strength > 30 Then
+                        ' Setting stage to 3 makes the fire and vehicle wrecking run only once.
+                        If stage <> 3 Then
+                            stage = 3
                             Native.Function.Call(Hash.START_ENTITY_FIRE, ent)
 
-                            If B5AAA = True Then
+                            If bIsVehicle = True Then
                                 CType(ent, Vehicle).EngineCanDegrade = True
                                 CType(ent, Vehicle).EngineHealth = -1
                                 CType(ent, Vehicle).PetrolTankHealth = -1
@@ -144,59 +144,59 @@ Public Partial Class TFlash
                     End If
 
                     Dim dist_coef As Double = 2.5
-                    If C5AA1 = True Then dist_coef = 1
+                    If bIsPed = True Then dist_coef = 1
 
-                    ' The target height is fr.Z plus dist_coef * gb. Below it the entity is pushed
+                    ' The target height is trickTargetPos.Z plus dist_coef * trickRadiusFactor. Below it the entity is pushed
                     ' up. Above it, velocity is replaced with a slow drift down, so the entity
                     ' hovers around that height.
-                    If ent.Position.Z < (fr + Vector3.WorldUp * dist_coef * gb).Z Then
-                        ent.ApplyForce(Vector3.WorldUp * 0.3 * mu)
+                    If ent.Position.Z < (trickTargetPos + Vector3.WorldUp * dist_coef * trickRadiusFactor).Z Then
+                        ent.ApplyForce(Vector3.WorldUp * 0.3 * strength)
                     Else
-                        ent.Velocity = Vector3.WorldDown * 0.1 * mu
+                        ent.Velocity = Vector3.WorldDown * 0.1 * strength
                     End If
 
-                    ' The pull toward fr grows with horizontal distance. Z is zeroed so this force
-                    ' does not fight the height control above. Example: 8 units away with mu 0.5
+                    ' The pull toward trickTargetPos grows with horizontal distance. Z is zeroed so this force
+                    ' does not fight the height control above. Example: 8 units away with strength 0.5
                     ' gives a force of 4.
-                    Dim direction_change = fr - ent.Position
+                    Dim direction_change = trickTargetPos - ent.Position
                     direction_change.Z = 0
-                    ent.ApplyForce(direction_change * mu)
+                    ent.ApplyForce(direction_change * strength)
 
-                    ' mu scales every force, so the effect fades in. Rising 0.015 per tick, it
+                    ' strength scales every force, so the effect fades in. Rising 0.015 per tick, it
                     ' goes from 0 to the cap of 1 in about 67 ticks.
-                    If mu < 1 Then
-                        mu += 0.015
-                        If mu > 1 Then mu = 1
+                    If strength < 1 Then
+                        strength += 0.015
+                        If strength > 1 Then strength = 1
                     End If
                 Else
                     Throw New Exception("gone")
                 End If
             Catch ex As Exception
                 finish()
-                gc.Remove(Me)
+                tornadoVictims.Remove(Me)
             End Try
         End Sub
 
         ''' <summary>
         ''' Gravity is restored for the kind of entity that was flagged. The entity is then pushed
-        ''' away from fr with force 60, keeping 20% of the vertical part. Errors are swallowed
+        ''' away from trickTargetPos with force 60, keeping 20% of the vertical part. Errors are swallowed
         ''' because the entity may already be gone.
         ''' </summary>
         Public Sub finish()
             Try
-                If B5AAA = True Then
+                If bIsVehicle = True Then
                     Native.Function.Call(Hash.SET_VEHICLE_GRAVITY, ent, True)
-                ElseIf C5AA1 = True Then
+                ElseIf bIsPed = True Then
                     Native.Function.Call(Hash.SET_PED_GRAVITY, ent, True)
                 Else
                     Native.Function.Call(Hash.SET_ENTITY_HAS_GRAVITY, ent, True)
                 End If
 
-                For Each ptfx In mt
+                For Each ptfx In trailFx
                     THelper.ptfx_stop(ptfx)
                 Next
 
-                Dim rv = Vector3.Normalize(ent.Position - fr)
+                Dim rv = Vector3.Normalize(ent.Position - trickTargetPos)
                 rv.Z *= 0.2
                 ent.ApplyForce(rv * 60)
             Catch ex As Exception
@@ -235,8 +235,8 @@ Public Partial Class TFlash
 
             target = ent
 
-            ' When im is above 1, no target is kept, and the dash follows the camera direction.
-            If im > 1 Then target = Nothing
+            ' When mSpeedMode is above 1, no target is kept, and the dash follows the camera direction.
+            If mSpeedMode > 1 Then target = Nothing
 
             bAttacking = True
             If Exists(target) = True Then
@@ -254,7 +254,7 @@ Public Partial Class TFlash
 
             ' The dash starts from 200 on every attack; running raises it by 15%.
             attackSpeed = 200
-            If im > 1 Then
+            If mSpeedMode > 1 Then
                 attackSpeed *= 1.15
                 Game.Player.Character.Velocity += Vector3.WorldDown * 5
             Else
@@ -275,9 +275,9 @@ Public Partial Class TFlash
             THelper.anim_stopPedAnim(animDict, anim, 2)
             target = Nothing
             bTimeSlowed = True
-            secsSinceClimbWall = Now
+            timeSlowedStart = Now
             stopWooshSound()
-            If gn = False Then
+            If bAimPressed = False Then
                 Game.TimeScale = 1.0
             End If
             bAttacking = False
@@ -287,7 +287,7 @@ Public Partial Class TFlash
             If bSlowMo = True Then
                 bSlowMo = Now.Subtract(slowMoStart).TotalMilliseconds < 200
                 If bSlowMo = False Then
-                    If gn = False Then
+                    If bAimPressed = False Then
                         Game.TimeScale = 1.0
                     End If
                 Else
@@ -297,10 +297,10 @@ Public Partial Class TFlash
 
             If bAttacking = False Then Return
 
-            ' The attack is aborted after 2000 ms, or 4000 when gn is True, or as soon as the
+            ' The attack is aborted after 2000 ms, or 4000 when bAimPressed is True, or as soon as the
             ' player ragdolls or dies.
             Dim time_for_attack_miss As Short = 2000
-            If gn = True Then time_for_attack_miss = 4000
+            If bAimPressed = True Then time_for_attack_miss = 4000
 
             Dim bTimeLimit As Boolean = False
             If Game.Player.Character.IsRagdoll = False AndAlso Game.Player.Character.IsDead = False AndAlso Now.Subtract(attackStartTime).TotalMilliseconds <= time_for_attack_miss = True Then
@@ -328,7 +328,7 @@ Public Partial Class TFlash
             End If
             bWaitingForAnim = False
 
-            If gn = True Then
+            If bAimPressed = True Then
                 Game.TimeScale = 0.1
             End If
 
@@ -345,7 +345,7 @@ Public Partial Class TFlash
             If System.Math.Abs(anim_time - chargeTime) < 0.01 Then
                 Game.TimeScale = 0.1
 
-                If im > 1 Then
+                If mSpeedMode > 1 Then
                     THelper.anim_setAnimSpeed(animDict, anim, 15)
                 Else
                     THelper.anim_setAnimSpeed(animDict, anim, 15)
@@ -358,14 +358,14 @@ Public Partial Class TFlash
 
                 Game.Player.Character.Rotation = THelper.directionToRotation(attackDir, 0)
             ElseIf System.Math.Abs(anim_time - hitTime) < animTimeAmountForHit Then
-                If gn = False Then restoreTimeScale()
+                If bAimPressed = False Then restoreTimeScale()
 
                 ' bPlayEffects lets the sound and screen effect fire only once per attack. The
                 ' effect is stopped before it starts so it replays from the beginning.
                 If bPlayEffects = True Then
                     bPlayEffects = False
 
-                    THelper.play3DSound(dt & "boom.wav", GameplayCamera.Position, False, True, 2, 25, 10000, 100)
+                    THelper.play3DSound(dataFolder & "boom.wav", GameplayCamera.Position, False, True, 2, 25, 10000, 100)
 
 
                     Native.Function.Call(Hash._STOP_SCREEN_EFFECT, "RaceTurbo")
@@ -374,7 +374,7 @@ Public Partial Class TFlash
 
                 ' The max speed is raised so the dash velocity set below is not capped.
                 Native.Function.Call(Hash.SET_ENTITY_MAX_SPEED, Game.Player.Character, 1000.0)
-                If im > 1 Then
+                If mSpeedMode > 1 Then
                     THelper.anim_setAnimSpeed(animDict, anim, animSpeedForHit)
                 Else
                     THelper.anim_setAnimSpeed(animDict, anim, animSpeedForHit + 0.15)
@@ -383,8 +383,8 @@ Public Partial Class TFlash
                 Dim hand_pos = Game.Player.Character.GetBoneCoord(boneId)
 
                 If bDashing = True Then
-                    hz = Now
-                    ia = 1.0
+                    timeLastHit = Now
+                    handRayLength = 1.0
 
                     If Exists(target) Then
                         Dim curr_pos = Game.Player.Character.Position
@@ -397,13 +397,13 @@ Public Partial Class TFlash
                         End If
                     Else
                         ' Without a target, the dash lasts at most 1000 ms. In every case it also
-                        ' stops beyond 15 units from startPos, or 35 when im is above 1.
+                        ' stops beyond 15 units from startPos, or 35 when mSpeedMode is above 1.
                         If Now.Subtract(noTargetTime).TotalMilliseconds > 1000 Then
                             bDashing = False
                         End If
                     End If
 
-                    If im > 1 Then
+                    If mSpeedMode > 1 Then
                         If (Game.Player.Character.Position.DistanceTo(startPos) > 35) Then bDashing = False
                     Else
                         If (Game.Player.Character.Position.DistanceTo(startPos) > 15) Then bDashing = False
@@ -433,10 +433,10 @@ Public Partial Class TFlash
                 End If
 
                 Dim dist_coef As Double = 1.0
-                If im > 1 Then dist_coef = 2.0
+                If mSpeedMode > 1 Then dist_coef = 2.0
 
                 ' Peds and vehicles within 1 unit of the hand are gathered into one list, or
-                ' within 2 units when im is above 1. A failure on one entity does not skip the
+                ' within 2 units when mSpeedMode is above 1. A failure on one entity does not skip the
                 ' rest.
                 Dim peds = New List(Of Entity)
                 For Each p In World.GetNearbyPeds(hand_pos, dist_coef * 1)
@@ -460,11 +460,11 @@ Public Partial Class TFlash
                 If raycast.DitHitEntity AndAlso (raycast.HitEntity.IsAttachedTo(Game.Player.Character) = False) Then hitEntity(raycast.HitEntity)
             Else
                 ' Outside the charge and hit windows, the animation is sped up at time scale 0.1.
-                ' The exception is when gn is True and the hit has already passed.
-                If (gn = True AndAlso anim_time >= hitTime) = False Then
+                ' The exception is when bAimPressed is True and the hit has already passed.
+                If (bAimPressed = True AndAlso anim_time >= hitTime) = False Then
                     Game.TimeScale = 0.1
 
-                    If im > 1 Then
+                    If mSpeedMode > 1 Then
                         THelper.anim_setAnimSpeed(animDict, anim, 20)
                     Else
                         THelper.anim_setAnimSpeed(animDict, anim, 15)
@@ -490,15 +490,15 @@ Public Partial Class TFlash
         End Sub
 
         Private Sub hitEntity(victim_ent As Entity)
-            ' gh keys by handle, so an entity is hit only once while its handle stays in gh.
-            If gh.Contains(victim_ent.Handle) = False Then
-                gh.Add(victim_ent.Handle)
-                hz = Now
-                ia = 1.0
+            ' punchHitHandles keys by handle, so an entity is hit only once while its handle stays in punchHitHandles.
+            If punchHitHandles.Contains(victim_ent.Handle) = False Then
+                punchHitHandles.Add(victim_ent.Handle)
+                timeLastHit = Now
+                handRayLength = 1.0
 
-                If isPed(victim_ent) AndAlso pedListContains(ib, victim_ent.Handle) = False Then
-                    ib.Add(victim_ent)
-                    ic = Now
+                If isPed(victim_ent) AndAlso pedListContains(hitPeds, victim_ent.Handle) = False Then
+                    hitPeds.Add(victim_ent)
+                    timeLastPedHit = Now
                 End If
 
                 If isPed(victim_ent) OrElse isVehicle(victim_ent) Then
@@ -511,9 +511,9 @@ Public Partial Class TFlash
                 ' wins: with speedCoef 5, 200 * 2.5 * 0.1 = 50. desiredSpeed also stays at its
                 ' floor of 10, since 10 * 5 * 0.1 = 5.
                 Dim speedCoef As Double = 1.0
-                If im = TSpeedMode.med Then
+                If mSpeedMode = TSpeedMode.med Then
                     speedCoef = 3.0
-                ElseIf im = TSpeedMode.high Then
+                ElseIf mSpeedMode = TSpeedMode.high Then
                     speedCoef = 5.0
                 End If
 
@@ -530,7 +530,7 @@ Public Partial Class TFlash
                         Dim veh = CType(victim_ent, Vehicle)
 
                         For i As Short = 0 To 7
-                            If ec.NextDouble() < 0.35 Then veh.BreakDoor(i)
+                            If rnd.NextDouble() < 0.35 Then veh.BreakDoor(i)
                         Next
 
                         Dim dirV = THelper.RotationToDirection(Game.Player.Character.Rotation)
@@ -554,8 +554,8 @@ Public Partial Class TFlash
     End Class
 
     Private Partial Class TTrackedPed
-        Public p As Ped
-        Private ng As Weapon
-        Private nh As Integer
+        Public ped As Ped
+        Private weapon As Weapon
+        Private ammo As Integer
     End Class
 End Class

@@ -7,7 +7,7 @@ Imports THelper
 Partial Public Class TFlash
     Inherits Script
 
-    Dim animExtra As TAnimDict
+    Dim animRun As TAnimDict
     Dim animMoveGeneric As TAnimDict
     Dim animProjectile As TAnimDict
     Dim animMeleeFpsB As TAnimDict
@@ -18,24 +18,24 @@ Partial Public Class TFlash
     Dim bFirstRun As Boolean = True
     Dim bSpecialMoveFinished As Boolean = False
     Dim bScriptLoaded As Boolean
-    Dim mTimeScale As Double = 0.5
+    Dim vMaxRamp As Double = 0.5
     Dim mCam As Camera
-    Dim mToggleShowHelper As Keys
-    Dim mPauseKey As Keys
+    Dim walkModeKey As Keys
+    Dim walkModeModifier As Keys
     Dim Ini As CustomIniFile
-    Dim Ini2 As CustomIniFile
-    Dim mMenuCount As Short
-    Dim mFeatureStart As String
+    Dim menusIni As CustomIniFile
+    Dim tickStep As Short
+    Dim currentRunAnim As String
 
     Public mMenu As TMenu
     Public mAttackMode As TMenu
 
-    Shared mySaveFileName As String
+    Shared dataFolder As String
     Dim mySaveFile As String
     Dim myAmmoFile As String
     Dim mySaveText As String
 
-    Shared mGameTime As Short
+    Shared tickCounter As Short
     Dim mControlsTick As Date
 
     ' working with time
@@ -48,12 +48,12 @@ Partial Public Class TFlash
     Dim mPedList As List(Of Integer)
     Dim mainCamPos As Vector3
 
-    Shared TimeLastShoot As Date
+    Shared timeJumpStarted As Date
     Dim timeDPressed As Double = 0
-    Dim timeNoNPCwasNear As Double = 0
-    Dim bMeleeChained As Boolean = False
+    Dim turboPassCount As Double = 0
+    Dim bPedsTracked As Boolean = False
     Dim TimeStartedStealth As Date
-    Shared secsSinceClimbWall As Date
+    Shared timeSlowedStart As Date
     Dim mSlowFactor As Double = 0.1
     Dim mSelectedIndex As Integer = -1
     Dim mStoredSpeed As Double = 0
@@ -63,16 +63,16 @@ Partial Public Class TFlash
     Dim timeListChecked As Date
     Dim mListCheckInterval As Short = 1000
     Dim mSoundNames As New List(Of String)
-    Dim timeLastSound As Date
-    Dim timeLastEffect As Date
-    Dim mEffectHandle As Integer = -1
-    Dim mEffectHandle2 As Integer = -1
-    Dim bCanUseEffect As Boolean = True
-    Dim bCanUseEffect2 As Boolean = True
+    Dim timeNoFire As Date
+    Dim timeNoExplosion As Date
+    Dim windLoopSound As Integer = -1
+    Dim sprintLoopSound As Integer = -1
+    Dim bWindLoopStopped As Boolean = True
+    Dim bSprintLoopStopped As Boolean = True
 
     ' object arrays
     Dim mRayList As New List(Of Integer)
-    Dim storedMeleeRay As Integer = -1
+    Dim waterTrailFx As Integer = -1
     Dim mVomitRay As Integer = -1
     Dim mDrawLineRay As Integer = -1
     Dim mDrawLine As Boolean = False
@@ -85,7 +85,7 @@ Partial Public Class TFlash
     Dim canSwitchDirections As Boolean = True
     Dim timeFreeFallingSet As Date
     Dim mJumpSoundId As Integer = -1
-    Dim bJumpOutOfVehicle As Boolean = False
+    Dim bJumpSoundPlaying As Boolean = False
     Dim timeJumpDirChanged As Date
     Dim mJumpRay As Integer = -1
     Shared trickTargetPos As Vector3
@@ -95,28 +95,28 @@ Partial Public Class TFlash
     Dim trickProgress As Double = 1
     Dim windSoundId As Integer = -1
     Dim trickTargetProp As Prop = Nothing
-    Dim trickDistance As Double = 0
+    Dim trickSpinAngle As Double = 0
     Dim trickStartPos As Vector3
-    Dim trickTimeScale As Double = 1
+    Dim trickSpinSpeed As Double = 1
     Dim trickRayList As New List(Of Integer)
     Dim bTrickCollision As Boolean = True
-    Dim trickTarget As Entity = Nothing
+    Dim targetEntity As Entity = Nothing
     Dim mAttackType As TAttackType = TAttackType.super_melee
-    Dim mQueuedAttacks As New List(Of TSuperPunch)
-    Dim mFinishedAttacks As New List(Of TSuperPunch)
+    Dim superPunches As New List(Of TSuperPunch)
+    Dim superPunchQueue As New List(Of TSuperPunch)
     Dim mMeleeAttacks As New List(Of THelper.TMeleeAttack)
     Shared currentMeleeAttack As THelper.TMeleeAttack
     Dim fireTrapRay As Integer = -1
     Dim fireTrapTimeToDelete As Date
     Dim bStealthActive As Boolean = False
-    Dim TimeStealthCheck As Date
-    Dim bPlayerScoped As Boolean = False
-    Dim mDoubleTapCount As Integer = 0
-    Dim targetPed As Ped = Nothing
+    Dim timeAttackKeyUp As Date
+    Dim bAttackKeyHeld As Boolean = False
+    Dim menuMouseAccum As Integer = 0
+    Dim disarmPed As Ped = Nothing
     Dim bCrouching As Boolean = False
     Dim bFrontRollQuicker As Boolean = False
     Dim raceDisplayed As Boolean = False
-    Dim abortButton As Keys = Keys.R
+    Dim disarmKey As Keys = Keys.R
     Dim minHoldTime As Integer = 500
     Dim maxHoldTime As Integer = 500
     Dim bButtonDir As Boolean = True
@@ -128,9 +128,6 @@ Partial Public Class TFlash
     Dim executionFor As String = ""
     Dim bExecuting As Boolean = False
     Dim timeExecutionStarted As Date
-    Dim jumpCageAttached As Prop = Nothing
-    Dim bCageAttached As Boolean = False
-    Dim cagePos As Vector3
     Dim cam_wall_current As Integer = -1
     Dim cam_wall_initial As Integer = -1
     Dim cam_wall_finish As Integer = -1
@@ -138,37 +135,37 @@ Partial Public Class TFlash
     Dim bFlying As Boolean = False
     Dim bWallRunning As Boolean = False
     Dim wallSpeedMultiply As Double = 1
-    Dim storedVelocities As New List(Of Vector3)
+    Dim lightningTrail As New List(Of Vector3)
     Dim bTimeFrozen As Boolean = False
-    Dim storedObjects As New List(Of Entity)
+    Dim lightningVictims As New List(Of Entity)
     Dim timeFrozenStarted As Date
     Dim bEggHasHit As Boolean = False
     Dim mSpeedFactor As Double = 1
-    Dim mFallMultiplier As Double = 0
-    Dim TimeJump_notPressed As Date
+    Dim speedRamp As Double = 0
+    Dim timeRunModeOn As Date
     Dim timeLeftVehicle As Date
     Dim timeEnteredVehicle As Date
-    Shared TimeDraggingBody As Date
-    Shared timeLastToggle As Date
-    Dim direction_walked As Vector3
-    Dim afterInObject As Date
-    Dim direction_last As Vector3
-    Dim jumpPressed As Boolean = False
-    Shared timeLastWall As Date
-    Dim jumpDeselectPressed As Boolean = False
+    Shared timeLastHit As Date
+    Shared timeLastPedHit As Date
+    Dim wallDirection As Vector3
+    Dim timeLastWallContact As Date
+    Dim wallHitPos As Vector3
+    Dim bWasOnWall As Boolean = False
+    Shared timeLastStep As Date
+    Dim bScreenEffectOn As Boolean = False
     Dim bCanJump As Boolean = True
     Dim resetFullAttack As Boolean = False
     Dim disableCollision As Boolean = False
-    Dim hotkey1 As Keys = Keys.D1
-    Dim hotkey2 As Keys = Keys.D2
-    Dim hotkey3 As Keys = Keys.D3
-    Dim hotkey4 As Keys = Keys.D4
+    Dim superPunchKey As Keys = Keys.D1
+    Dim tornadoKey As Keys = Keys.D2
+    Dim heartAttackKey As Keys = Keys.D3
+    Dim thrownLightningKey As Keys = Keys.D4
     Shared wooshPropModel As Model
     Dim targetPropModel As Model
     Dim mSuits As TSuitClass
     Dim currentSuit As TSuitClass.TSuit = Nothing
     Dim bSuitChanged As Boolean = False
-    Dim useKey As Keys = Keys.E
+    Dim attackModeMenuKey As Keys = Keys.E
     Dim lastTargetPos As Vector3
     Dim maxRange As Double = 200
     Dim eggProp As Prop = Nothing
@@ -198,14 +195,13 @@ Partial Public Class TFlash
     Dim bVehicleJacked As Boolean = False
     Dim vehicleEntryPos As Vector3
     Dim vehicleAnimName As String = ""
-    Dim vehicleEnterDict As String = "veh@truck@mixer@ds@enter_exit"
     Dim vehicleExitDict As String = "veh@truck@mixer@ds@enter_exit"
     Dim jackAnimName As String = "jack_dead_perp"
-    Dim vehicleKey As Keys = Keys.F
-    Dim prevVehicle As Vehicle = Nothing
-    Dim oldSpeedForGlass As Double = 0
-    Dim bCanEnterVehicle As Boolean = True
-    Dim storedEntities As New List(Of Entity)
+    Dim hijackKey As Keys = Keys.F
+    Dim hijackTarget As Vehicle = Nothing
+    Dim wantedBuildUp As Double = 0
+    Dim bSmashVehWindows As Boolean = True
+    Dim smashedEntities As New List(Of Entity)
 
     Shared storedPeds As New List(Of Ped)
     Shared groundPunchHold As TSuperPunch = Nothing
@@ -215,38 +211,38 @@ Partial Public Class TFlash
     Shared bWooshCanPlay As Boolean = True
     Shared bWooshAttached As Boolean = True
     Shared bTrickActive As Boolean = False
-    Shared trickSpeedFactor As Double = 1
-    Shared afterImages As New List(Of TTornadoVictim)
-    Shared mEffectLevel As TRayMode = TRayMode.full
-    Shared showHelper As Boolean = False
-    Shared sharedRayList As New List(Of Integer)
-    Shared meleeAttacks As New List(Of TSuperPunch)
-    Shared bForceRoll As Boolean = False
-    Shared bSpeedToggled As Boolean = False
-    Shared bSlowToggled As Boolean = False
-    Shared bPhaseActive As Boolean = False
+    Shared trickRadiusFactor As Double = 1
+    Shared tornadoVictims As New List(Of TTornadoVictim)
+    Shared mRayMode As TRayMode = TRayMode.full
+    Shared bDisableSmallRayFX As Boolean = False
+    Shared punchHitHandles As New List(Of Integer)
+    Shared tickedSuperPunches As New List(Of TSuperPunch)
+    Shared bAimPressed As Boolean = False
+    Shared bMoveForward As Boolean = False
+    Shared bMoveRight As Boolean = False
+    Shared bMoveLeft As Boolean = False
     Shared bVortexActive As Boolean = False
     Shared trackedPeds As New List(Of TTrackedPed)
-    Shared wakeUpSpeed As Double = 1
+    Shared handRayLength As Double = 1
     Shared hitPeds As New List(Of Ped)
-    Shared GlobalWallSpeed As Double = 1
-    Shared bSlowed As Boolean = False
-    Shared hiddenPos As Vector3 = Vector3.WorldDown * 1000.0F
+    Shared speedAmountCoef As Double = 1
+    Shared bOnWall As Boolean = False
+    Shared groundTarget As Vector3 = Vector3.WorldDown * 1000.0F
     Shared mSpeedMode As TSpeedMode = TSpeedMode.low
-    Shared trailAlpha As Integer = 255
-    Shared trailLength As Integer = 100
-    Shared trailWidth As Integer = 50
-    Shared CustomCamsList As New List(Of TBoneTrail)
-    Shared racingBike As Vehicle = Nothing
-    Shared DoWallrunSpeedMultiply As Double = 0.1
+    Shared rayColorR As Integer = 255
+    Shared rayColorG As Integer = 100
+    Shared rayColorB As Integer = 50
+    Shared boneTrails As New List(Of TBoneTrail)
+    Shared playerVehicle As Vehicle = Nothing
+    Shared timeScaleDesired As Double = 0.1
 
     Private Sub loadAnimations()
-        THelper.checkAnimSetLoaded(dc, "move_m@generic")
-        THelper.checkAnimSetLoaded(dg, "melee@unarmed@streamed_core_fps")
-        THelper.checkAnimSetLoaded(de, "melee@unarmed@streamed_core_fps")
-        THelper.checkAnimSetLoaded(animDictCombat1, "weapons@projectile@")
-        THelper.checkAnimSetLoaded(df, "dead@fall")
-        THelper.checkAnimSetLoaded(animDictStealth1, "melee@knife@streamed_core")
+        THelper.checkAnimSetLoaded(animMoveGeneric, "move_m@generic")
+        THelper.checkAnimSetLoaded(animMeleeFps, "melee@unarmed@streamed_core_fps")
+        THelper.checkAnimSetLoaded(animMeleeFpsB, "melee@unarmed@streamed_core_fps")
+        THelper.checkAnimSetLoaded(animProjectile, "weapons@projectile@")
+        THelper.checkAnimSetLoaded(animDeadFall, "dead@fall")
+        THelper.checkAnimSetLoaded(animKnife, "melee@knife@streamed_core")
         THelper.checkAnimSetLoaded(animSkydive, "skydive@parachute@")
     End Sub
 
@@ -271,15 +267,15 @@ Partial Public Class TFlash
         myAmmoFile = "The Flash v1.0.4 by PelriRia"
         mySaveFile = "TFlash"
         mySaveText = "xxxxxxxxxx"
-        dt = ".\scripts\The Flash Files\"
+        dataFolder = ".\scripts\The Flash Files\"
         mControlsTick = Now
-        dm = Keys.N
-        dn = Keys.LControlKey
-        dr = 5
+        walkModeKey = Keys.N
+        walkModeModifier = Keys.LControlKey
+        tickStep = 5
         bFirstRun = True
-        B9AAA = 0
-        scubaExtraAnim = ""
-        dc = Nothing
+        tickCounter = 0
+        currentRunAnim = ""
+        animMoveGeneric = Nothing
         mCam = Nothing
         bSpecialMoveFinished = False
         bScriptLoaded = False
@@ -295,7 +291,7 @@ Partial Public Class TFlash
     ''' </summary>
     Private Sub UpdateMainCamera()
         Dim viewMode As Integer = Native.Function.Call(Of Integer)(Hash.GET_FOLLOW_PED_CAM_VIEW_MODE)
-        Dim camWantToChange As Boolean = viewMode = 4 OrElse im = TSpeedMode.low OrElse isPowerBusy()
+        Dim camWantToChange As Boolean = viewMode = 4 OrElse mSpeedMode = TSpeedMode.low OrElse isPowerBusy()
         If camWantToChange Then
             DestroySpecialCamera()
         Else
@@ -329,8 +325,8 @@ Partial Public Class TFlash
             mControlsTick = Now
 
             ' Afterdisplay
-            If Ini2.settingsGetString("menu", "display", "", True) = THelper.getScriptname() Then
-                Ini2.WriteINI("menu", "display", "")
+            If menusIni.settingsGetString("menu", "display", "", True) = THelper.getScriptname() Then
+                menusIni.WriteINI("menu", "display", "")
                 ' Both menus are closed first so that only the main menu is left open.
                 mAttackMode.closeMenu()
                 mMenu.closeMenu()
@@ -352,7 +348,7 @@ Partial Public Class TFlash
 
     Private Sub doAllMeleeAttacksTick()
         Dim a As TSuperPunch
-        For Each a In gi
+        For Each a In tickedSuperPunches
             a.tick()
         Next
 
@@ -361,7 +357,7 @@ Partial Public Class TFlash
         ' restarts from that moment.
         If groundPunchHold IsNot Nothing AndAlso groundPunchHold.bAttacking = False Then
             groundPunchHold = Nothing
-            dy = Now
+            TimeCombo = Now
         End If
         meleeAttackTick()
         THelper.meleeAttacksTick()
@@ -388,9 +384,9 @@ Partial Public Class TFlash
         mRayList.Clear()
         ' A handle of -1 means no effect is running; each handle is reset to -1 after stopping so
         ' a second cleanup skips it.
-        If Not storedMeleeRay = -1 Then
-            THelper.ptfx_stop(storedMeleeRay)
-            storedMeleeRay = -1
+        If Not waterTrailFx = -1 Then
+            THelper.ptfx_stop(waterTrailFx)
+            waterTrailFx = -1
         End If
         If Not mVomitRay = -1 Then
             THelper.ptfx_stop(mVomitRay)
@@ -405,7 +401,7 @@ Partial Public Class TFlash
             fireTrapRay = -1
         End If
         Dim customCam As TBoneTrail
-        For Each customCam In C30A1
+        For Each customCam In boneTrails
             customCam.stopRay()
         Next
     End Sub
@@ -413,45 +409,45 @@ Partial Public Class TFlash
     Private Sub jumpFreeFallTick()
         Dim MaxFreeFallSpeed As Double
         Dim UMult As Double
-        hw = Now
-        B8AAA = 1
-        hv = 1
+        timeRunModeOn = Now
+        vMaxRamp = 1
+        speedRamp = 1
         ' The player's velocity is overwritten every tick with jumpDirection, so gravity comes
         ' only from the Z changes below.
-        Game.Player.Character.Velocity = fh
+        Game.Player.Character.Velocity = jumpDirection
 
         Dim jumpButtonPressed As Boolean = THelper.isButtonPressed(THelper.controls.INPUT_JUMP)
         Dim DMod As Int32 = 10
         ' Once set here, canSwitchDirections stays true for this tick: jump released, more than
         ' 500 ms since free fall was set, or low speed mode.
-        If Not jumpButtonPressed OrElse Now.Subtract(fj).TotalMilliseconds > 500 OrElse im = TSpeedMode.low Then
+        If Not jumpButtonPressed OrElse Now.Subtract(timeFreeFallingSet).TotalMilliseconds > 500 OrElse mSpeedMode = TSpeedMode.low Then
             canSwitchDirections = True
         End If
         If Not jumpButtonPressed OrElse canSwitchDirections Then
             ' Downward speed grows each tick until Z passes -1000. In low mode with
-            ' GlobalWallSpeed 1 the step is 10 * 0.75 = 7.5; it is 15 in med and 25 in high.
-            If fh.Z > -1000 Then
-                If im = TSpeedMode.med Then
+            ' speedAmountCoef 1 the step is 10 * 0.75 = 7.5; it is 15 in med and 25 in high.
+            If jumpDirection.Z > -1000 Then
+                If mSpeedMode = TSpeedMode.med Then
                     DMod = 15
-                ElseIf im = TSpeedMode.high Then
+                ElseIf mSpeedMode = TSpeedMode.high Then
                     DMod = 25
                 End If
-                If im <= TSpeedMode.low Then
-                    fh.Z -= (DMod * B20AA * 0.75)
+                If mSpeedMode <= TSpeedMode.low Then
+                    jumpDirection.Z -= (DMod * speedAmountCoef * 0.75)
                 Else
-                    fh.Z -= (DMod * B20AA)
+                    jumpDirection.Z -= (DMod * speedAmountCoef)
                 End If
             End If
         End If
 
-        If Not THelper.anim_isPlayingPedAnim(df.dict, "dead_fall_up", 1) Then
+        If Not THelper.anim_isPlayingPedAnim(animDeadFall.dict, "dead_fall_up", 1) Then
             If THelper.timeSinceLastAnimPlay() > 100 Then
-                THelper.anim_playPedAnim(df.dict, "dead_fall_up", 100 * B20AA, animFlags.SecondaryNoInterruption, False)
+                THelper.anim_playPedAnim(animDeadFall.dict, "dead_fall_up", 100 * speedAmountCoef, animFlags.SecondaryNoInterruption, False)
             End If
         Else
             ' Exact matches remap the wall-run multiplier: 0.2 becomes 1, 0.1 becomes 2 and 0.0
             ' becomes 10; any other value is used unchanged.
-            UMult = jc
+            UMult = timeScaleDesired
             If UMult = 0.2 Then
                 UMult = 1
             ElseIf UMult = 0.1 Then
@@ -460,9 +456,9 @@ Partial Public Class TFlash
                 UMult = 10
             End If
             ' Example: with the default 0.1, UMult is 2, MaxFreeFallSpeed is 1 and the fall
-            ' animation plays at 15 * GlobalWallSpeed.
+            ' animation plays at 15 * speedAmountCoef.
             MaxFreeFallSpeed = 0.5 * UMult
-            THelper.anim_setAnimSpeed(df.dict, "dead_fall_up", 15 * MaxFreeFallSpeed * B20AA)
+            THelper.anim_setAnimSpeed(animDeadFall.dict, "dead_fall_up", 15 * MaxFreeFallSpeed * speedAmountCoef)
         End If
     End Sub
 
@@ -473,8 +469,8 @@ Partial Public Class TFlash
         Dim camDirection As Vector3
         Dim distance As Double
         If Not THelper.Exists(wooshProp) Then
-            ' Creation is tried only when mGameTime is a multiple of 200, not on every tick.
-            If B9AAA Mod 200 = 0 Then
+            ' Creation is tried only when tickCounter is a multiple of 200, not on every tick.
+            If tickCounter Mod 200 = 0 Then
                 wooshProp = World.CreateProp(wooshPropModel, THelper.getCreationPos(15, 15), False, False)
             End If
         Else
@@ -483,14 +479,14 @@ Partial Public Class TFlash
             camDirection = Vector3.Normalize(Game.Player.Character.GetOffsetFromWorldCoords(GameplayCamera.Position))
             distance = 45
             If speedMode = CType(-1, TSpeedMode) Then
-                speedMode = im
+                speedMode = mSpeedMode
             End If
             If speedMode = TSpeedMode.med Then
                 distance = 30
             ElseIf speedMode = TSpeedMode.high Then
                 distance = 20
             End If
-            If fq Then
+            If bTrickActive Then
                 distance = 10
             End If
             ' The hidden prop sits 60% of the distance along the camera direction, which gives 27,
@@ -530,35 +526,35 @@ Partial Public Class TFlash
     ''' frozen prop that marks the trick target.
     ''' </summary>
     Private Sub startTrick(ByVal target As Entity)
-        fq = True
-        fs = Now
+        bTrickActive = True
+        timeTrickStarted = Now
         trickStartPos = Game.Player.Character.Position
         Dim camDirection As Vector3 = GameplayCamera.Direction
         camDirection.Z = 0
         ' Z is zeroed but the vector is not normalized again, so the camera sits less than 8 units
         ' back when the gameplay camera is pitched.
         Dim camPos As Vector3 = GameplayCamera.Position - camDirection * 8.0F
-        fu = World.CreateCamera(camPos, GameplayCamera.Rotation, 50)
+        trickCam = World.CreateCamera(camPos, GameplayCamera.Rotation, 50)
         Dim afterImage As TTornadoVictim
         Dim targetDirection As Vector3
         Dim heading As Double
         Dim propRotation As Vector3
         If THelper.Exists(target) Then
-            fr = target.Position
+            trickTargetPos = target.Position
             afterImage = New TTornadoVictim(target, False)
-            If fu IsNot Nothing Then
-                fu.Direction = Vector3.Normalize(target.Position + Vector3.WorldUp - fu.Position)
+            If trickCam IsNot Nothing Then
+                trickCam.Direction = Vector3.Normalize(target.Position + Vector3.WorldUp - trickCam.Position)
             End If
         Else
-            fr = Game.Player.Character.Position
-            If fu IsNot Nothing Then
-                fu.Direction = Vector3.Normalize(fr + Vector3.WorldUp - fu.Position)
+            trickTargetPos = Game.Player.Character.Position
+            If trickCam IsNot Nothing Then
+                trickCam.Direction = Vector3.Normalize(trickTargetPos + Vector3.WorldUp - trickCam.Position)
             End If
         End If
         Game.Player.Character.Task.ClearAllImmediately()
         trickSpeed = 5
-        THelper.anim_playPedAnim(dc.dict, "sprint", 50, animFlags.SecondaryNoInterruption, False)
-        BFAAA = 1
+        THelper.anim_playPedAnim(animMoveGeneric.dict, "sprint", 50, animFlags.SecondaryNoInterruption, False)
+        trickProgress = 1
         ' A sound ID is fetched only while none is held; the sound plays only if the ID came back
         ' positive.
         If windSoundId < 1 Then
@@ -568,8 +564,8 @@ Partial Public Class TFlash
             THelper.playSoundFromEntity(windSoundId, "Helicopter_Wind", Game.Player.Character, "BASEJUMPS_SOUNDS")
         End If
         THelper.setCollision(Game.Player.Character, True, True)
-        ga = True
-        gb = 1
+        bTrickCollision = True
+        trickRadiusFactor = 1
         trickTargetProp = World.CreateProp(targetPropModel, THelper.getCreationPos(15, 15), False, False)
         ' The short wait gives the new prop time to exist before the Exists check.
         Wait(10)
@@ -578,13 +574,13 @@ Partial Public Class TFlash
             trickTargetProp.IsVisible = False
             ' Attaching at the player-relative offset of the target, then detaching, leaves the
             ' prop at the target's world position.
-            trickTargetProp.AttachTo(Game.Player.Character, 0, Game.Player.Character.GetOffsetFromWorldCoords(fr), Vector3.Zero)
+            trickTargetProp.AttachTo(Game.Player.Character, 0, Game.Player.Character.GetOffsetFromWorldCoords(trickTargetPos), Vector3.Zero)
             ' Each zero wait lets the game apply the attach and the detach before the next step.
             Wait(0)
             trickTargetProp.Detach()
             Wait(0)
             trickTargetProp.FreezePosition = True
-            targetDirection = Vector3.Normalize(fr - Game.Player.Character.Position)
+            targetDirection = Vector3.Normalize(trickTargetPos - Game.Player.Character.Position)
             ' The prop faces 35 degrees off the direction toward the target; X and Y rotation are
             ' zeroed so only the yaw applies.
             heading = THelper.directionToHeading(targetDirection) - 35
@@ -594,7 +590,7 @@ Partial Public Class TFlash
             trickTargetProp.Rotation = propRotation
             ' From here on the trick aims 1.5 units above the placed prop, not at the raw target
             ' position.
-            fr = trickTargetProp.Position + Vector3.WorldUp * 1.5F
+            trickTargetPos = trickTargetProp.Position + Vector3.WorldUp * 1.5F
             THelper.setCollision(trickTargetProp, False, True)
             trickTargetProp.FreezePosition = True
             trickTargetProp.IsVisible = False
@@ -606,7 +602,7 @@ Partial Public Class TFlash
     ''' time scale and alpha.
     ''' </summary>
     Private Sub endTrick()
-        fq = False
+        bTrickActive = False
         Dim rayId As Integer
         For Each rayId In trickRayList
             THelper.ptfx_stop(rayId)
@@ -627,29 +623,29 @@ Partial Public Class TFlash
             End If
         Catch ex As Exception
         End Try
-        THelper.anim_stopPedAnim(dc.dict, "sprint", 100)
+        THelper.anim_stopPedAnim(animMoveGeneric.dict, "sprint", 100)
         stopAllRays()
         stopWooshSound()
         Dim afterImage As TTornadoVictim
-        For Each afterImage In gc
+        For Each afterImage In tornadoVictims
             afterImage.finish()
         Next
         ' Every after-image is finished before the shared list is cleared.
-        gc.Clear()
+        tornadoVictims.Clear()
         TimeSpecialMoveEnded = Now
         bSpecialMoveFinished = True
         Game.Player.Character.Velocity = Vector3.Zero
         Native.Function.Call(CType(1028689870813569457UL, Hash), Game.Player.Character, 80.0)
         ' Rendering goes back to the game camera before trickCam is destroyed.
         World.RenderingCamera = Nothing
-        If fu IsNot Nothing Then
-            fu.Destroy()
-            fu = Nothing
+        If trickCam IsNot Nothing Then
+            trickCam.Destroy()
+            trickCam = Nothing
         End If
         Game.TimeScale = 1
         Game.Player.Character.ResetAlpha()
         THelper.stopSound(windSoundId)
-        fy = 1
+        trickSpinSpeed = 1
     End Sub
 
 End Class
