@@ -98,7 +98,7 @@ Partial Public Class TFlash
                             If THelper.Exists(ent) AndAlso ent.Handle <> Game.Player.Character.Handle AndAlso ent.Handle <> trickTargetProp.Handle AndAlso Not (THelper.Exists(playerVehicle) AndAlso ent.Handle = playerVehicle.Handle) Then
                                 ' The instance is not kept here; only the constructor's work is
                                 ' used.
-                                Dim tg As New TTornadoVictim(ent, True)
+                                Dim victim As New TTornadoVictim(ent, True)
                             End If
                         Catch
 
@@ -208,24 +208,24 @@ Partial Public Class TFlash
 
     Private Sub boneTrailsTick()
         bTrailsOn = True
-        ' Runs only while boneTrails is empty. tsf is overwritten on each line and nothing here adds to
+        ' Runs only while boneTrails is empty. trail is overwritten on each line and nothing here adds to
         ' boneTrails, so only the constructors' own effects count.
         If boneTrails.Count = 0 Then
-            Dim tsf As New TBoneTrail(&H796E, Vector3.RelativeRight * 0.1F)
-            tsf = New TBoneTrail(&HCC4D, Nothing)
-            tsf = New TBoneTrail(&H3779, Nothing)
-            tsf = New TBoneTrail(&HDEAD, Nothing)
-            tsf = New TBoneTrail(&H49D9, Nothing)
-            tsf = New TBoneTrail(&H9D4D, Nothing)
-            tsf = New TBoneTrail(&HB1C5, Nothing)
-            tsf = New TBoneTrail(&H6E5C, Nothing)
-            tsf = New TBoneTrail(&HEEEB, Nothing)
-            tsf = New TBoneTrail(&H9000, Nothing)
-            tsf = New TBoneTrail(&HF9BB, Nothing)
+            Dim trail As New TBoneTrail(&H796E, Vector3.RelativeRight * 0.1F)
+            trail = New TBoneTrail(&HCC4D, Nothing)
+            trail = New TBoneTrail(&H3779, Nothing)
+            trail = New TBoneTrail(&HDEAD, Nothing)
+            trail = New TBoneTrail(&H49D9, Nothing)
+            trail = New TBoneTrail(&H9D4D, Nothing)
+            trail = New TBoneTrail(&HB1C5, Nothing)
+            trail = New TBoneTrail(&H6E5C, Nothing)
+            trail = New TBoneTrail(&HEEEB, Nothing)
+            trail = New TBoneTrail(&H9000, Nothing)
+            trail = New TBoneTrail(&HF9BB, Nothing)
         End If
 
-        For Each tsf As TBoneTrail In boneTrails
-            tsf.tick()
+        For Each trail As TBoneTrail In boneTrails
+            trail.tick()
         Next
     End Sub
 
@@ -271,24 +271,24 @@ Partial Public Class TFlash
     Private Sub startSuperPunch()
         ' The two throws are built once and are also registered in tickedSuperPunches.
         If superPunches.Count = 0 Then
-            Dim tis As New TSuperPunch
-            tis.animDict = animMeleeFps.dict
-            tis.anim = "heavy_punch_a"
-            tis.chargeTime = 0.244
-            tis.hitTime = 0.369
-            tis.endTime = 0.6
-            superPunches.Add(tis)
-            tickedSuperPunches.Add(tis)
-            tis = New TSuperPunch
-            tis.animDict = animMeleeFps.dict
-            tis.anim = "plyr_psycho_front_takedown_b"
-            tis.chargeTime = 0.1895
-            tis.hitTime = 0.2798
-            tis.endTime = 0.449
-            tis.animSpeedForHit = 1
-            tis.animTimeAmountForHit = 0.03
-            superPunches.Add(tis)
-            tickedSuperPunches.Add(tis)
+            Dim punch As New TSuperPunch
+            punch.animDict = animMeleeFps.dict
+            punch.anim = "heavy_punch_a"
+            punch.chargeTime = 0.244
+            punch.hitTime = 0.369
+            punch.endTime = 0.6
+            superPunches.Add(punch)
+            tickedSuperPunches.Add(punch)
+            punch = New TSuperPunch
+            punch.animDict = animMeleeFps.dict
+            punch.anim = "plyr_psycho_front_takedown_b"
+            punch.chargeTime = 0.1895
+            punch.hitTime = 0.2798
+            punch.endTime = 0.449
+            punch.animSpeedForHit = 1
+            punch.animTimeAmountForHit = 0.03
+            superPunches.Add(punch)
+            tickedSuperPunches.Add(punch)
         End If
 
         If superPunchQueue.Count = 0 Then
@@ -302,16 +302,16 @@ Partial Public Class TFlash
             Loop
         End If
 
-        Dim tis2 As TSuperPunch = superPunchQueue(0)
+        Dim nextPunch As TSuperPunch = superPunchQueue(0)
         superPunchQueue.RemoveAt(0)
         ' Force follows speed: velocity / 700, clamped to 0.2..1. At 350 it is 0.5; at 70 it rises
         ' to the 0.2 floor.
-        tis2.forceCoef = System.Math.Max(0.2, System.Math.Min(1, Game.Player.Character.Velocity.Length / 700))
-        If tis2.attack(targetEntity) Then
+        nextPunch.forceCoef = System.Math.Max(0.2, System.Math.Min(1, Game.Player.Character.Velocity.Length / 700))
+        If nextPunch.attack(targetEntity) Then
             ' Picks charge_1 to charge_3. The sound plays and groundPunchHold is set only when attack accepts
             ' the target.
             THelper.play3DSound(dataFolder & "charge_" & rnd.Next(1, 4) & ".wav", GameplayCamera.Position, False, True, 1, 25, 10000, 100)
-            groundPunchHold = tis2
+            groundPunchHold = nextPunch
         End If
     End Sub
 
@@ -572,8 +572,7 @@ Partial Public Class TFlash
                     Else
                         Return
                     End If
-                    Dim a As Boolean = bUsingController
-                    If a Then
+                    If bUsingController Then
                         THelper.drawTextWithRect("A - Disarm target", 0.91, 0.9, 1)
                     Else
                         THelper.drawTextWithRect(disarmKey.ToString & " - Disarm target", 0.91, 0.9, 1)

@@ -151,15 +151,15 @@ Partial Public Class TFlash
 
         ' This is a 5 cm sideways offset, perpendicular to the heading of lightningDirection. It makes the trail
         ' draw as three parallel strands for d = -1, 0 and 1.
-        Dim plasma As Vector3 = (HeadingToDirection(directionToHeading(lightningDirection) + 90) + Vector3.WorldUp * (0.5 - rnd.NextDouble) * 0.01) * 0.05, d1, d2 As Vector3
+        Dim strandOffset As Vector3 = (HeadingToDirection(directionToHeading(lightningDirection) + 90) + Vector3.WorldUp * (0.5 - rnd.NextDouble) * 0.01) * 0.05, d1, d2 As Vector3
         If Not bDisableSmallRayFX Then
             For d As Integer = -1 To 1
                 ' With fewer than two trail points this range is empty, which keeps lightningTrail(f1 + 1)
                 ' inside the list.
                 Dim fDist As Double = lightningTrail.Count - 2
                 For f1 As Short = 0 To fDist
-                    d1 = lightningTrail(f1) + plasma * d
-                    d2 = lightningTrail(f1 + 1) + plasma * d
+                    d1 = lightningTrail(f1) + strandOffset * d
+                    d2 = lightningTrail(f1 + 1) + strandOffset * d
                     initLines = 10
                     For i As Short = 1 To initLines
                         If System.Math.Abs(i / initLines - 0.5) < 0.1 Then
@@ -172,9 +172,9 @@ Partial Public Class TFlash
                     If initLines < 1 Then initLines = 2
                     ' Only the centre strand sprouts the 4 to 6 short forks, bent along lightningDirection.
                     If d = 0 Then
-                        Dim heh As Vector3 = lightningDirection.Around(0.1)
+                        Dim forkDir As Vector3 = lightningDirection.Around(0.1)
                         For i2 As Integer = 0 To rnd.Next(3, 6)
-                            d2 += heh.Around(0.2) * 0.1
+                            d2 += forkDir.Around(0.2) * 0.1
                             initLines = 5
                             For s As Short = 1 To initLines
                                 If System.Math.Abs(s / initLines - 0.5) < 0.1 Then

@@ -498,10 +498,10 @@ skipCapsuleStuff:
                         Else
                             timeNoExplosion = Now
                         End If
-                        Dim player_vec2 As Vector3 = Game.Player.Character.Position
+                        Dim playerPos As Vector3 = Game.Player.Character.Position
 
                         'fire near the player
-                        If Native.Function.Call(Of Integer)(Hash.GET_NUMBER_OF_FIRES_IN_RANGE, player_vec2.X, player_vec2.Y, player_vec2.Z, 1.5) > 0 Then
+                        If Native.Function.Call(Of Integer)(Hash.GET_NUMBER_OF_FIRES_IN_RANGE, playerPos.X, playerPos.Y, playerPos.Z, 1.5) > 0 Then
                             If Now.Subtract(timeNoFire).TotalMilliseconds > 3000 Then damagePed(Game.Player.Character, 3, 1)
                         Else
                             timeNoFire = Now
@@ -511,9 +511,9 @@ skipCapsuleStuff:
                     ' lastTargetPos is the aim point: the first hit within 50 m along the camera, or the
                     ' point 50 m out.
                     lastTargetPos = GameplayCamera.Position + (GameplayCamera.Direction * 50.0F)
-                    Dim result_belowVehs As RaycastResult = World.Raycast(GameplayCamera.Position, lastTargetPos, IntersectOptions.Everything, Game.Player.Character)
-                    If result_belowVehs.DitHitAnything Then
-                        lastTargetPos = result_belowVehs.HitCoords
+                    Dim aimRay As RaycastResult = World.Raycast(GameplayCamera.Position, lastTargetPos, IntersectOptions.Everything, Game.Player.Character)
+                    If aimRay.DitHitAnything Then
+                        lastTargetPos = aimRay.HitCoords
                     End If
                     Dim timeSinceDeath As Double = Native.Function.Call(Of Integer)(Hash.GET_TIME_SINCE_LAST_DEATH)
                     Dim timeSinceArrest As Double = Native.Function.Call(Of Integer)(Hash.GET_TIME_SINCE_LAST_ARREST)
@@ -532,11 +532,10 @@ skipCapsuleStuff:
 
                     Dim _isRagdoll As Boolean = Game.Player.Character.IsRagdoll OrElse Game.Player.Character.IsGettingUp
                     Dim _aimingHeavyWeapon As Boolean = bAimPressed
-                    Dim _itExists As Boolean = Exists(playerVehicle)
-                    Dim _itVehicle As Vehicle = playerVehicle
+                    Dim _inVehicle As Boolean = Exists(playerVehicle)
 
 
-                    If _isRagdoll OrElse Not Game.Player.Character.IsAlive OrElse Not Game.Player.CanControlCharacter OrElse timeSinceDeath < 2000 OrElse timeSinceArrest < 2000 OrElse _itExists Then
+                    If _isRagdoll OrElse Not Game.Player.Character.IsAlive OrElse Not Game.Player.CanControlCharacter OrElse timeSinceDeath < 2000 OrElse timeSinceArrest < 2000 OrElse _inVehicle Then
                         toggleMode()
                         Exit Sub
                     End If
@@ -733,7 +732,7 @@ skipCapsuleStuff:
                     End If
 
                     Dim _isMoving As Boolean = Not noPunchRunning()
-                    If Not ((Not bCanChangeCamPitch AndAlso (Not usingController() OrElse Not bSprintPressed)) OrElse _isMoving OrElse _itExists) Then
+                    If Not ((Not bCanChangeCamPitch AndAlso (Not usingController() OrElse Not bSprintPressed)) OrElse _isMoving OrElse _inVehicle) Then
 
                         headingOffset += (headingOffsetTarget - headingOffset) * 0.5
 
@@ -934,7 +933,7 @@ skipCapsuleStuff:
                             ' Subtracting headingOffset cancels the heading offset added to the character, so
                             ' movement stays aligned with the camera.
                             _rot.Z = CSng(_rot.Z - headingOffset)
-                            If Not _itExists Then
+                            If Not _inVehicle Then
                                 ' Velocity is runSpeed × vMaxRamp × speedRamp × speedAmountCoef. vMaxRamp ramps by 0.01 per
                                 ' pass up to 1.
                                 Game.Player.Character.Velocity = (RotationToDirection(_rot) * CSng(runSpeed) * CSng(vMaxRamp) * CSng(speedRamp) * CSng(speedAmountCoef))
@@ -963,7 +962,7 @@ skipCapsuleStuff:
                         End If
                     End If
 
-                    If Not bCanChangeCamPitch OrElse _isMoving OrElse _itExists Then _preferedAnim = ""
+                    If Not bCanChangeCamPitch OrElse _isMoving OrElse _inVehicle Then _preferedAnim = ""
 
                     If _preferedAnim = "" OrElse _preferedAnim = "idle" Then
                         If currentRunAnim <> "" Then

@@ -193,7 +193,7 @@ Partial Public Class TFlash
             tickCounter += tickStep
             If tickCounter > 1000 Then
                 tickCounter = 0
-                THelper.avoidEthernalLoading()
+                THelper.avoidEternalLoading()
             End If
             playerVehicle = Game.Player.Character.CurrentVehicle
             bUsingController = THelper.usingController()

@@ -7,16 +7,9 @@ Imports GTA.Math
 Partial Public Class TFlash
     Inherits Script
 
-#Region "Vars"
-
-#End Region
+    Private bulletWeaponHash As Integer = -1
 
 #Region "Hijack"
-
-    Private bulletWeaponHash As Integer = -1
-#End Region
-
-#Region "Class Init"
 
     Private Sub hijackTick()
         If Exists(TFlash.playerVehicle) Then
@@ -78,7 +71,7 @@ Partial Public Class TFlash
                 drawTextWithRect(hijackKey.ToString() + " - Hijack", 0.91, 0.938, 1.0)
                 If _iskeyPressed(hijackKey) OrElse (bUsingController AndAlso isButtonJustPressed(controls.INPUT_ENTER)) Then
 
-                    Dim fg3 As Boolean = False
+                    Dim bAirborneTarget As Boolean = False
                     If bRunMode Then
                         toggleMode()
                     End If
@@ -97,9 +90,9 @@ Partial Public Class TFlash
                     Game.TimeScale = 0.2
 
                     If (veh.Model.IsHelicopter OrElse veh.Model.IsPlane) AndAlso veh.IsInAir Then
-                        fg3 = True
+                        bAirborneTarget = True
                     End If
-                    If fg3 Then
+                    If bAirborneTarget Then
                         anim_playPedAnim(animDeadFall.dict, "dead_fall_up", 30, animFlags.CancelableWithMovement, False)
                         play3DSound(dataFolder & "boom2.wav", GameplayCamera.Position, False, True, 1, 25, 10000, 100)
                     Else
@@ -115,7 +108,7 @@ Partial Public Class TFlash
                     ' point is recomputed every pass because the vehicle can keep moving.
                     Do While Game.Player.Character.Position.DistanceTo(vExtDoorPos) > 1
                         getDoorPositions(veh, vExtDoorPos, vIntDoorPos)
-                        If Not fg3 Then
+                        If Not bAirborneTarget Then
                             ' Ground targets are snapped to ground height plus 1, so the run stays
                             ' level. Airborne aircraft are approached directly in 3D at double
                             ' speed.
@@ -125,13 +118,13 @@ Partial Public Class TFlash
 
                         Game.Player.Character.Heading = directionToHeading((vExtDoorPos - Game.Player.Character.Position).Normalized)
 
-                        If fg3 Then
+                        If bAirborneTarget Then
                             Game.Player.Character.Velocity = (vExtDoorPos - Game.Player.Character.Position).Normalized * 250
                         Else
                             Game.Player.Character.Velocity = (vExtDoorPos - Game.Player.Character.Position).Normalized * 125
                         End If
                         Wait(10)
-                        If fg3 Then
+                        If bAirborneTarget Then
                             anim_setAnimSpeed(animDeadFall.dict, "dead_fall_up", 5)
                         Else
                             anim_setAnimSpeed(animMoveGeneric.dict, "sprint", 15)
@@ -144,7 +137,7 @@ Partial Public Class TFlash
                     setCollision(Game.Player.Character, True, True)
                     Game.TimeScale = 1
 
-                    If fg3 Then
+                    If bAirborneTarget Then
                         anim_stopPedAnim(animDeadFall.dict, "dead_fall_up", 2)
                     Else
                         anim_stopPedAnim(animMoveGeneric.dict, "sprint", 2)
@@ -272,7 +265,7 @@ Partial Public Class TFlash
 
 #End Region
 
-#Region "Bullet Markers"
+#Region "Hostile markers"
 
     Private Sub drawHostileMarkers()
         For Each i As Ped In storedPeds
@@ -293,7 +286,7 @@ Partial Public Class TFlash
 
 #End Region
 
-#Region "Headshot Vehicle Wheels"
+#Region "Knock down peds ahead"
 
     Private Sub knockDownPedsAhead()
         Try
@@ -313,7 +306,7 @@ Partial Public Class TFlash
 
 #End Region
 
-#Region "Melee CloseCombat"
+#Region "Smash through"
 
     Private Sub smashThroughTick()
         If Not bSmashVehWindows Then
@@ -393,7 +386,7 @@ Partial Public Class TFlash
 
 #End Region
 
-#Region "Class Members"
+#Region "Tornado victim"
 
     Partial Private Class TTornadoVictim
         Public ent As Entity
@@ -424,9 +417,9 @@ Partial Public Class TFlash
 
                 ' The entity is registered in tornadoVictims once per handle. On a duplicate the constructor
                 ' returns before tornadoVictims.Add, so this instance stays unregistered.
-                For Each _tGScrip As TTornadoVictim In tornadoVictims
+                For Each other As TTornadoVictim In tornadoVictims
                     Try
-                        If Exists(_tGScrip.ent) AndAlso _tGScrip.ent.Handle = ent.Handle Then
+                        If Exists(other.ent) AndAlso other.ent.Handle = ent.Handle Then
                             Return
                         End If
                     Catch

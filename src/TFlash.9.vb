@@ -122,8 +122,8 @@ Public Partial Class TFlash
                                 ptfx_triggerOnPedBone(ent, Bone.SKEL_L_Foot, "scr_rotor_blade_blood", "scr_trevor2", Nothing, Nothing, 1)
                                 ptfx_triggerOnPedBone(ent, Bone.SKEL_ROOT, "scr_trev4_747_blood_impact", "scr_solomon3", Nothing, Nothing, 1)
 
-                                applyPedBloogDamage(ent, "BigRunOverByVehicle")
-                                applyPedBloogDamage(ent, "Car_Crash_Heavy")
+                                applyPedBloodDamage(ent, "BigRunOverByVehicle")
+                                applyPedBloodDamage(ent, "Car_Crash_Heavy")
                                 damagePed(ent, 50, 1)
                             End If
                         End If

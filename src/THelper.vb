@@ -520,7 +520,7 @@ Public Module THelper
         If isPed(ped) Then nat(Hash.APPLY_DAMAGE_TO_PED, ped, CInt(amount * mult), False, 0, WeaponHash.Unarmed)
     End Sub
 
-    Public Sub applyPedBloogDamage(ped As Entity, pack As String)
+    Public Sub applyPedBloodDamage(ped As Entity, pack As String)
         If isPed(ped) Then nat(Hash.APPLY_PED_DAMAGE_PACK, ped, pack, 0.0, 1.0)
     End Sub
 
@@ -630,7 +630,7 @@ Public Module THelper
 
     ' Requests again every anim dictionary and effect asset the game has streamed out, so later
     ' plays never wait on a load.
-    Public Sub avoidEthernalLoading()
+    Public Sub avoidEternalLoading()
         For Each d In animDicts
             If Not nat(Of Boolean)(Hash.HAS_ANIM_DICT_LOADED, d) Then nat(Hash.REQUEST_ANIM_DICT, d)
         Next
@@ -684,7 +684,7 @@ Public Module THelper
                 bStarted = True
                 If isPed(ent) Then
                     If Not isPlayer(ent) Then setPedToRagdoll(ent, 1000 + timeKeepForce, 1000 + timeKeepForce, 0, True, True, False)
-                    If bSpawnBlood Then applyPedBloogDamage(ent, "BigHitByVehicle")
+                    If bSpawnBlood Then applyPedBloodDamage(ent, "BigHitByVehicle")
                     If bPlayPedMeshSound Then playPainSound(ent, TPainType.pain_force)
                 ElseIf isVehicle(ent) AndAlso bPlayVehCrashSound Then
                     playSoundFromEntity(-1, "Crash", ent, "DLC_HEIST_HACKING_SNAKE_SOUNDS")
