@@ -31,7 +31,7 @@ Partial Public Class TFlash
                 ' The ammo count is recorded only for peds that are newly tracked.
                 ammo = weapon.Ammo
                 taskIt()
-                Native.Function.Call(CType(602347721261201873UL, Hash), ped, 0.25)
+                Native.Function.Call(Hash.SET_PED_MOVE_RATE_OVERRIDE, ped, 0.25)
             Else
                 Exit Sub
             End If
@@ -43,7 +43,7 @@ Partial Public Class TFlash
             If THelper.isCop(ped) Then
                 ' The target point is 100 units along the direction the ped faces.
                 Dim aimPoint As Vector3 = ped.Position + THelper.RotationToDirection(ped.Rotation) * 100
-                Native.Function.Call(CType(7381949471095111073UL, Hash), ped, aimPoint.X, aimPoint.Y, aimPoint.Z, 2000, 0, 0)
+                Native.Function.Call(Hash.TASK_AIM_GUN_AT_COORD, ped, aimPoint.X, aimPoint.Y, aimPoint.Z, 2000, 0, 0)
                 ' Keep-task is turned on only for cops. Other peds keep it off.
                 ped.AlwaysKeepTask = True
             End If
@@ -127,13 +127,13 @@ Partial Public Class TFlash
                 Dim coreBoost As Double = 2.0
                 If fxTrail = -1 Then
                     fxTrail = THelper.ptfx_startOnPedBone(Game.Player.Character, boneID, "scr_tennis_ball_trail", "scr_minigametennis", boneOffset, Vector3.Zero, 1.5)
-                    Native.Function.Call(CType(9191676997121112123UL, Hash), fxTrail, rayColorR / 255, rayColorG / 255, rayColorB / 255)
+                    Native.Function.Call(Hash.SET_PARTICLE_FX_LOOPED_COLOUR, fxTrail, rayColorR / 255, rayColorG / 255, rayColorB / 255)
                 End If
                 If Not mRayMode = TRayMode.no_core AndAlso Not bTrickActive Then
                     If fxCore = -1 Then
                         fxCore = THelper.ptfx_startOnPedBone(Game.Player.Character, boneID, "scr_tennis_ball_trail", "scr_minigametennis", boneOffset, Vector3.Zero, 0.25)
                         ' Core colour channels are doubled by coreBoost, so they can go above 1.
-                        Native.Function.Call(CType(9191676997121112123UL, Hash), fxCore, rayColorR / 255 * coreBoost, rayColorG / 255 * coreBoost, rayColorB / 255 * coreBoost)
+                        Native.Function.Call(Hash.SET_PARTICLE_FX_LOOPED_COLOUR, fxCore, rayColorR / 255 * coreBoost, rayColorG / 255 * coreBoost, rayColorB / 255 * coreBoost)
                     End If
                 End If
                 Dim delayMs As Double = 5000
@@ -144,12 +144,12 @@ Partial Public Class TFlash
                 If fxTrailDelayed = -1 AndAlso Now.Subtract(lastStopTime).TotalMilliseconds > delayMs Then
                     If fxTrailDelayed = -1 Then
                         fxTrailDelayed = THelper.ptfx_startOnPedBone(Game.Player.Character, boneID, "scr_tennis_ball_trail", "scr_minigametennis", boneOffset, Vector3.Zero, 1.5)
-                        Native.Function.Call(CType(9191676997121112123UL, Hash), fxTrailDelayed, rayColorR / 255, rayColorG / 255, rayColorB / 255)
+                        Native.Function.Call(Hash.SET_PARTICLE_FX_LOOPED_COLOUR, fxTrailDelayed, rayColorR / 255, rayColorG / 255, rayColorB / 255)
                     End If
                     If Not mRayMode = TRayMode.no_core AndAlso Not bTrickActive Then
                         If fxCoreDelayed = -1 Then
                             fxCoreDelayed = THelper.ptfx_startOnPedBone(Game.Player.Character, boneID, "scr_tennis_ball_trail", "scr_minigametennis", boneOffset, Vector3.Zero, 0.25)
-                            Native.Function.Call(CType(9191676997121112123UL, Hash), fxCoreDelayed, rayColorR / 255 * coreBoost, rayColorG / 255 * coreBoost, rayColorB / 255 * coreBoost)
+                            Native.Function.Call(Hash.SET_PARTICLE_FX_LOOPED_COLOUR, fxCoreDelayed, rayColorR / 255 * coreBoost, rayColorG / 255 * coreBoost, rayColorB / 255 * coreBoost)
                         End If
                     End If
                 End If
@@ -157,20 +157,20 @@ Partial Public Class TFlash
                 ' 0.85, for example 30/1000 gives 0.85.
                 Dim velocityFactor As Double = 1 * Min(1, Max(0.85, CSng(Game.Player.Character.Velocity.Length / 1000)))
                 If fxTrail <> -1 Then
-                    Native.Function.Call(CType(12989032969121712429UL, Hash), fxTrail, velocityFactor)
-                    Native.Function.Call(CType(8243915066403984430UL, Hash), fxTrail, velocityFactor)
+                    Native.Function.Call(Hash.SET_PARTICLE_FX_LOOPED_SCALE, fxTrail, velocityFactor)
+                    Native.Function.Call(Hash.SET_PARTICLE_FX_LOOPED_ALPHA, fxTrail, velocityFactor)
                 End If
                 If fxCore <> -1 Then
-                    Native.Function.Call(CType(12989032969121712429UL, Hash), fxCore, velocityFactor / 6)
-                    Native.Function.Call(CType(8243915066403984430UL, Hash), fxCore, velocityFactor)
+                    Native.Function.Call(Hash.SET_PARTICLE_FX_LOOPED_SCALE, fxCore, velocityFactor / 6)
+                    Native.Function.Call(Hash.SET_PARTICLE_FX_LOOPED_ALPHA, fxCore, velocityFactor)
                 End If
                 If fxTrailDelayed <> -1 Then
-                    Native.Function.Call(CType(12989032969121712429UL, Hash), fxTrailDelayed, velocityFactor)
-                    Native.Function.Call(CType(8243915066403984430UL, Hash), fxTrailDelayed, velocityFactor)
+                    Native.Function.Call(Hash.SET_PARTICLE_FX_LOOPED_SCALE, fxTrailDelayed, velocityFactor)
+                    Native.Function.Call(Hash.SET_PARTICLE_FX_LOOPED_ALPHA, fxTrailDelayed, velocityFactor)
                 End If
                 If fxCoreDelayed <> -1 Then
-                    Native.Function.Call(CType(12989032969121712429UL, Hash), fxCoreDelayed, velocityFactor / 6)
-                    Native.Function.Call(CType(8243915066403984430UL, Hash), fxCoreDelayed, velocityFactor)
+                    Native.Function.Call(Hash.SET_PARTICLE_FX_LOOPED_SCALE, fxCoreDelayed, velocityFactor / 6)
+                    Native.Function.Call(Hash.SET_PARTICLE_FX_LOOPED_ALPHA, fxCoreDelayed, velocityFactor)
                 End If
             End If
         End Sub

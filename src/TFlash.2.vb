@@ -181,8 +181,8 @@ Partial Public Class TFlash
 
         ' Lifts the speed cap so the velocities set above are not clamped.
         Native.Function.Call(Hash.SET_ENTITY_MAX_SPEED, Game.Player.Character, 1000.0)
-        Native.Function.Call(CType(2980682187891773776UL, Hash), Game.Player.Character, True)
-        Native.Function.Call(CType(763475691609175112UL, Hash), Game.Player.Character, True)
+        Native.Function.Call(Hash.SET_ENTITY_MOTION_BLUR, Game.Player.Character, True)
+        Native.Function.Call(Hash.SET_PED_MOTION_BLUR, Game.Player.Character, True)
 
         If Not THelper.anim_isPlayingPedAnim(animMoveGeneric.dict, "sprint", 1) Then
             ' The 100 ms gap stops the animation from being restarted every tick while it is still
@@ -211,17 +211,17 @@ Partial Public Class TFlash
         ' Runs only while boneTrails is empty. trail is overwritten on each line and nothing here adds to
         ' boneTrails, so only the constructors' own effects count.
         If boneTrails.Count = 0 Then
-            Dim trail As New TBoneTrail(&H796E, Vector3.RelativeRight * 0.1F)
-            trail = New TBoneTrail(&HCC4D, Nothing)
-            trail = New TBoneTrail(&H3779, Nothing)
-            trail = New TBoneTrail(&HDEAD, Nothing)
-            trail = New TBoneTrail(&H49D9, Nothing)
-            trail = New TBoneTrail(&H9D4D, Nothing)
-            trail = New TBoneTrail(&HB1C5, Nothing)
-            trail = New TBoneTrail(&H6E5C, Nothing)
-            trail = New TBoneTrail(&HEEEB, Nothing)
-            trail = New TBoneTrail(&H9000, Nothing)
-            trail = New TBoneTrail(&HF9BB, Nothing)
+            Dim trail As New TBoneTrail(Bone.SKEL_Head, Vector3.RelativeRight * 0.1F)
+            trail = New TBoneTrail(Bone.SKEL_R_Foot, Nothing)
+            trail = New TBoneTrail(Bone.SKEL_L_Foot, Nothing)
+            trail = New TBoneTrail(Bone.SKEL_R_Hand, Nothing)
+            trail = New TBoneTrail(Bone.SKEL_L_Hand, Nothing)
+            trail = New TBoneTrail(Bone.SKEL_R_UpperArm, Nothing)
+            trail = New TBoneTrail(Bone.SKEL_L_UpperArm, Nothing)
+            trail = New TBoneTrail(Bone.SKEL_R_Forearm, Nothing)
+            trail = New TBoneTrail(Bone.SKEL_L_Forearm, Nothing)
+            trail = New TBoneTrail(Bone.SKEL_R_Calf, Nothing)
+            trail = New TBoneTrail(Bone.SKEL_L_Calf, Nothing)
         End If
 
         For Each trail As TBoneTrail In boneTrails
@@ -241,7 +241,7 @@ Partial Public Class TFlash
             loadAnimations()
             loadptfx()
             punchHitHandles.Clear()
-            If Not bRunMode Then Native.Function.Call(CType(13330284274827555877UL, Hash), Game.Player.Character)
+            If Not bRunMode Then Native.Function.Call(Hash.REMOVE_PARTICLE_FX_FROM_ENTITY, Game.Player.Character)
             TimeCombo = Now()
             Dim sp As TAttackType = ability
             ' Comparing an enum with Nothing tests for its zero value, so passing the zero member
@@ -258,7 +258,7 @@ Partial Public Class TFlash
                 ' heart_attack needs no heartAttackVictim already present, and targetEntity must be a ped within 10 m that
                 ' passes the native check.
                 If Not THelper.Exists(heartAttackVictim) Then
-                    If THelper.Exists(targetEntity) AndAlso THelper.isPed(targetEntity) AndAlso Native.Function.Call(Of Boolean)(CType(13366690418504398749UL, Hash), targetEntity) AndAlso targetEntity.Position.DistanceTo(Game.Player.Character.Position) < 10 Then
+                    If THelper.Exists(targetEntity) AndAlso THelper.isPed(targetEntity) AndAlso Native.Function.Call(Of Boolean)(Hash.IS_PED_HUMAN, targetEntity) AndAlso targetEntity.Position.DistanceTo(Game.Player.Character.Position) < 10 Then
                         startHeartAttack(targetEntity)
                     End If
                 End If
@@ -531,18 +531,18 @@ Partial Public Class TFlash
                         ' bWeaponTaken makes the disarm run only once. After it, the pull above stops.
                         If Not bWeaponTaken Then
                             bWeaponTaken = True
-                            Native.Function.Call(CType(7743116959586172608UL, Hash), disarmPed)
+                            Native.Function.Call(Hash.SET_PED_DROPS_WEAPON, disarmPed)
                             disarmPed.Weapons.Select(disarmPed.Weapons(WeaponHash.Unarmed))
                             disarmPed.CanSwitchWeapons = False
                             disarmPed.AlwaysKeepTask = True
                             disarmPed.Task.ClearAllImmediately()
-                            Native.Function.Call(CType(7744612924842995801UL, Hash), disarmPed, False)
-                            Native.Function.Call(CType(7166301455914477326UL, Hash), disarmPed, False)
-                            Native.Function.Call(CType(1058443069242033984UL, Hash), disarmPed, False)
-                            Native.Function.Call(CType(13470842991174582308UL, Hash), disarmPed, False)
-                            Native.Function.Call(CType(17884882337142951235UL, Hash), disarmPed, False)
-                            Native.Function.Call(CType(12765514099411209770UL, Hash), disarmPed, False)
-                            Native.Function.Call(CType(11496187148832857076UL, Hash), disarmPed, True)
+                            Native.Function.Call(Hash.SET_PED_CAN_EVASIVE_DIVE, disarmPed, False)
+                            Native.Function.Call(Hash.SET_PED_CAN_PLAY_AMBIENT_ANIMS, disarmPed, False)
+                            Native.Function.Call(Hash.SET_PED_CAN_PLAY_AMBIENT_BASE_ANIMS, disarmPed, False)
+                            Native.Function.Call(Hash.SET_PED_CAN_PLAY_GESTURE_ANIMS, disarmPed, False)
+                            Native.Function.Call(Hash.SET_PED_CAN_PLAY_VISEME_ANIMS, disarmPed, False)
+                            Native.Function.Call(Hash.SET_PED_CAN_RAGDOLL, disarmPed, False)
+                            Native.Function.Call(Hash.SET_BLOCKING_OF_NON_TEMPORARY_EVENTS, disarmPed, True)
                             THelper.anim_playPedAnimSecure(disarmPed, "melee@unarmed@streamed_core", "non_melee_damage_front", 10, THelper.animFlags.normal, True)
                         End If
                     End If
@@ -566,7 +566,7 @@ Partial Public Class TFlash
                 If Not THelper.Exists(disarmPed) Then
                     ' The empty branch is the pass case. The prompt shows only for a living, armed
                     ' ped within 10 m, in line of sight, that passes the native check.
-                    If THelper.Exists(targetEntity) AndAlso targetEntity.IsAlive AndAlso THelper.isPed(targetEntity) AndAlso Native.Function.Call(Of Boolean)(CType(13366690418504398749UL, Hash), targetEntity) AndAlso CType(targetEntity, Ped).Weapons.Current.Hash <> WeaponHash.Unarmed AndAlso targetEntity.Position.DistanceTo(Game.Player.Character.Position) < 10 AndAlso hasLineOfSight(targetEntity) Then
+                    If THelper.Exists(targetEntity) AndAlso targetEntity.IsAlive AndAlso THelper.isPed(targetEntity) AndAlso Native.Function.Call(Of Boolean)(Hash.IS_PED_HUMAN, targetEntity) AndAlso CType(targetEntity, Ped).Weapons.Current.Hash <> WeaponHash.Unarmed AndAlso targetEntity.Position.DistanceTo(Game.Player.Character.Position) < 10 AndAlso hasLineOfSight(targetEntity) Then
                     ElseIf THelper.Exists(targetEntity) Then
                         Return
                     Else

@@ -60,11 +60,11 @@ Partial Public Class TFlash
 
     Private Sub applySuitStats()
 
-        Native.Function.Call(CType(17723414459326929363UL, Hash), Game.Player.Character, suitHealth)
+        Native.Function.Call(Hash.SET_PED_MAX_HEALTH, Game.Player.Character, suitHealth)
         If Game.Player.Character.Health < suitHealth Then Game.Player.Character.Health = suitHealth
         armorBeforeSuit = Game.Player.Character.Armor
 
-        Native.Function.Call(CType(14888985593447081164UL, Hash), Game.Player.Character, suitArmor)
+        Native.Function.Call(Hash.SET_PED_ARMOUR, Game.Player.Character, suitArmor)
 
     End Sub
 
@@ -114,13 +114,13 @@ Partial Public Class TFlash
                     heartAttackVictim.Heading = THelper.directionToHeading(Vector3.Normalize(Game.Player.Character.Position - heartAttackVictim.Position))
                 End If
 
-                Native.Function.Call(CType(7744612924842995801UL, Hash), heartAttackVictim, False)
-                Native.Function.Call(CType(7166301455914477326UL, Hash), heartAttackVictim, False)
-                Native.Function.Call(CType(1058443069242033984UL, Hash), heartAttackVictim, False)
-                Native.Function.Call(CType(13470842991174582308UL, Hash), heartAttackVictim, False)
-                Native.Function.Call(CType(17884882337142951235UL, Hash), heartAttackVictim, False)
-                Native.Function.Call(CType(12765514099411209770UL, Hash), heartAttackVictim, False)
-                Native.Function.Call(CType(11496187148832857076UL, Hash), heartAttackVictim, True)
+                Native.Function.Call(Hash.SET_PED_CAN_EVASIVE_DIVE, heartAttackVictim, False)
+                Native.Function.Call(Hash.SET_PED_CAN_PLAY_AMBIENT_ANIMS, heartAttackVictim, False)
+                Native.Function.Call(Hash.SET_PED_CAN_PLAY_AMBIENT_BASE_ANIMS, heartAttackVictim, False)
+                Native.Function.Call(Hash.SET_PED_CAN_PLAY_GESTURE_ANIMS, heartAttackVictim, False)
+                Native.Function.Call(Hash.SET_PED_CAN_PLAY_VISEME_ANIMS, heartAttackVictim, False)
+                Native.Function.Call(Hash.SET_PED_CAN_RAGDOLL, heartAttackVictim, False)
+                Native.Function.Call(Hash.SET_BLOCKING_OF_NON_TEMPORARY_EVENTS, heartAttackVictim, True)
 
                 'pull him in
                 Dim newDistToP As Double = Game.Player.Character.Position.DistanceTo(heartAttackVictim.Position)
@@ -162,9 +162,9 @@ Partial Public Class TFlash
                     If Not heartAttackVictim.IsAttachedTo(Game.Player.Character) Then
 
                         If victimAnim = "victim_knife_rear_takedown" Then
-                            THelper.attachEntToEnt(heartAttackVictim, Game.Player.Character, 24816, 0, New Vector3(-0.2, 0.8, 0.3), New Vector3(0, 0, 0), False, False, False, False, True)
+                            THelper.attachEntToEnt(heartAttackVictim, Game.Player.Character, Bone.SKEL_Spine1, 0, New Vector3(-0.2, 0.8, 0.3), New Vector3(0, 0, 0), False, False, False, False, True)
                         Else
-                            THelper.attachEntToEnt(heartAttackVictim, Game.Player.Character, 24816, 0, New Vector3(-0.2, 0.8, 0.3), New Vector3(0, 0, 180), False, False, False, False, True)
+                            THelper.attachEntToEnt(heartAttackVictim, Game.Player.Character, Bone.SKEL_Spine1, 0, New Vector3(-0.2, 0.8, 0.3), New Vector3(0, 0, 180), False, False, False, False, True)
                         End If
 
                         ' rnd.Next(1, 3) gives 1 or 2, so ht_1 or ht_2 plays.
@@ -181,8 +181,8 @@ Partial Public Class TFlash
 
                     'blood
                     If tickCounter Mod 20 = 0 Then
-                        THelper.ptfx_triggerOnPedBone(Game.Player.Character, 57005, "scr_finale2_blood_entry", "scr_finale2", Vector3.Zero, Vector3.Zero, 0.5)
-                        THelper.ptfx_triggerOnPedBone(Game.Player.Character, 57005, "scr_finale2_blood_entry", "scr_finale2", Vector3.Zero, New Vector3(0, 0, 180), 0.2)
+                        THelper.ptfx_triggerOnPedBone(Game.Player.Character, Bone.SKEL_R_Hand, "scr_finale2_blood_entry", "scr_finale2", Vector3.Zero, Vector3.Zero, 0.5)
+                        THelper.ptfx_triggerOnPedBone(Game.Player.Character, Bone.SKEL_R_Hand, "scr_finale2_blood_entry", "scr_finale2", Vector3.Zero, New Vector3(0, 0, 180), 0.2)
                     End If
 
                 Else
@@ -201,26 +201,26 @@ Partial Public Class TFlash
                         ' The player is made proof before the shots and two of the proofs are
                         ' dropped again afterwards.
                         THelper.setEntityProofs(Game.Player.Character, True, True, True, True, True, False, False, False)
-                        Native.Function.Call(CType(13312289524232936207UL, Hash), Game.Player.Character)
+                        Native.Function.Call(Hash.STOP_CURRENT_PLAYING_AMBIENT_SPEECH, Game.Player.Character)
 
                         Dim dir As Vector3 = THelper.RotationToDirection(heartAttackVictim.Rotation) * 0.2
                         Dim weapon = THelper.getHashKey("WEAPON_ASSAULTSHOTGUN")
 
                         For i = 0 To 5
 
-                            THelper.fireSingleBullet(heartAttackVictim.GetBoneCoord(24816).Around(0.1) + dir + Vector3.WorldUp * 0.2,
-                                     heartAttackVictim.GetBoneCoord(24816) - dir,
+                            THelper.fireSingleBullet(heartAttackVictim.GetBoneCoord(Bone.SKEL_Spine1).Around(0.1) + dir + Vector3.WorldUp * 0.2,
+                                     heartAttackVictim.GetBoneCoord(Bone.SKEL_Spine1) - dir,
                                      Nothing, 1, 100, weapon, True, True, True, True)
 
-                            THelper.fireSingleBullet(heartAttackVictim.GetBoneCoord(24816).Around(0.1) - dir + Vector3.WorldUp * 0.2,
-                                     heartAttackVictim.GetBoneCoord(24816) + dir,
+                            THelper.fireSingleBullet(heartAttackVictim.GetBoneCoord(Bone.SKEL_Spine1).Around(0.1) - dir + Vector3.WorldUp * 0.2,
+                                     heartAttackVictim.GetBoneCoord(Bone.SKEL_Spine1) + dir,
                                      Nothing, 1, 100, weapon, True, True, True, True)
 
                         Next
 
                         heartAttackVictim.Detach()
                         THelper.setEntityProofs(Game.Player.Character, False, False, True, True, True, False, False, False)
-                        Native.Function.Call(CType(13312289524232936207UL, Hash), Game.Player.Character)
+                        Native.Function.Call(Hash.STOP_CURRENT_PLAYING_AMBIENT_SPEECH, Game.Player.Character)
                     End If
 
                 End If
@@ -231,9 +231,9 @@ Partial Public Class TFlash
                     If Not bVictimBled Then
                         bVictimBled = True
 
-                        THelper.ptfx_triggerOnPedBone(Game.Player.Character, 57005, "scr_fam1_blood_headshot", "scr_family1", Vector3.Zero, Vector3.Zero, 0.75)
+                        THelper.ptfx_triggerOnPedBone(Game.Player.Character, Bone.SKEL_R_Hand, "scr_fam1_blood_headshot", "scr_family1", Vector3.Zero, Vector3.Zero, 0.75)
 
-                        Native.Function.Call(CType(16994173916529397932UL, Hash), heartAttackVictim, False)
+                        Native.Function.Call(Hash.SET_PED_SUFFERS_CRITICAL_HITS, heartAttackVictim, False)
                         THelper.playSoundFromEntity(-1, "Architect_Fall", heartAttackVictim, "FBI_HEIST_SOUNDSET")
                         THelper.playPainSound(heartAttackVictim, THelper.TPainType.pain_stomach)
                     End If
@@ -353,8 +353,8 @@ Partial Public Class TFlash
                 ' model's full height.
                 victimVulnSize.Z = 0.5
                 victimVulnPos =
-                    Native.Function.Call(Of Vector3)(CType(1711508347870014286UL, Hash),
-                                                     targetEntity, 31086, 0, 0, 0)
+                    Native.Function.Call(Of Vector3)(Hash.GET_PED_BONE_COORDS,
+                                                     targetEntity, Bone.SKEL_Head, 0, 0, 0)
             End If
 
             World.DrawMarker(MarkerType.UpsideDownCone,
@@ -412,7 +412,7 @@ Partial Public Class TFlash
 
         If THelper.Exists(lightningProp) Then
             lightningProp.IsVisible = False
-            THelper.attachEntToEnt(lightningProp, Game.Player.Character, 0, Game.Player.Character.GetBoneIndex(57005),
+            THelper.attachEntToEnt(lightningProp, Game.Player.Character, 0, Game.Player.Character.GetBoneIndex(Bone.SKEL_R_Hand),
                                    Vector3.Zero, New Vector3(0, 0, 0), False, False, False, False, True)
             THelper.ptfx_stop(lightningFx1)
             THelper.ptfx_stop(lightningFx2)
@@ -536,7 +536,7 @@ Partial Public Class TFlash
                 End If
 
                 'throw it!
-                Native.Function.Call(CType(1028689870813569457UL, Hash), lightningProp, lightningSpeed)
+                Native.Function.Call(Hash.SET_ENTITY_MAX_SPEED, lightningProp, lightningSpeed)
                 ' Besides a 0.02 spread on the aim, the vertical part gets between -1.5 and 1.5
                 ' units/s of jitter.
                 lightningProp.Velocity = lightningDirection.Around(0.02) * lightningSpeed + (Vector3.WorldUp * ((0.5 - rnd.NextDouble) * 3))

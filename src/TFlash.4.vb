@@ -48,7 +48,7 @@ Partial Public Class TFlash
                     Dim bSuccess As Boolean = lightningVictims.Count = 0
                     If isVehicle(v) Then
                         bSuccess = True
-                        Native.Function.Call(CType(&HF19D095E42D430CCUL, Hash), v, 0, 0)
+                        Native.Function.Call(Hash.SET_VEHICLE_OUT_OF_CONTROL, v, 0, 0)
                         For i As Short = 0 To 3
                             ' Each of windows 0 to 3 breaks with a 35% chance, and each of doors 0
                             ' to 7 with a 25% chance.
@@ -57,7 +57,7 @@ Partial Public Class TFlash
                         For i As Short = 0 To 7
                             If rnd.NextDouble() < 0.25 Then CType(v, Vehicle).BreakDoor(i)
                         Next
-                        If CType(v, Vehicle).PetrolTankHealth < 0 Then Native.Function.Call(CType(&HF6A9D9708F6F23DFUL, Hash), v)
+                        If CType(v, Vehicle).PetrolTankHealth < 0 Then Native.Function.Call(Hash.START_ENTITY_FIRE, v)
                         ' The engine check reads health before the next line sets it to -100. So
                         ' the tank is set to -100 only when the engine was already below zero, as
                         ' on a second strike.
@@ -65,7 +65,7 @@ Partial Public Class TFlash
                         Native.Function.Call(Hash.SET_VEHICLE_ENGINE_HEALTH, v, -100.0)
                     ElseIf isPed(v) Then
                         bSuccess = True
-                        If v.Health < 10 Then Native.Function.Call(CType(&HF6A9D9708F6F23DFUL, Hash), v)
+                        If v.Health < 10 Then Native.Function.Call(Hash.START_ENTITY_FIRE, v)
                         damagePed(v, 150, 1)
                         setPedToRagdoll(v, 1000, 1000, 0, True, True, False)
                         playPainSound(v, TPainType.pain_force)
@@ -197,7 +197,7 @@ Partial Public Class TFlash
         If bUsingController Then
             toggleControl(controls.INPUT_COVER, False)
             toggleControl(controls.INPUT_SELECT_WEAPON, False)
-            If Native.Function.Call(Of Boolean)(CType(&H9F65DBC537E59AD5UL, Hash), Game.Player.Character) OrElse Native.Function.Call(Of Boolean)(CType(&H60DFD0691A170B88UL, Hash), Game.Player.Character, 0) Then Game.Player.Character.Task.ClearAllImmediately()
+            If Native.Function.Call(Of Boolean)(Hash.IS_PED_GOING_INTO_COVER, Game.Player.Character) OrElse Native.Function.Call(Of Boolean)(Hash.IS_PED_IN_COVER, Game.Player.Character, 0) Then Game.Player.Character.Task.ClearAllImmediately()
             If isButtonJustPressed(controls.INPUT_DIVE) Then startAttack(0)
             If isButtonJustPressed(controls.INPUT_PICKUP) Then
                 mAttackType += 1

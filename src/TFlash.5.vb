@@ -26,7 +26,7 @@ Partial Public Class TFlash
 
             ' This call gets False on every active pass and True only in the one-time restore
             ' below, so the two must stay paired.
-            Native.Function.Call(CType(&H5C8B2F450EE4328EUL, Hash), Game.Player, False)
+            Native.Function.Call(Hash.SET_PLAYER_LOCKON, Game.Player, False)
 
             ' bApplySuitStats is set only by the restore branch and by removeSuit, so applySuitStats runs once, on the
             ' first active pass after a restore.
@@ -88,7 +88,7 @@ Partial Public Class TFlash
                 ' reached on every inactive pass after the first second.
                 If bSpecialMoveFinished Then
                     bSpecialMoveFinished = False
-                    Native.Function.Call(CType(&H5C8B2F450EE4328EUL, Hash), Game.Player, True)
+                    Native.Function.Call(Hash.SET_PLAYER_LOCKON, Game.Player, True)
                     ' A stop that holds its last frame is ended here, since updateStopAnim runs only
                     ' while a suit is active.
                     If stopAnimActive Then
@@ -877,7 +877,7 @@ skipCapsuleStuff:
                     ' runSpeed moves 5% per pass toward its target: from 0 toward 2400 it reaches 120.
                     runSpeed += (_speed + turboPassCount - runSpeed) * 0.05
 
-                    Native.Function.Call(CType(&HE46A3FCBDE2A1B1UL, Hash), Game.Player.Character, System.Math.Max(80, runSpeed * 2))
+                    Native.Function.Call(Hash.SET_ENTITY_MAX_SPEED, Game.Player.Character, System.Math.Max(80, runSpeed * 2))
 
                     Dim belowVehs As RaycastResult = World.Raycast(Game.Player.Character.Position, Game.Player.Character.Position + Vector3.WorldDown * 5.0F, IntersectOptions.Everything, Game.Player.Character)
 

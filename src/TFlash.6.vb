@@ -493,7 +493,7 @@ Partial Public Class TFlash
             Game.Player.Character.MaxHealth = 200
             Game.Player.Character.Health = 100
             bApplySuitStats = True
-            Native.Function.Call(CType(&HCEA04D83135264CCUL, Hash), Game.Player.Character, armorBeforeSuit)
+            Native.Function.Call(Hash.SET_PED_ARMOUR, Game.Player.Character, armorBeforeSuit)
             ' Parts are fully removed only when both removeParts and fullRemove are true.
             currentSuit.removeSuitParts(removeParts, removeParts AndAlso fullRemove)
             currentSuit = Nothing

@@ -80,7 +80,7 @@ Partial Public Class TFlash : Inherits Script
                     THelper.ptfx_triggerOnPedBone(Game.Player.Character, stopAnimBone, "scr_carsteal4_tyre_spiked", "scr_carsteal3",
                                                   New Vector3(0, 0, 0), New Vector3(0, 0, 0), 0.5)
 
-                    Native.Function.Call(CType(&H77168D722C58B2FCUL, Hash), rnd.NextDouble() * 0.5)
+                    Native.Function.Call(Hash.SET_PARTICLE_FX_NON_LOOPED_ALPHA, rnd.NextDouble() * 0.5)
 
                     ' On the first skid frame, the animation is snapped to the skid point and
                     ' nearly frozen at 0.001. Later frames run at stopAnimSkidSpeed.
@@ -166,7 +166,7 @@ Partial Public Class TFlash : Inherits Script
         GameplayCamera.StopShaking()
         camShaking = False
 
-        Native.Function.Call(CType(&HB4EDDC19532BFB85UL, Hash))
+        Native.Function.Call(Hash._STOP_ALL_SCREEN_EFFECTS)
 
         If bJumpSoundPlaying Then
             bJumpSoundPlaying = False
@@ -204,9 +204,9 @@ Partial Public Class TFlash : Inherits Script
             toggledOff = True
             toggleOffTime = Now
 
-            Native.Function.Call(CType(&H6DB47AA77FD94E09UL, Hash), Game.Player, 1.0)
+            Native.Function.Call(Hash.SET_RUN_SPRINT_MULTIPLIER_FOR_PLAYER, Game.Player, 1.0)
             Game.TimeScale = 1
-            Native.Function.Call(CType(&HE46A3FCBDE2A1B1UL, Hash), Game.Player.Character, 80.0)
+            Native.Function.Call(Hash.SET_ENTITY_MAX_SPEED, Game.Player.Character, 80.0)
 
             If currentRunAnim <> "" Then
                 THelper.anim_stopPedAnim(animRun.dict, currentRunAnim, 50)
@@ -300,13 +300,13 @@ Partial Public Class TFlash : Inherits Script
         Else
             Game.Player.Character.Task.ClearAllImmediately()
 
-            Native.Function.Call(CType(&H7F0DD2EBBB651AFFUL, Hash), Game.Player.Character)
+            Native.Function.Call(Hash.STOP_ENTITY_FIRE, Game.Player.Character)
 
             If bSprintPressed Then
                 THelper.playSoundFromEntity(-1, "FBI_HEIST_SETUP_1_Car_Park_Skid_CR", Game.Player.Character, "")
             End If
 
-            Native.Function.Call(CType(&H77168D722C58B2FCUL, Hash), rnd.NextDouble() * 0.25)
+            Native.Function.Call(Hash.SET_PARTICLE_FX_NON_LOOPED_ALPHA, rnd.NextDouble() * 0.25)
         End If
     End Sub
 
@@ -363,10 +363,10 @@ Partial Public Class TFlash : Inherits Script
 
                 ' The seat and the player are converted by the same call, so both offsets share
                 ' one frame.
-                attachOffset = Native.Function.Call(Of Vector3)(CType(&H2274BC1C4885E333UL, Hash), veh, seatPos.X, seatPos.Y, seatPos.Z)
+                attachOffset = Native.Function.Call(Of Vector3)(Hash.GET_OFFSET_FROM_ENTITY_GIVEN_WORLD_COORDS, veh, seatPos.X, seatPos.Y, seatPos.Z)
 
                 playerPos = Game.Player.Character.Position
-                playerOffset = Native.Function.Call(Of Vector3)(CType(&H2274BC1C4885E333UL, Hash), veh, playerPos.X, playerPos.Y, playerPos.Z)
+                playerOffset = Native.Function.Call(Of Vector3)(Hash.GET_OFFSET_FROM_ENTITY_GIVEN_WORLD_COORDS, veh, playerPos.X, playerPos.Y, playerPos.Z)
 
                 heightDiff = playerOffset.Z - attachOffset.Z
                 heightStep = heightDiff * 0.02
@@ -393,9 +393,9 @@ Partial Public Class TFlash : Inherits Script
                 End If
 
                 If driverSide Then
-                    Native.Function.Call(CType(&H7C65DAC73C35C862UL, Hash), veh, 0, 0, 0)
+                    Native.Function.Call(Hash.SET_VEHICLE_DOOR_OPEN, veh, 0, 0, 0)
                 Else
-                    Native.Function.Call(CType(&H7C65DAC73C35C862UL, Hash), veh, 1, 0, 0)
+                    Native.Function.Call(Hash.SET_VEHICLE_DOOR_OPEN, veh, 1, 0, 0)
                 End If
 
                 THelper.attachEntToEnt(Game.Player.Character, veh, 0, 0, attachOffset, attachRot, False, False, False, False, True)
@@ -439,7 +439,7 @@ Partial Public Class TFlash : Inherits Script
                     If veh.Model.IsHelicopter OrElse veh.Model.IsPlane Then
                         victim.Task.ClearAllImmediately()
                     Else
-                        Native.Function.Call(CType(&HD3DBCE61A490BE02UL, Hash), victim, veh, 4096)
+                        Native.Function.Call(Hash.TASK_LEAVE_VEHICLE, victim, veh, 4096)
                     End If
 
                     victim.CanRagdoll = True
@@ -448,7 +448,7 @@ Partial Public Class TFlash : Inherits Script
                         victim.Task.ClearAllImmediately()
                     End If
 
-                    Native.Function.Call(CType(&HAE99FB955581844AUL, Hash), victim, 3000, 3000, 0, 0, 0)
+                    Native.Function.Call(Hash.SET_PED_TO_RAGDOLL, victim, 3000, 3000, 0, 0, 0)
                 End If
 
                 ' The driver seat is always handled as well. On the driver side the same ped is
@@ -464,7 +464,7 @@ Partial Public Class TFlash : Inherits Script
                     If veh.Model.IsHelicopter OrElse veh.Model.IsPlane Then
                         victim.Task.ClearAllImmediately()
                     Else
-                        Native.Function.Call(CType(&HD3DBCE61A490BE02UL, Hash), victim, veh, 4096)
+                        Native.Function.Call(Hash.TASK_LEAVE_VEHICLE, victim, veh, 4096)
                     End If
 
                     victim.CanRagdoll = True
@@ -473,7 +473,7 @@ Partial Public Class TFlash : Inherits Script
                         victim.Task.ClearAllImmediately()
                     End If
 
-                    Native.Function.Call(CType(&HAE99FB955581844AUL, Hash), victim, 3000, 3000, 0, 0, 0)
+                    Native.Function.Call(Hash.SET_PED_TO_RAGDOLL, victim, 3000, 3000, 0, 0, 0)
                 End If
 
                 While THelper.anim_isPlayingPedAnim(Game.Player.Character, jackAnimDict, jackAnimName, 0.65)
@@ -490,7 +490,7 @@ Partial Public Class TFlash : Inherits Script
 
                 ' The seating call is repeated after 200 ms. Between the two calls, a driver still
                 ' in this vehicle is forced into a 2000 ms ragdoll.
-                Native.Function.Call(CType(&HF75B0D629E1C063DUL, Hash), Game.Player.Character, veh, -1)
+                Native.Function.Call(Hash.SET_PED_INTO_VEHICLE, Game.Player.Character, veh, -1)
 
                 Wait(200)
 
@@ -501,7 +501,7 @@ Partial Public Class TFlash : Inherits Script
                     End If
                 End If
 
-                Native.Function.Call(CType(&HF75B0D629E1C063DUL, Hash), Game.Player.Character, veh, -1)
+                Native.Function.Call(Hash.SET_PED_INTO_VEHICLE, Game.Player.Character, veh, -1)
 
                 veh = Nothing
             End If
@@ -509,7 +509,7 @@ Partial Public Class TFlash : Inherits Script
             ' After any failure it still tries to seat the player, and a second failure is
             ' ignored.
             Try
-                Native.Function.Call(CType(&HF75B0D629E1C063DUL, Hash), Game.Player.Character, veh, -1)
+                Native.Function.Call(Hash.SET_PED_INTO_VEHICLE, Game.Player.Character, veh, -1)
             Catch
             End Try
         End Try

@@ -114,7 +114,7 @@ Partial Public Class TFlash
                             ' speed.
                             vExtDoorPos = getGroundPos(vExtDoorPos) + Vector3.WorldUp
                         End If
-                        Native.Function.Call(CType(1028689870813569457UL, Hash), Game.Player.Character, 500.0)
+                        Native.Function.Call(Hash.SET_ENTITY_MAX_SPEED, Game.Player.Character, 500.0)
 
                         Game.Player.Character.Heading = directionToHeading((vExtDoorPos - Game.Player.Character.Position).Normalized)
 
@@ -160,7 +160,7 @@ Partial Public Class TFlash
                             If driver.Health < 0 Then
                                 driver.Task.ClearAllImmediately()
                             End If
-                            Native.Function.Call(CType(12581363652839441482UL, Hash), driver, 3000, 3000, 0, 0, 0)
+                            Native.Function.Call(Hash.SET_PED_TO_RAGDOLL, driver, 3000, 3000, 0, 0, 0)
                         End If
                         Native.Function.Call(Hash.TASK_WARP_PED_INTO_VEHICLE, Game.Player.Character, veh, -1)
                     Else
@@ -274,7 +274,7 @@ Partial Public Class TFlash
                 ' only itself. The current target targetEntity never gets a marker.
                 If Exists(i) AndAlso i.IsAlive AndAlso (Not Exists(targetEntity) OrElse targetEntity.Handle <> i.Handle) AndAlso i.IsHuman AndAlso Not isCop(i) AndAlso
             (i.RelationshipGroup = 1643019034 OrElse i.GetRelationshipWithPed(Game.Player.Character) = Relationship.Dislike OrElse i.GetRelationshipWithPed(Game.Player.Character) = Relationship.Hate OrElse i.IsInCombatAgainst(Game.Player.Character)) Then
-                    Dim zPos As Vector3 = Native.Function.Call(Of Vector3)(Hash.GET_PED_BONE_COORDS, i, 31086, 0, 0, 0)
+                    Dim zPos As Vector3 = Native.Function.Call(Of Vector3)(Hash.GET_PED_BONE_COORDS, i, Bone.SKEL_Head, 0, 0, 0)
                     ' The marker sits 1 unit above the bone position and is oriented along the
                     ' camera's rotation.
                     World.DrawMarker(MarkerType.UpsideDownCone, zPos + Vector3.WorldUp, RotationToDirection(GameplayCamera.Rotation), Vector3.Zero, New Vector3(1, 1, 1) * 0.2F, Drawing.Color.FromArgb(150, 200, 100, 0))
@@ -373,7 +373,7 @@ Partial Public Class TFlash
             ' time of 20.
             If isPed(target) AndAlso target.Health < 300 AndAlso Not target.IsAttached Then
                 Dim vPos As Vector3 = Game.Player.Character.Position
-                m_hash = Native.Function.Call(Of Integer)(CType(15706379927697040873UL, Hash), 91, vPos.X, vPos.Y, vPos.Z, 1.0R)
+                m_hash = Native.Function.Call(Of Integer)(Hash.ADD_SHOCKING_EVENT_AT_POSITION, 91, vPos.X, vPos.Y, vPos.Z, 1.0R)
             ElseIf Not target.IsAttached Then
                 victim.timeKeepForce = 20
                 meleeAttacksVictims.Add(victim)
@@ -437,7 +437,7 @@ Partial Public Class TFlash
                 If Not bIsVehicle Then
                     bIsPed = isPed(ent)
                 Else
-                    Native.Function.Call(CType(3004335601414621839UL, Hash), ent, True)
+                    Native.Function.Call(Hash.SET_VEHICLE_WHEELS_CAN_BREAK, ent, True)
                 End If
 
                 ' Scream and ragdoll apply only to living peds.

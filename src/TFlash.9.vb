@@ -49,8 +49,8 @@ Public Partial Class TFlash
                         spinSpeed += 0.1
                     End If
 
-                    Native.Function.Call(CType(&H295D82A8559F9150UL, Hash), ent, True)
-                    Native.Function.Call(CType(&H0A986918B102B448UL, Hash), ent, True)
+                    Native.Function.Call(Hash.SET_ENTITY_MOTION_BLUR, ent, True)
+                    Native.Function.Call(Hash.SET_PED_MOTION_BLUR, ent, True)
 
                     If bIsPed = False AndAlso (ent.IsAttached() OrElse ent.Velocity.Length() = 0) Then
                         If (THelper.isEntAttachedToAnyPed(ent) OrElse THelper.isEntAttachedToAnyVehicle(ent) OrElse THelper.isEntAttachedToAnyObject(ent)) = False Then ent.Detach()
@@ -78,7 +78,7 @@ Public Partial Class TFlash
                             Next
 
                             If rnd.NextDouble < 0.2 Then
-                                Native.Function.Call(CType(&H6D645D59FB5F5AD3UL, Hash), ent)
+                                Native.Function.Call(Hash._DETACH_VEHICLE_WINDSCREEN, ent)
                                 ' bCanEjectPassengers is cleared here, so passengers are thrown out only once per
                                 ' instance.
                                 If bCanEjectPassengers = True Then
@@ -93,7 +93,7 @@ Public Partial Class TFlash
                             If bIsVehicle = True Then
                                 For v As Short = 0 To 6
                                     Native.Function.Call(Hash.SET_VEHICLE_DOOR_OPEN, ent, v, 1, 1)
-                                    Native.Function.Call(CType(&H2FA133A4A9D37ED8UL, Hash), ent, v, True)
+                                    Native.Function.Call(Hash._SET_VEHICLE_DOOR_BREAKABLE, ent, v, True)
                                 Next
 
                                 ' Trails are created only while trailFx is empty, and their handles

@@ -635,7 +635,7 @@ Partial Public Class TFlash
         TimeSpecialMoveEnded = Now
         bSpecialMoveFinished = True
         Game.Player.Character.Velocity = Vector3.Zero
-        Native.Function.Call(CType(1028689870813569457UL, Hash), Game.Player.Character, 80.0)
+        Native.Function.Call(Hash.SET_ENTITY_MAX_SPEED, Game.Player.Character, 80.0)
         ' Rendering goes back to the game camera before trickCam is destroyed.
         World.RenderingCamera = Nothing
         If trickCam IsNot Nothing Then
