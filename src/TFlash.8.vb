@@ -12,12 +12,12 @@ Partial Public Class TFlash
 #Region "Hijack"
 
     Private Sub hijackTick()
-        If Exists(TFlash.playerVehicle) Then
+        If Exists(playerVehicle) Then
             If isButtonPressed(controls.INPUT_ENTER) Then
                 ' Keeps reading the current vehicle until the player no longer has one. Tasks are
                 ' cleared 200 ms after that.
-                While Exists(TFlash.playerVehicle)
-                    TFlash.playerVehicle = Game.Player.Character.CurrentVehicle
+                While Exists(playerVehicle)
+                    playerVehicle = Game.Player.Character.CurrentVehicle
                     Wait(10)
                 End While
                 Wait(200)
@@ -35,7 +35,7 @@ Partial Public Class TFlash
         ' The raycast runs only when the counter is a multiple of 200 or no cached hijackTarget exists.
         ' Otherwise the last target is reused, with the reach found for it (75 for an airborne
         ' aircraft).
-        If Not ((TFlash.tickCounter Mod 200 <> 0) AndAlso Exists(hijackTarget)) Then
+        If Not ((tickCounter Mod 200 <> 0) AndAlso Exists(hijackTarget)) Then
             hijackTarget = Nothing
             maxDistance = 20
             ' The capsule starts 1.1 times the camera-to-player distance ahead of the camera, so
@@ -56,7 +56,7 @@ Partial Public Class TFlash
 
         Dim veh As Vehicle = hijackTarget
         'no train hijack
-        If Exists(veh) AndAlso isVehicle(veh) AndAlso Not Exists(TFlash.playerVehicle) AndAlso Not veh.Model.IsTrain Then
+        If Exists(veh) AndAlso isVehicle(veh) AndAlso Not Exists(playerVehicle) AndAlso Not veh.Model.IsTrain Then
             Dim m_bSpecialVeh = veh.Model.IsBicycle OrElse veh.Model.IsBike OrElse veh.Model.IsBoat
             Dim vExtDoorPos As Vector3, vIntDoorPos As Vector3
             getDoorPositions(veh, vExtDoorPos, vIntDoorPos) 'get door position using seat_dside_f or seat_f, offset by heading 90
@@ -131,7 +131,7 @@ Partial Public Class TFlash
                         End If
                         boneTrailsTick()
 
-                        updateWooshSound(CType(-1, TSpeedMode))
+                        updateWooshSound()
                     Loop
 
                     setCollision(Game.Player.Character, True, True)
@@ -169,7 +169,7 @@ Partial Public Class TFlash
 
                     ' Recording the vehicle blocks the hijack prompt, because the check at 84
                     ' requires that no previous hijack vehicle exists.
-                    TFlash.playerVehicle = Game.Player.Character.CurrentVehicle
+                    playerVehicle = Game.Player.Character.CurrentVehicle
                 End If
             End If
         End If
@@ -254,10 +254,10 @@ Partial Public Class TFlash
             ' Ownerless shots build up wantedBuildUp in steps of 0.2. Starting from 0, about 11 shots are
             ' needed before wantedBuildUp passes 2 (11 × 0.2 ≈ 2.2, giving wanted level 2). The level is only
             ' ever raised here, never lowered.
-            Me.wantedBuildUp += 0.2
-            If Me.wantedBuildUp > 2 Then
-                If Game.Player.WantedLevel < Me.wantedBuildUp Then
-                    Game.Player.WantedLevel = CInt(Me.wantedBuildUp)
+            wantedBuildUp += 0.2
+            If wantedBuildUp > 2 Then
+                If Game.Player.WantedLevel < wantedBuildUp Then
+                    Game.Player.WantedLevel = CInt(wantedBuildUp)
                 End If
             End If
         End If
