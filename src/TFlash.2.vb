@@ -82,17 +82,17 @@ Partial Public Class TFlash
                 ' Runs only when the shared counter is a multiple of 200, so the nearby scan is
                 ' not repeated every tick.
                 If tickCounter Mod 200 = 0 Then
-                    Dim l As New List(Of Entity)
+                    Dim nearby As New List(Of Entity)
                     For Each p As Ped In World.GetNearbyPeds(trickTargetPos, CSng(5 * trickRadiusFactor))
-                        l.Add(p)
+                        nearby.Add(p)
                     Next
                     For Each v As Vehicle In World.GetNearbyVehicles(trickTargetPos, CSng(5 * trickRadiusFactor))
-                        l.Add(v)
+                        nearby.Add(v)
                     Next
                     For Each p As Prop In World.GetNearbyProps(trickTargetPos, CSng(5 * trickRadiusFactor))
-                        l.Add(p)
+                        nearby.Add(p)
                     Next
-                    For Each ent As Entity In l
+                    For Each ent As Entity In nearby
                         Try
                             ' The player, trickTargetProp and playerVehicle are left out, so they keep their normal speed.
                             If THelper.Exists(ent) AndAlso ent.Handle <> Game.Player.Character.Handle AndAlso ent.Handle <> trickTargetProp.Handle AndAlso Not (THelper.Exists(playerVehicle) AndAlso ent.Handle = playerVehicle.Handle) Then
@@ -243,18 +243,18 @@ Partial Public Class TFlash
             punchHitHandles.Clear()
             If Not bRunMode Then Native.Function.Call(Hash.REMOVE_PARTICLE_FX_FROM_ENTITY, Game.Player.Character)
             TimeCombo = Now()
-            Dim sp As TAttackType = ability
+            Dim attackType As TAttackType = ability
             ' Comparing an enum with Nothing tests for its zero value, so passing the zero member
             ' also falls back to mAttackType.
-            If sp = Nothing Then sp = mAttackType
+            If attackType = Nothing Then attackType = mAttackType
             timePowerBusy = Now()
             ' heart_attack is the only ability that skips fireBullet().
-            If sp <> TAttackType.heart_attack Then fireBullet()
-            If sp = TAttackType.super_melee Then
+            If attackType <> TAttackType.heart_attack Then fireBullet()
+            If attackType = TAttackType.super_melee Then
                 startSuperPunch()
-            ElseIf sp = TAttackType.tornado Then
+            ElseIf attackType = TAttackType.tornado Then
                 startTrick(targetEntity)
-            ElseIf sp = TAttackType.heart_attack Then
+            ElseIf attackType = TAttackType.heart_attack Then
                 ' heart_attack needs no heartAttackVictim already present, and targetEntity must be a ped within 10 m that
                 ' passes the native check.
                 If Not THelper.Exists(heartAttackVictim) Then
@@ -262,7 +262,7 @@ Partial Public Class TFlash
                         startHeartAttack(targetEntity)
                     End If
                 End If
-            ElseIf sp = TAttackType.thrown_light Then
+            ElseIf attackType = TAttackType.thrown_light Then
                 throwLightningObject()
             End If
         End If

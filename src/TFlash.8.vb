@@ -390,7 +390,6 @@ Partial Public Class TFlash
 
     Partial Private Class TTornadoVictim
         Public ent As Entity
-        Private mp As DateTime
         Private stage As Short
         Private spinSpeed As Double
         Private bIsVehicle As Boolean

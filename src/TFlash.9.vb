@@ -196,9 +196,9 @@ Public Partial Class TFlash
                     THelper.ptfx_stop(ptfx)
                 Next
 
-                Dim rv = Vector3.Normalize(ent.Position - trickTargetPos)
-                rv.Z *= 0.2
-                ent.ApplyForce(rv * 60)
+                Dim pushDir = Vector3.Normalize(ent.Position - trickTargetPos)
+                pushDir.Z *= 0.2
+                ent.ApplyForce(pushDir * 60)
             Catch ex As Exception
 
             End Try
