@@ -153,7 +153,7 @@ Partial Public Class TFlash
                 End If
 
                 ' The window from 0.37 to 0.39 holds the stab by slowing the knife anim to 0.02.
-                ' The attach, sound and stopTimeStop are guarded by IsAttachedTo, so they run on
+                ' The attach, sound and stopWooshSound are guarded by IsAttachedTo, so they run on
                 ' the first tick in the window only.
                 If animTime > 0.37 AndAlso animTime < 0.39 Then
 
@@ -303,7 +303,7 @@ Partial Public Class TFlash
 
     Private Sub startHeartAttack(ByVal p As Ped)
 
-        ' No time stop starts while a grabbed ped exists, and only one victim is held at a time.
+        ' No heart attack starts while a disarmed ped exists, and only one victim is held at a time.
         If THelper.Exists(disarmPed) Then Exit Sub
 
         If Not THelper.Exists(heartAttackVictim) AndAlso p.IsAlive AndAlso hasLineOfSight(p) Then
@@ -323,7 +323,7 @@ Partial Public Class TFlash
                 victimAnim = "victim_knife_front_takedown"
             End If
 
-            ' Learning mode is switched off before the takedown, and before a throw.
+            ' Run mode is switched off before the takedown, and before a throw.
             If bRunMode Then toggleMode()
 
             THelper.play3DSound(dataFolder & "charge_3.wav",
@@ -380,7 +380,7 @@ Partial Public Class TFlash
     End Function
 
     Private Function lightningTimeFactor() As Double
-        ' A grab speed of 2 doubles the flight timers, e.g. 1000 ms to 2000 ms and 150 ms to 300
+        ' A time factor of 2 doubles the flight timers, e.g. 1000 ms to 2000 ms and 150 ms to 300
         ' ms.
         Return If(playerTransIsApprochingGoal, 2, 1)
     End Function
@@ -520,7 +520,7 @@ Partial Public Class TFlash
 
                 ' Any of four things ends the flight: the capsule hits something other than the
                 ' player, the orb is over 150 units from the camera, the flight passes 1000 ms
-                ' times the grab speed, or after 150 ms times the grab speed the orb moves slower
+                ' times the time factor, or after 150 ms times the time factor the orb moves slower
                 ' than half the current throw speed. After ten ticks that speed is 150, so below
                 ' 75 counts as stopped.
                 If (flightRay.DitHitAnything AndAlso
