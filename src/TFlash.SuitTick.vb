@@ -767,7 +767,7 @@ skipCapsuleStuff:
                         ' animation. Without sprint the speed is 1500. Sprint gives 5000, and
                         ' sprint with aim gives 15000.
                         If Not bSprintPressed Then
-                            _speed = 1500
+                            _speed = speedLow
                             mSpeedMode = TSpeedMode.low
                             If Not bSprintLoopStopped Then stopSound(sprintLoopSound)
                             bSprintLoopStopped = True
@@ -777,11 +777,11 @@ skipCapsuleStuff:
 
                             If bAimPressed Then
                                 bUsingTurbo = True
-                                _speed = 15000
+                                _speed = speedHigh
                                 _addVelocity *= 2
                                 mSpeedMode = TSpeedMode.high
                             Else
-                                _speed = 5000
+                                _speed = speedMed
                                 _addVelocity *= 1.5
                                 mSpeedMode = TSpeedMode.med
                             End If
@@ -807,17 +807,17 @@ skipCapsuleStuff:
                     If Not lastRunSpeed = _speed OrElse pendingEffectReset Then
                         'play screen effect
                         bScreenEffectOn = True
-                        If _speed = 1500 Then
+                        If _speed = speedLow Then
                             Native.Function.Call(Hash._STOP_SCREEN_EFFECT, "MP_Celeb_Win")
                             Native.Function.Call(Hash._STOP_SCREEN_EFFECT, "RaceTurbo")
                             Native.Function.Call(Hash._START_SCREEN_EFFECT, "MP_Celeb_Win_Out", 0, True)
 
-                        ElseIf _speed = 5000 Then
+                        ElseIf _speed = speedMed Then
                             Native.Function.Call(Hash._STOP_SCREEN_EFFECT, "MP_Celeb_Win_Out")
                             Native.Function.Call(Hash._STOP_SCREEN_EFFECT, "RaceTurbo")
                             Native.Function.Call(Hash._START_SCREEN_EFFECT, "MP_Celeb_Win", 0, True)
 
-                        ElseIf _speed = 15000 Then
+                        ElseIf _speed = speedHigh Then
                             Native.Function.Call(Hash._STOP_SCREEN_EFFECT, "MP_Celeb_Win")
                             Native.Function.Call(Hash._STOP_SCREEN_EFFECT, "MP_Celeb_Win_Out")
                             Native.Function.Call(Hash._START_SCREEN_EFFECT, "RaceTurbo", 0, True)
@@ -825,18 +825,18 @@ skipCapsuleStuff:
                         Else
                             If mCam IsNot Nothing Then mCam.FieldOfView = 50
                         End If
-                        If bBoomArmed AndAlso _speed <> 1500 AndAlso _speed > 0 Then
+                        If bBoomArmed AndAlso _speed <> speedLow AndAlso _speed > 0 Then
                             bBoomArmed = False
                             play3DSound(dataFolder & "boom.wav", GameplayCamera.Position, False, True, 1, 25, 10000, 100)
                         End If
-                        If Not bBoomArmed AndAlso _speed = 1500 Then
+                        If Not bBoomArmed AndAlso _speed = speedLow Then
                             bBoomArmed = True
                         End If
-                        If bTurboBoomArmed AndAlso _speed > 5000 AndAlso _speed > 0 Then
+                        If bTurboBoomArmed AndAlso _speed > speedMed AndAlso _speed > 0 Then
                             bTurboBoomArmed = False
                             play3DSound(dataFolder & "boom3.wav", GameplayCamera.Position, False, True, 1, 25, 10000, 100)
                         End If
-                        If Not bTurboBoomArmed AndAlso _speed < 15000 Then
+                        If Not bTurboBoomArmed AndAlso _speed < speedHigh Then
                             bTurboBoomArmed = True
                         End If
 
@@ -854,16 +854,16 @@ skipCapsuleStuff:
                     If mCam IsNot Nothing Then
 
                         Dim _targetFov As Integer = 70
-                        If _speed = 5000 Then
+                        If _speed = speedMed Then
                             _targetFov = 75
-                        ElseIf _speed = 15000 Then
+                        ElseIf _speed = speedHigh Then
                             _targetFov = 100
                         End If
                         ' FOV moves 10% per pass toward 70, 75 or 100. From 70 toward 100 it goes
                         ' 73, then 75.7.
                         mCam.FieldOfView += (_targetFov - mCam.FieldOfView) * 0.1
                     End If
-                    If _speed = 15000 Then
+                    If _speed = speedHigh Then
                         ' Counts passes at 15000 and adds them to runSpeed's target, so turbo keeps
                         ' accelerating until the run stops.
                         turboPassCount += 1

@@ -76,9 +76,9 @@ Partial Public Class TFlash
     Dim mVomitRay As Integer = -1
     Dim mDrawLineRay As Integer = -1
     Dim mDrawLine As Boolean = False
-    Private Const delayShort As Double = 1500
-    Private Const delayMedium As Double = 5000
-    Private Const delayLong As Double = 15000
+    Private Const speedLow As Double = 1500
+    Private Const speedMed As Double = 5000
+    Private Const speedHigh As Double = 15000
     Dim jumpHeight As Double = 0
     Dim bJumpStarted As Boolean = False
     Dim jumpDirection As Vector3
