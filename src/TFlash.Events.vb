@@ -408,9 +408,9 @@ Partial Public Class TFlash
                         UI.ShowSubtitle("New color set...")
                         stopAllRays()
                     ElseIf mMenu.selectedItem().name = "rayMode" Then
-                        mRayMode = CType(mRayMode + 1, TRayMode)
+                        mRayMode = mRayMode + 1
                         ' Cycles through values 0 to 2, then back to disabled.
-                        If mRayMode > 2 Then mRayMode = TRayMode.disabled
+                        If mRayMode > TRayMode.no_core Then mRayMode = TRayMode.disabled
                         mMenu.selectedItem().value = rayModeName()
                         Ini.WriteINI("rayMode", "general", CStr(CInt(mRayMode)))
                         stopAllRays()

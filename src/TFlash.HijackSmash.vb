@@ -315,10 +315,10 @@ Partial Public Class TFlash
 
         ' smashedEntities remembers which entities were already struck so each is hit once. It is reset every
         ' 1500th tick, or as soon as the speed state no longer allows melee.
-        If smashedEntities.Count > 0 AndAlso (tickCounter Mod 1500 = 0 OrElse Not bRunMode OrElse CInt(mSpeedMode) <= 1) Then
+        If smashedEntities.Count > 0 AndAlso (tickCounter Mod 1500 = 0 OrElse Not bRunMode OrElse mSpeedMode <= TSpeedMode.low) Then
             smashedEntities.Clear()
         End If
-        If Not (bRunMode AndAlso CInt(mSpeedMode) > 1 AndAlso Not bJumpStarted) Then
+        If Not (bRunMode AndAlso mSpeedMode > TSpeedMode.low AndAlso Not bJumpStarted) Then
             Return
         End If
 

@@ -203,7 +203,7 @@ Partial Public Class TFlash
                 mAttackType += 1
                 ' Wraps back to super_melee after the fourth mode. The player is forced unarmed on
                 ' every switch.
-                If mAttackType > 4 Then mAttackType = TAttackType.super_melee
+                If mAttackType > TAttackType.thrown_light Then mAttackType = TAttackType.super_melee
                 Game.Player.Character.Weapons.Select(Game.Player.Character.Weapons(WeaponHash.Unarmed))
                 showAttackMode()
             End If

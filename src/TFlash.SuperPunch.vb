@@ -236,7 +236,7 @@ Public Partial Class TFlash
             target = ent
 
             ' When mSpeedMode is above 1, no target is kept, and the dash follows the camera direction.
-            If mSpeedMode > 1 Then target = Nothing
+            If mSpeedMode > TSpeedMode.low Then target = Nothing
 
             bAttacking = True
             If Exists(target) = True Then
@@ -254,7 +254,7 @@ Public Partial Class TFlash
 
             ' The dash starts from 200 on every attack; running raises it by 15%.
             attackSpeed = 200
-            If mSpeedMode > 1 Then
+            If mSpeedMode > TSpeedMode.low Then
                 attackSpeed *= 1.15
                 Game.Player.Character.Velocity += Vector3.WorldDown * 5
             Else
@@ -345,7 +345,7 @@ Public Partial Class TFlash
             If System.Math.Abs(anim_time - chargeTime) < 0.01 Then
                 Game.TimeScale = 0.1
 
-                If mSpeedMode > 1 Then
+                If mSpeedMode > TSpeedMode.low Then
                     THelper.anim_setAnimSpeed(animDict, anim, 15)
                 Else
                     THelper.anim_setAnimSpeed(animDict, anim, 15)
@@ -374,7 +374,7 @@ Public Partial Class TFlash
 
                 ' The max speed is raised so the dash velocity set below is not capped.
                 Native.Function.Call(Hash.SET_ENTITY_MAX_SPEED, Game.Player.Character, 1000.0)
-                If mSpeedMode > 1 Then
+                If mSpeedMode > TSpeedMode.low Then
                     THelper.anim_setAnimSpeed(animDict, anim, animSpeedForHit)
                 Else
                     THelper.anim_setAnimSpeed(animDict, anim, animSpeedForHit + 0.15)
@@ -403,7 +403,7 @@ Public Partial Class TFlash
                         End If
                     End If
 
-                    If mSpeedMode > 1 Then
+                    If mSpeedMode > TSpeedMode.low Then
                         If (Game.Player.Character.Position.DistanceTo(startPos) > 35) Then bDashing = False
                     Else
                         If (Game.Player.Character.Position.DistanceTo(startPos) > 15) Then bDashing = False
@@ -433,7 +433,7 @@ Public Partial Class TFlash
                 End If
 
                 Dim dist_coef As Double = 1.0
-                If mSpeedMode > 1 Then dist_coef = 2.0
+                If mSpeedMode > TSpeedMode.low Then dist_coef = 2.0
 
                 ' Peds and vehicles within 1 unit of the hand are gathered into one list, or
                 ' within 2 units when mSpeedMode is above 1. A failure on one entity does not skip the
@@ -464,7 +464,7 @@ Public Partial Class TFlash
                 If (bAimPressed = True AndAlso anim_time >= hitTime) = False Then
                     Game.TimeScale = 0.1
 
-                    If mSpeedMode > 1 Then
+                    If mSpeedMode > TSpeedMode.low Then
                         THelper.anim_setAnimSpeed(animDict, anim, 20)
                     Else
                         THelper.anim_setAnimSpeed(animDict, anim, 15)
